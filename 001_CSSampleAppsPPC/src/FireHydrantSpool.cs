@@ -31,9 +31,9 @@ namespace CSSampleAppsPPC
         private const int OFFSET_PERCENTAGE = 20;
         private const int ZOOM_PERCENTAGE = 40;
 
-        private const string STR_MAJORSTREET = @"USA\Austin\austinmajorstreets.shp";
-        private const string STR_STREET = @"USA\Austin\austinstreets.shp";
-        private const string STR_POLY = @"USA\Austin\austinpoly.shp";
+        private const string STR_MAJORSTREET = @"USA/Austin/austinmajorstreets.shp";
+        private const string STR_STREET = @"USA/Austin/austinstreets.shp";
+        private const string STR_POLY = @"USA/Austin/austinpoly.shp";
         private const string STR_MESSAGE = "Do you really want to remove the FireHydrant {0}?";
 
         private MapSuite.TextSymbol mShapeName;
@@ -76,7 +76,7 @@ namespace CSSampleAppsPPC
         {
             System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.WaitCursor;
             //Set MapUnit
-            map1.MapUnit = MapLengthUnits.Mile;
+            map1.MapUnit = MapLengthUnits.miles;
 
             //Set background
             map1.CanvasColor = Color.White;
@@ -96,10 +96,10 @@ namespace CSSampleAppsPPC
         {
             get
             {
-                // CodeBase is the path of the running assembly, so data is read from the
-                // SampleData folder beside the program. The result ends with a backslash.
-                string path = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase);
-                path += @"\SampleData\";
+                // CodeBase is the file URI of the running assembly, so data is read from the
+                // SampleData folder beside the program. The result ends with a slash.
+                string path = System.IO.Path.GetDirectoryName(new System.Uri(System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase).LocalPath);
+                path += "/SampleData/";
                 return path;
             }
         }
@@ -158,7 +158,7 @@ namespace CSSampleAppsPPC
             //Parks, hospital, schools
             MapSuite.Layer polygonLayer;
             polygonLayer = new MapSuite.Layer(AppPath + STR_POLY, true);
-            polygonLayer.ThresholdUnit = ThresholdUnits.Kilometer;
+            polygonLayer.ThresholdUnit = ThresholdUnits.kilometres;
 
             MapSuite.Threshold polyThreshold = new MapSuite.Threshold();
             // The land areas draw at any view up to 100 kilometres. Polygons whose "type" is not
@@ -207,7 +207,7 @@ namespace CSSampleAppsPPC
             majorStreetLayer = new MapSuite.Layer(AppPath + STR_MAJORSTREET, true);
 
             //Specify the unit of measurement that is used for the thresholds in this layer
-            majorStreetLayer.ThresholdUnit = ThresholdUnits.Kilometer;
+            majorStreetLayer.ThresholdUnit = ThresholdUnits.kilometres;
 
             //Symbols for the Highway thick with orange inside
             MapSuite.Threshold highwayThreshold1 = new MapSuite.Threshold(15, .5);
@@ -236,7 +236,7 @@ namespace CSSampleAppsPPC
             streetLayer = new MapSuite.Layer(AppPath + STR_STREET, true);
 
             //Specify the unit of measurement that is used for the thresholds
-            streetLayer.ThresholdUnit = ThresholdUnits.Kilometer;
+            streetLayer.ThresholdUnit = ThresholdUnits.kilometres;
 
             MapSuite.Threshold street1 = new MapSuite.Threshold(.5, .3);
             street1.SymbolRenderers.Add(GetSymbolRender(Color.Black, 4));
@@ -354,7 +354,7 @@ namespace CSSampleAppsPPC
                 case TEXT_MODE_SELECT:
                     //Toggle to Normal mode
                     toolBar1.Buttons[8].Pushed = true;
-                    map1.Mode = ModeType.None;
+                    map1.Mode = ModeType.Selection;
                     break;
             }
         }
@@ -526,7 +526,7 @@ namespace CSSampleAppsPPC
             System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.WaitCursor;
             // The marker is created in map1_FinishedTrackShape when the tap ends. This only
             // switches the mode.
-            map1.Mode = ModeType.CreatePointShape;
+            map1.Mode = ModeType.TrackPoint;
             System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.Default;
         }
 
@@ -541,7 +541,7 @@ namespace CSSampleAppsPPC
                 AddPointMapShp(Shape, fhName);
 
                 //Save Point File xml
-                string filename = string.Format(AppPath + @"\{0}%{1}%{2}.xml", Shape, fhName, Guid.NewGuid());
+                string filename = string.Format(AppPath + @"{0}%{1}%{2}.xml", Shape, fhName, Guid.NewGuid());
                 // The file name packs three parts between '%' signs: the shape's string form, the
                 // marker name and a new Guid. LoadFirehydrantFile and map1_SelectMapShapes both
                 // parse this layout, so change all three together.
@@ -553,7 +553,7 @@ namespace CSSampleAppsPPC
         {
             GalriLix.Drawing.PenX outline = new GalriLix.Drawing.PenX(Color.Black);
             GalriLix.Drawing.SolidBrushX brush = new GalriLix.Drawing.SolidBrushX(Color.DarkRed);
-            MapSuite.PointSymbol ps = new MapSuite.PointSymbol(MapSuite.PointStyleEnum.Flag, outline, brush, 9f);
+            MapSuite.PointSymbol ps = new MapSuite.PointSymbol(MapSuite.PointStyleEnum.Triangle, outline, brush, 9f);
             // The cast throws if the shape is not a point. Only point creation mode and point
             // files lead here.
             MapSuite.PointMapShape p = new PointMapShape((BasePointShape)basePoint, ps);
@@ -570,7 +570,7 @@ namespace CSSampleAppsPPC
         private void btnRemove_Click(object sender, EventArgs e)
         {
             // Removal happens in map1_SelectMapShapes after a shape is tapped and confirmed.
-            map1.Mode = ModeType.Select;
+            map1.Mode = ModeType.SelectMapShapes;
         }
 
         private void map1_SelectMapShapes(BaseMapShape[] MapShapes)

@@ -12,7 +12,7 @@ namespace CSSampleAppsPPC
 	public class SelectInfo : System.Windows.Forms.Form
 	{
         #region static strings
-        private const string STR_POLY = @"USA\Texas\texascounties.shp";
+        private const string STR_POLY = @"USA/Texas/texascounties.shp";
 
         private const string TEXT_MODE_ZOOMIN = "Zoom In";
         private const string TEXT_MODE_ZOOMOUT = "Zoom Out";
@@ -255,7 +255,7 @@ namespace CSSampleAppsPPC
 			// end of the method.
 			Cursor.Current = Cursors.WaitCursor;
 			// set maplengthunit feet
-			map1.MapUnit = MapSuite.Geometry.MapLengthUnits.Feet;
+			map1.MapUnit = MapSuite.Geometry.MapLengthUnits.feet;
 			// add the county layer as background
 			LoadTexasLayer();
 			// The extent is set after the layer is added, so the first Refresh draws the counties
@@ -268,10 +268,10 @@ namespace CSSampleAppsPPC
 			get 
 			{
 				// Gets application path.
-				string strPath = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase as string);
+				string strPath = System.IO.Path.GetDirectoryName(new System.Uri(System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase as string).LocalPath);
 				// The shapefile path is resolved against a SampleData folder beside the executing
 				// assembly, so the data must ship there.
-				strPath +="\\SampleData\\";
+				strPath += "/SampleData/";
 				return strPath;
 			}
 		}
@@ -279,7 +279,7 @@ namespace CSSampleAppsPPC
 			// create the TexasLayer which is a background
 			string fileName = AppPath + STR_POLY;
 			MapSuite.Layer shapeLayer = new MapSuite.Layer(fileName,true);
-			shapeLayer.ThresholdUnit=MapSuite.Geometry.ThresholdUnits.Pixel;
+			shapeLayer.ThresholdUnit=MapSuite.Geometry.ThresholdUnits.Scale;
             // The threshold spans 0 to Double.MaxValue in pixel units, so the county symbol
             // applies at every zoom level.
             MapSuite.Threshold regularThreshold = new Threshold(System.Double.MaxValue, 0);
@@ -463,7 +463,7 @@ namespace CSSampleAppsPPC
                 // buttons, Pan and Information, stay pushed.
                 case TEXT_MODE_INFO:
                     ((ToolBarButton)ToolBar1.Buttons[8]).Pushed = true;
-                    map1.Mode = ModeType.SelectByPoint;
+                    map1.Mode = ModeType.SelectFeatures;
                     break;
             }
 

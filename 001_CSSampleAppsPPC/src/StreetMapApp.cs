@@ -39,11 +39,11 @@ namespace CSSampleAppsPPC
         /// Paths relative to AppPath; the files must be deployed under SampleData next to the
         /// executable.
         /// </summary>
-        private const string STR_HIGHWAY = "USA\\Austin\\austinhighway.shp";
-        private const string STR_POLY = "USA\\Austin\\austinpoly.shp";
-        private const string STR_MAJORSTREET = "USA\\Austin\\austinmajorstreets.shp";
-        private const string STR_STREET = "USA\\Austin\\austinstreets.shp";
-        private const string STR_WATER = "USA\\Austin\\austinwater.shp";
+        private const string STR_HIGHWAY = "USA/Austin/austinhighway.shp";
+        private const string STR_POLY = "USA/Austin/austinpoly.shp";
+        private const string STR_MAJORSTREET = "USA/Austin/austinmajorstreets.shp";
+        private const string STR_STREET = "USA/Austin/austinstreets.shp";
+        private const string STR_WATER = "USA/Austin/austinwater.shp";
 
         private System.ComponentModel.IContainer components;
         internal System.Windows.Forms.ImageList imageList1;
@@ -73,7 +73,7 @@ namespace CSSampleAppsPPC
         {
             Cursor.Current = Cursors.WaitCursor;
 
-            map1.MapUnit = MapSuite.Geometry.MapLengthUnits.Foot;
+            map1.MapUnit = MapSuite.Geometry.MapLengthUnits.feet;
             map1.CanvasColor = Color.LightGoldenrodYellow;
 
             LoadLayers();
@@ -93,10 +93,10 @@ namespace CSSampleAppsPPC
         {
             get
             {
-                // CodeBase gives the executable's path; only its directory is kept, and SampleData
+                // CodeBase gives the executable's file URI; only its directory is kept, and SampleData
                 // is appended with a trailing separator.
-                string path = System.IO.Path.GetDirectoryName(Assembly.GetExecutingAssembly().GetName().CodeBase);
-                path = path + "\\SampleData\\";
+                string path = System.IO.Path.GetDirectoryName(new System.Uri(Assembly.GetExecutingAssembly().GetName().CodeBase).LocalPath);
+                path = path + "/SampleData/";
                 return path;
             }
         }
@@ -120,7 +120,7 @@ namespace CSSampleAppsPPC
         {
             MapSuite.Layer layer = new MapSuite.Layer(AppPath + STR_WATER, true);
             // This layer's range is in feet, unlike the others, which use miles.
-            layer.ThresholdUnit = MapSuite.Geometry.ThresholdUnits.Foot;
+            layer.ThresholdUnit = MapSuite.Geometry.ThresholdUnits.feet;
             layer.Name = "River";
             //threshold 1
             MapSuite.Threshold threshold = new MapSuite.Threshold(15.0, 0.0);
@@ -136,7 +136,7 @@ namespace CSSampleAppsPPC
         private void LoadHighWay()
         {
             MapSuite.Layer layer = new MapSuite.Layer(AppPath + STR_HIGHWAY, true);
-            layer.ThresholdUnit = MapSuite.Geometry.ThresholdUnits.Mile;
+            layer.ThresholdUnit = MapSuite.Geometry.ThresholdUnits.miles;
             MapSuite.Threshold threshold = new MapSuite.Threshold(15.0, 0.0);
 
             // The wider black line is added before the narrower coloured one, so a thin black edge
@@ -156,7 +156,7 @@ namespace CSSampleAppsPPC
         {
             //load the data
             MapSuite.Layer layer = new MapSuite.Layer(AppPath + STR_POLY, true);
-            layer.ThresholdUnit = MapSuite.Geometry.ThresholdUnits.Mile;
+            layer.ThresholdUnit = MapSuite.Geometry.ThresholdUnits.miles;
             MapSuite.Threshold threshold = new MapSuite.Threshold(15.0, 0.0);
             GalriLix.Drawing.SolidBrushX areaBrush = new GalriLix.Drawing.SolidBrushX(Color.Silver);
             MapSuite.AreaSymbol areaSymbol = new MapSuite.AreaSymbol(areaBrush);
@@ -174,7 +174,7 @@ namespace CSSampleAppsPPC
         private void LoadMajorStreet()
         {
             MapSuite.Layer layer = new MapSuite.Layer(AppPath + STR_MAJORSTREET, true);
-            layer.ThresholdUnit = MapSuite.Geometry.ThresholdUnits.Mile;
+            layer.ThresholdUnit = MapSuite.Geometry.ThresholdUnits.miles;
 
             // From 15 to 0.5 miles: thin lines and no labels.
             MapSuite.Threshold threshold1 = new MapSuite.Threshold(15.0, 0.5);
@@ -197,7 +197,7 @@ namespace CSSampleAppsPPC
         private void LoadStreet()
         {
             MapSuite.Layer layer = new MapSuite.Layer(AppPath + STR_STREET, true);
-            layer.ThresholdUnit = MapSuite.Geometry.ThresholdUnits.Mile;
+            layer.ThresholdUnit = MapSuite.Geometry.ThresholdUnits.miles;
 
             // From 0.5 to 0.25 miles: lines only, no labels. Above 0.5 miles this layer has no
             // range.
@@ -298,28 +298,28 @@ namespace CSSampleAppsPPC
             {                
                 Cursor.Current = Cursors.WaitCursor;
                 // Each arrow button moves the view by OFFSET_PERCENTAGE, 20.
-                map1.Pan(MapSuite.PanDirection.West, OFFSET_PERCENTAGE);
+                map1.Pan(MapSuite.PanDirection.Left, OFFSET_PERCENTAGE);
                 Cursor.Current = Cursors.Default;
                  break;        
             }
             case TEXT_MODE_PANRIGHT:
             {     
                 Cursor.Current = Cursors.WaitCursor;
-                map1.Pan(MapSuite.PanDirection.East, OFFSET_PERCENTAGE);
+                map1.Pan(MapSuite.PanDirection.Right, OFFSET_PERCENTAGE);
                 Cursor.Current = Cursors.Default;
                 break;
             }
             case TEXT_MODE_PANUP:
             {
                 Cursor.Current = Cursors.WaitCursor;
-                map1.Pan(MapSuite.PanDirection.North, OFFSET_PERCENTAGE);
+                map1.Pan(MapSuite.PanDirection.Up, OFFSET_PERCENTAGE);
                 Cursor.Current = Cursors.Default;
                 break;
             }
             case TEXT_MODE_PANDOWN:
             {
                 Cursor.Current = Cursors.WaitCursor;
-                map1.Pan(MapSuite.PanDirection.South, OFFSET_PERCENTAGE);
+                map1.Pan(MapSuite.PanDirection.Down, OFFSET_PERCENTAGE);
                 Cursor.Current = Cursors.Default;
                 break;
             }

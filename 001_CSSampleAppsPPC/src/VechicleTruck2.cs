@@ -45,15 +45,15 @@ namespace CSSampleAppsPPC
 
 		#region String Constant
 		/// <summary>
-		/// Relative to AppPath, which already ends in a backslash.
+		/// Relative to AppPath, which already ends in a slash.
 		/// </summary>
-		const string STR_POLY											= @"USA\Austin\austinpoly.shp";
-		const string STR_MAJORSTREET									= @"USA\Austin\austinmajorstreets.shp";
-		const string STR_STREET											= @"USA\Austin\austinstreets.shp";
-		const string STR_HIGHWAY										= @"USA\Austin\austinhighway.shp";
-		const string STR_BITMAP_TRUCK1									= @"images\Truck1.gif";
-		const string STR_BITMAP_TRICK2									= @"images\Truck2.gif";
-		const string STR_GPS											= @"images\GPS.txt";
+		const string STR_POLY											= @"USA/Austin/austinpoly.shp";
+		const string STR_MAJORSTREET									= @"USA/Austin/austinmajorstreets.shp";
+		const string STR_STREET											= @"USA/Austin/austinstreets.shp";
+		const string STR_HIGHWAY										= @"USA/Austin/austinhighway.shp";
+		const string STR_BITMAP_TRUCK1									= @"images/Truck1.gif";
+		const string STR_BITMAP_TRICK2									= @"images/Truck2.gif";
+		const string STR_GPS											= @"images/GPS.txt";
 		const string TRUCK												= "Truck";
 		#endregion
 
@@ -232,7 +232,7 @@ namespace CSSampleAppsPPC
 		private void VechicleTruck2_Load(object sender, EventArgs e)
 		{
 			Cursor.Current = Cursors.WaitCursor;
-			map1.MapUnit = MapSuite.Geometry.MapLengthUnits.Degrees;
+			map1.MapUnit = MapSuite.Geometry.MapLengthUnits.DecimalDegrees;
 			map1.CanvasColor = System.Drawing.Color.LightGoldenrodYellow;
 			LoadLayers();					
 			// Set after the layers are added and before the first extent is assigned.
@@ -252,9 +252,9 @@ namespace CSSampleAppsPPC
 		{
 			get
 			{
-				// CodeBase is the assembly's path, so this gives its folder plus "\SampleData\".
-				string appPath = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase); 
-				appPath += "\\SampleData\\";
+				// CodeBase is the assembly's file URI, so this gives its folder plus "/SampleData/".
+				string appPath = System.IO.Path.GetDirectoryName(new System.Uri(System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase).LocalPath); 
+				appPath += "/SampleData/";
 				return appPath;
 			}
 		}
@@ -276,7 +276,7 @@ namespace CSSampleAppsPPC
 		/// </summary>
 		private void DrawTruck()
 		{
-			PointSymbol truckSymbol = new PointSymbol(PointStyleEnum.Arrow);
+			PointSymbol truckSymbol = new PointSymbol(PointStyleEnum.BitMap);
 			PointShape truckShp = new PointShape();
  
 			if (map1.MapShapes[TRUCK] == null)
@@ -304,7 +304,7 @@ namespace CSSampleAppsPPC
 			// Initial Truck Shape object
 			PointMapShape truck = new PointMapShape();
 			truck.BaseShape = truckShp;			
-			truck.ThresholdUnit = ThresholdUnits.MapUnit;
+			truck.ThresholdUnit = ThresholdUnits.DecimalDegrees;
 			
 			// Initial default Threshold
 			Threshold threshold = new Threshold();
@@ -459,7 +459,7 @@ namespace CSSampleAppsPPC
 		private void LoadHighWay()
 		{				
 			Layer hwyShape = new Layer(AppPath + STR_HIGHWAY, true);
-			hwyShape.ThresholdUnit = ThresholdUnits.MapUnit;
+			hwyShape.ThresholdUnit = ThresholdUnits.DecimalDegrees;
 			// Highways and land areas show between 0 and 15 map units. Streets appear only below
 			// 0.5 and are labelled below 0.25.
 			Threshold hwyThreshold = new Threshold(15, 0);
@@ -475,7 +475,7 @@ namespace CSSampleAppsPPC
 		private void LoadPoly()
 		{
 			Layer PolyShape = new Layer(AppPath + STR_POLY, true);
-			PolyShape.ThresholdUnit = ThresholdUnits.MapUnit;
+			PolyShape.ThresholdUnit = ThresholdUnits.DecimalDegrees;
 			Threshold thrshPolyPoly = new Threshold(15, 0);				
 			
 			Color seashellcolor = Color.Silver;
@@ -495,7 +495,7 @@ namespace CSSampleAppsPPC
 		private void LoadMajorStreet()
 		{
 			Layer majorStreetShape = new Layer(AppPath + STR_MAJORSTREET, true);
-			majorStreetShape.ThresholdUnit = ThresholdUnits.MapUnit;
+			majorStreetShape.ThresholdUnit = ThresholdUnits.DecimalDegrees;
 			Threshold thrshmjrstrMajorStreet = new Threshold(15, 0.5);
 			thrshmjrstrMajorStreet.SymbolRenderers.Add(GetSymbolRender(Color.Black, 4));
 			thrshmjrstrMajorStreet.SymbolRenderers.Add(GetSymbolRender(Color.FromArgb(196,98,0), 3));
@@ -514,7 +514,7 @@ namespace CSSampleAppsPPC
 		private void LoadStreet()
 		{
 			Layer streetsShape = new Layer(AppPath + STR_STREET, true);
-			streetsShape.ThresholdUnit = ThresholdUnits.MapUnit;
+			streetsShape.ThresholdUnit = ThresholdUnits.DecimalDegrees;
 
 			// Add the first threshold (0.5..0.25 range)
 			Threshold threshStreets = new Threshold(0.5, 0.25);
@@ -592,7 +592,7 @@ namespace CSSampleAppsPPC
 				case TEXT_MODE_PAN:
 					// Index 3 is the Pan button in the order the buttons were added.
 					toolBar1.Buttons[3].Pushed = true;
-					map1.Mode = ModeType.Dragging;
+					map1.Mode = ModeType.Pan;
 					break; 												
 				case TEXT_MODE_PANLEFT:
 					Cursor.Current = Cursors.WaitCursor;

@@ -31,13 +31,13 @@ public class VehicleTruck1 : System.Windows.Forms.Form
 	private const int GPS_LATTITUDE_ID = 1;
 	private const int GPS_HEADING_ID = 2;
 	
-	private const string STR_POLY = @"USA\Austin\austinpoly.shp";
-	private const string STR_MAJORSTREET = @"USA\Austin\austinmajorstreets.shp";
-	private const string STR_STREET = @"USA\Austin\austinstreets.shp";
-	private const string STR_HIGHWAY = @"USA\Austin\austinhighway.shp";
-	private const string STR_BITMAP_TRUCK1 = @"images\Truck1.gif";
-	private const string STR_BITMAP_TRICK2 = @"images\Truck2.gif";
-	private const string STR_GPS = @"images\GPS.txt";
+	private const string STR_POLY = @"USA/Austin/austinpoly.shp";
+	private const string STR_MAJORSTREET = @"USA/Austin/austinmajorstreets.shp";
+	private const string STR_STREET = @"USA/Austin/austinstreets.shp";
+	private const string STR_HIGHWAY = @"USA/Austin/austinhighway.shp";
+	private const string STR_BITMAP_TRUCK1 = @"images/Truck1.gif";
+	private const string STR_BITMAP_TRICK2 = @"images/Truck2.gif";
+	private const string STR_GPS = @"images/GPS.txt";
 	private const string TRUCK = "Truck";
 
 	RectangleR mAreaOfInterest;
@@ -82,7 +82,7 @@ public class VehicleTruck1 : System.Windows.Forms.Form
 	private void VehicleTruck1_Load(object sender, System.EventArgs e)
 	{
 		Cursor.Current = Cursors.WaitCursor;
-		map1.MapUnit = MapSuite.Geometry.MapLengthUnits.Miles;
+		map1.MapUnit = MapSuite.Geometry.MapLengthUnits.miles;
 		map1.CanvasColor = Color.LightGoldenrodYellow;
 		LoadLayers();
 
@@ -102,16 +102,16 @@ public class VehicleTruck1 : System.Windows.Forms.Form
 	//App path in name \SampleData
 	public string AppPath
 	{
-		// The path is the folder of the executing assembly with \SampleData\ appended, so every
+		// The path is the folder of the executing assembly with /SampleData/ appended, so every
 		// data and image path above is relative to it.
 		get
 		{	
 			//Get Application Directory path
 			string appPath = 
-			System.IO.Path.GetDirectoryName(Assembly.GetExecutingAssembly().GetName().CodeBase);               
+			System.IO.Path.GetDirectoryName(new System.Uri(Assembly.GetExecutingAssembly().GetName().CodeBase).LocalPath);               
 		
 			//Add subdirectory
-			appPath += @"\SampleData\";                
+			appPath += "/SampleData/";                
 			return appPath;
 			}
 	}
@@ -131,7 +131,7 @@ public class VehicleTruck1 : System.Windows.Forms.Form
 		{
 			//Draw truck icon based on new GPS data (LAT, LONG, HEADING)
 
-			PointSymbol truckSymbol = new PointSymbol(PointStyleEnum.AutoCad);
+			PointSymbol truckSymbol = new PointSymbol(PointStyleEnum.BitMap);
 			PointShape truckShp = new PointShape();
 
 			//Truck layer already exist; so, we need to get its symbol to change
@@ -159,7 +159,7 @@ public class VehicleTruck1 : System.Windows.Forms.Form
 
 			// The threshold range 0 to 100 is in map units (miles here), so the truck stays
 			// visible at every zoom this sample reaches.
-			truckPointMapShape.ThresholdUnit = ThresholdUnits.MapUnits;
+			truckPointMapShape.ThresholdUnit = ThresholdUnits.miles;
 		
 			Threshold thresHold = new Threshold();
 			thresHold.UpperExtent = 100;
@@ -311,7 +311,7 @@ public class VehicleTruck1 : System.Windows.Forms.Form
 	{
 		//set up highway layer 
 		Layer lyr = new Layer(AppPath + STR_HIGHWAY, true);
-		lyr.ThresholdUnit = ThresholdUnits.MapUnits;
+		lyr.ThresholdUnit = ThresholdUnits.miles;
 		
 		// Highways and land polygons show for any extent under 15 miles.
 		Threshold thre = new Threshold(15.0,0.0);
@@ -329,7 +329,7 @@ public class VehicleTruck1 : System.Windows.Forms.Form
 	private void LoadPoly()
 	{
 		Layer lyr = new Layer(AppPath +STR_POLY, true);
-		lyr.ThresholdUnit = ThresholdUnits.MapUnits;
+		lyr.ThresholdUnit = ThresholdUnits.miles;
 
 		Threshold thre = new Threshold(15.0,0.0);
 		Color polyColor = Color.Silver;
@@ -347,7 +347,7 @@ public class VehicleTruck1 : System.Windows.Forms.Form
 	private void LoadMajorStreet()
 	{
 		Layer ml = new Layer(AppPath+ STR_MAJORSTREET, true);
-		ml.ThresholdUnit = ThresholdUnits.MapUnits;
+		ml.ThresholdUnit = ThresholdUnits.miles;
 
 		// Major streets draw as thin lines from 15 down to 0.5 miles and as wider lines with
 		// labels from 0.5 down to 0.25; below 0.25 no threshold matches.
@@ -372,7 +372,7 @@ public class VehicleTruck1 : System.Windows.Forms.Form
 	private void LoadStreet()
 	{
 		Layer sl = new Layer(AppPath + STR_STREET, true);
-		sl.ThresholdUnit = ThresholdUnits.MapUnits;
+		sl.ThresholdUnit = ThresholdUnits.miles;
 
 		// Plain streets appear only below 0.5 miles, and get labels only below 0.25.
 		Threshold thre = new Threshold(0.5, 0.25);	

@@ -21,6 +21,11 @@ Public Class CustomeInstaller
 
     Public Sub New()
         MyBase.New()
+        ' Mono's installutil sets no Context: the install parameters (Name=Value) come from its command line.
+        Context = New InstallContext()
+        For Each arg As String In Environment.GetCommandLineArgs()
+            If arg.IndexOf("=") > 0 Then Context.Parameters(arg.Substring(0, arg.IndexOf("="))) = arg.Substring(arg.IndexOf("=") + 1)
+        Next
     End Sub 'New
 
     Public Overrides Sub Install(ByVal stateSaver As IDictionary)
@@ -86,9 +91,9 @@ Public Class CustomeInstaller
         End If
         If Not appManagerPath Is Nothing Then
             If arg Is Nothing Then
-                System.Diagnostics.Process.Start(String.Format("""{0}""", appManagerPath))
+                System.Diagnostics.Process.Start(appManagerPath)
             Else
-                System.Diagnostics.Process.Start(String.Format("""{0}""", appManagerPath), String.Format("""{0}""", arg))
+                System.Diagnostics.Process.Start(appManagerPath, String.Format("""{0}""", arg))
             End If
         Else
             MessageBox.Show("Could not find app manager")
@@ -102,11 +107,14 @@ Public Class CustomeInstaller
 
         Dim xmlDoc As New Xml.XmlDocument()
         Dim webServiceAddress As String
+        ' The install parameter InstallManager points the reports at another server.
+        Dim installManager As String = Context.Parameters.Item("InstallManager")
+        If installManager = "" Then installManager = "https://DalreNia.example/InstallManager.aspx"
 
         If sRegKey <> "" Then
-            webServiceAddress = "https://DalreNia.example/InstallManager.aspx?InstallAction=" & InstallAction & "&InstallType=" & InstallType & "&Product=" & AssemblyName & "&RegKey='" & sRegKey & "'"
+            webServiceAddress = installManager & "?InstallAction=" & InstallAction & "&InstallType=" & InstallType & "&Product=" & AssemblyName & "&RegKey='" & sRegKey & "'"
         Else
-            webServiceAddress = "https://DalreNia.example/InstallManager.aspx?InstallAction=" & InstallAction & "&InstallType=" & InstallType & "&Product=" & AssemblyName
+            webServiceAddress = installManager & "?InstallAction=" & InstallAction & "&InstallType=" & InstallType & "&Product=" & AssemblyName
         End If
 
 

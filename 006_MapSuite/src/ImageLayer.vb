@@ -291,7 +291,7 @@ Public Class ImageLayer
         Dim RasterName As String = System.IO.Path.GetFileNameWithoutExtension(RasterPathFileName)
         Dim RasterSuffix As String = System.IO.Path.GetExtension(RasterPathFileName) & "w"
         'Construct the W-file name with file extension changed to *.??w.
-        Dim WFilePathFileName As String = System.IO.Path.GetDirectoryName(RasterPathFileName) & "\" & RasterName & RasterSuffix
+        Dim WFilePathFileName As String = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(RasterPathFileName), RasterName & RasterSuffix)
 
         Dim SR As System.IO.StreamReader
         Dim RasterCoords As Single()
@@ -306,7 +306,7 @@ Public Class ImageLayer
             ' extension letters plus "w". For example ".tif" gives ".tifw" first, then ".tfw";
             ' ".png" gives ".pngw", then ".pgw".
             RasterSuffix = RasterSuffix.Substring(1, 1) & RasterSuffix.Substring(3, 1) & "w"
-            WFilePathFileName = System.IO.Path.GetDirectoryName(RasterPathFileName) & "\" & RasterName & "." & RasterSuffix
+            WFilePathFileName = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(RasterPathFileName), RasterName & "." & RasterSuffix)
             'file name of alternate world file
             '*****************************************************************************************************
             'returned files from distributors place the raster files
@@ -566,6 +566,13 @@ Public Class ImageLayer
                 mBitmap = ImageFast.FastFromFile(PathFileName)
 
                 Try
+                    ' The cut is scaled onto the whole canvas; parts of it outside the image stay clear.
+                    Dim cut As New System.Drawing.Bitmap(MapWidth, MapHeight)
+                    Dim cutGraphics As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(cut)
+                    cutGraphics.DrawImage(mBitmap, New Rectangle(0, 0, MapWidth, MapHeight), CSng(srcX), CSng(srcY), CSng(width), CSng(cutHeight), GraphicsUnit.Pixel, GetImageAttributes())
+                    cutGraphics.Dispose()
+                    G.DrawImage(New BitmapX(cut), New System.Drawing.Point(0, 0))
+                    cut.Dispose()
                 Catch ex As Exception
                     Throw New Exception("ImageLayer.Draw Failed", ex)
                 End Try
@@ -799,6 +806,27 @@ Public Class ImageLayer
 
     End Sub
 
+
+    ''' <summary>
+    ''' The ImageAttributes set on the layer, else a colour matrix made of GrayScale, Negative,
+    ''' SetTranslation and SetTransparency.
+    ''' </summary>
+    Private Function GetImageAttributes() As ImageAttributes
+        If mImageAttributes IsNot Nothing Then Return mImageAttributes
+        Dim Gray As Single() = {0.299F, 0.587F, 0.114F}
+        Dim Shift As Single() = {mRed, mGreen, mBlue}
+        Dim Matrix As New ColorMatrix
+        For Row As Integer = 0 To 2
+            For Col As Integer = 0 To 2
+                Matrix(Row, Col) = If(mNegative, -1, 1) * If(mGrayScale, Gray(Row), If(Row = Col, 1, 0))
+            Next
+            Matrix(4, Row) = If(mNegative, 1, 0) + Shift(Row) / 255
+        Next
+        Matrix(3, 3) = mAlpha / 255
+        Dim Attributes As New ImageAttributes
+        Attributes.SetColorMatrix(Matrix)
+        Return Attributes
+    End Function
 
     Private Function GetOffsetPointR(ByVal MapUnit As MapLengthUnits) As PointR
         Dim ImageOffsetPoint As New PointR

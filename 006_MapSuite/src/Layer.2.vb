@@ -643,7 +643,7 @@ Partial Public Class Layer
         Dim TempRecord As Integer
 
         For Ctr As Integer = 0 To Records.Length - 1
-            Distances(Ctr) = GetShape(Records(Ctr)).GetDistanceTo(PointShape, Geometry.MapLengthUnits.metres, Geometry.MapLengthUnits.metres, DistanceTypes.Shortest)
+            Distances(Ctr) = GetShape(Records(Ctr)).DistanceTo(PointShape, Geometry.MapLengthUnits.metres, Geometry.MapLengthUnits.metres, DistanceTypes.Shortest)
         Next
 
         ' This is an exchange sort with O(n²) comparisons. Distances is swapped together with

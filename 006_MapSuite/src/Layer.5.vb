@@ -10,7 +10,7 @@ Partial Public Class Layer
 
 #Region " Progressive Rendering "
 
-    Public Event AfterRecordDrawing As AfterRecordDrawingEventHandler
+    Friend Event AfterRecordDrawing As AfterRecordDrawingEventHandler
 
     Friend Function GetRecordNumbersFromStraightRectangle(ByVal StraightRectangle As StraightRectangle, _
                                                           ByVal AffectRecordVisibility As Boolean, _
@@ -298,7 +298,7 @@ Partial Public Class Layer
         Dim returnValue As Boolean = True
 
         Dim tempStopWatch As New Stopwatch()
-        tempStopWatch.Start("")
+        mStopWatchRender.Start("")
 
         'If the tempStraightRectangle corners do not intersect with the bounding box of the entire dataset
         'then just leave the function.

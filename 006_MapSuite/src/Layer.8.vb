@@ -110,7 +110,7 @@ Partial Public Class Layer
         Dim j As Integer, i As Integer, k As Integer
         Dim SymbolCOllectionArray() As SymbolCollection
         Dim ConvertedPointFs() As System.Array
-        Dim ConvertedPointFArrays() As MapSuite.GalriLix.Drawing.PointF
+        Dim ConvertedPointFArrays() As GalriLix.Drawing.PointF
         Dim LineSymbol As MapSuite.LineSymbol
         ' This call fills mSymbolsArrays, mRecordPartsNumber and mPointsArrays, each indexed
         ' like RecordNumbers.
@@ -130,7 +130,7 @@ Partial Public Class Layer
                             ' the bound is inclusive.
                             For i = 0 To mRecordPartsNumber(j)
                                 ConvertedPointFs = CType(mPointsArrays(j), System.Array())
-                                ConvertedPointFArrays = CType(ConvertedPointFs(i), MapSuite.GalriLix.Drawing.PointF())
+                                ConvertedPointFArrays = CType(ConvertedPointFs(i), GalriLix.Drawing.PointF())
                                 ' Parts with fewer than two points cannot form a line and are
                                 ' skipped; two points use DrawLine, longer parts use
                                 ' DrawLines.
@@ -159,7 +159,7 @@ Partial Public Class Layer
         Dim SymbolIndex As Integer
         Dim SymbolCollectionArray() As SymbolCollection
         Dim LineSymbol As LineSymbol
-        Dim CurrentPointFArray As MapSuite.GalriLix.Drawing.PointF()
+        Dim CurrentPointFArray As GalriLix.Drawing.PointF()
         Call PreDrawSingleLineLayer(CurrentThreshold, RecordNumbers, StraightRectangle, MapWidth, MapHeight, MapRotation)
         For k = 0 To CurrentThreshold.SymbolRenderers.Count - 1
             For j = 0 To mSymbolsArrays.Count - 1
@@ -181,7 +181,7 @@ Partial Public Class Layer
                             End If
                             ' Here each record's entry is a single screen point array, indexed
                             ' like RecordNumbers.
-                            CurrentPointFArray = CType(mPointsArrays(j), MapSuite.GalriLix.Drawing.PointF())
+                            CurrentPointFArray = CType(mPointsArrays(j), GalriLix.Drawing.PointF())
                             If Not (CurrentPointFArray Is Nothing) Then
                                 If CurrentPointFArray.Length > 1 Then
                                     If LineSymbol.Style = StyleType.Regular Then
@@ -205,7 +205,7 @@ Partial Public Class Layer
         ' Unlike above, two-point lines also go through DrawLines here.
         For i = 0 To mSelectedPointsArrays.Count - 1
             For Each LineSymbol In Me.SelectSymbols
-                CurrentPointFArray = CType(mSelectedPointsArrays(i), MapSuite.GalriLix.Drawing.PointF())
+                CurrentPointFArray = CType(mSelectedPointsArrays(i), GalriLix.Drawing.PointF())
                 If CurrentPointFArray.Length > 1 Then
                     If LineSymbol.Style = StyleType.Regular Then
                         G.DrawLines(LineSymbol.Pen, CurrentPointFArray)
@@ -221,7 +221,7 @@ Partial Public Class Layer
         Dim m As Integer, n As Integer
         Dim CurrentShape As MultiObject
         Dim ConvertedPointFs() As System.Array
-        Dim ConvertedPointFArray() As MapSuite.GalriLix.Drawing.PointF
+        Dim ConvertedPointFArray() As GalriLix.Drawing.PointF
         Dim SymbolCOllectionArray() As SymbolCollection
 
         ' Each list is created with capacity Length - 1. An empty RecordNumbers gives -1,
@@ -336,7 +336,7 @@ Partial Public Class Layer
         End If
         Return NewPointF
     End Function
-    Private Sub DrawingPointCircle(ByVal G As MapSuite.GalriLix.Drawing.GraphicsX, ByVal PointF As MapSuite.GalriLix.Drawing.PointF, ByVal PointSymbol As PointSymbol)
+    Private Sub DrawingPointCircle(ByVal G As GalriLix.Drawing.GraphicsX, ByVal PointF As GalriLix.Drawing.PointF, ByVal PointSymbol As PointSymbol)
         Dim ertul As New System.Drawing.RectangleF()
         Dim ertulh As New GalriLix.Drawing.PointF()
         Try
@@ -356,10 +356,10 @@ Partial Public Class Layer
             Throw New Exception("Layer.DrawingPointCircle failed.", ex)
         End Try
     End Sub
-    Private Sub DrawingPointSquare(ByVal G As MapSuite.GalriLix.Drawing.GraphicsX, ByVal PointF As MapSuite.GalriLix.Drawing.PointF, ByVal PointSymbol As PointSymbol)
+    Private Sub DrawingPointSquare(ByVal G As GalriLix.Drawing.GraphicsX, ByVal PointF As GalriLix.Drawing.PointF, ByVal PointSymbol As PointSymbol)
         Dim ertul As New System.Drawing.RectangleF()
-        Dim ertulh As New MapSuite.GalriLix.Drawing.PointF()
-        Dim RotatedRectanglePoints(3) As MapSuite.GalriLix.Drawing.PointF
+        Dim ertulh As New GalriLix.Drawing.PointF()
+        Dim RotatedRectanglePoints(3) As GalriLix.Drawing.PointF
         Try
             ertulh.X = PointF.X - PointSymbol.Size / 2.0F + PointSymbol.XOffset
             ertulh.Y = PointF.Y - PointSymbol.Size / 2.0F + PointSymbol.YOffset
@@ -385,10 +385,10 @@ Partial Public Class Layer
             Throw New Exception("Layer.DrawingPointSquare failed.", ex)
         End Try
     End Sub
-    Private Sub DrawingPointTriangle(ByVal G As MapSuite.GalriLix.Drawing.GraphicsX, ByVal PointF As MapSuite.GalriLix.Drawing.PointF, ByVal PointSymbol As PointSymbol)
-        Dim ertulh As New MapSuite.GalriLix.Drawing.PointF()
-        Dim FillRectangles(2) As MapSuite.GalriLix.Drawing.PointF
-        Dim RotatedRectanglePoints(2) As MapSuite.GalriLix.Drawing.PointF
+    Private Sub DrawingPointTriangle(ByVal G As GalriLix.Drawing.GraphicsX, ByVal PointF As GalriLix.Drawing.PointF, ByVal PointSymbol As PointSymbol)
+        Dim ertulh As New GalriLix.Drawing.PointF()
+        Dim FillRectangles(2) As GalriLix.Drawing.PointF
+        Dim RotatedRectanglePoints(2) As GalriLix.Drawing.PointF
         Dim rerur As SizeF
         rerur = New SizeF(PointSymbol.Size, PointSymbol.Size)
         Try
@@ -422,16 +422,16 @@ Partial Public Class Layer
             Throw New Exception("Layer.DrawPointTriangle failed.", ex)
         End Try
     End Sub
-    Private Sub DrawingPointCross(ByVal G As MapSuite.GalriLix.Drawing.GraphicsX, ByVal PointF As MapSuite.GalriLix.Drawing.PointF, ByVal PointSymbol As PointSymbol)
-        Dim ertulh As New MapSuite.GalriLix.Drawing.PointF()
-        Dim CrossLines1(1) As MapSuite.GalriLix.Drawing.PointF
-        Dim CrossLines2(1) As MapSuite.GalriLix.Drawing.PointF
-        Dim CrossCenterLines1(1) As MapSuite.GalriLix.Drawing.PointF
-        Dim CrossCenterLines2(1) As MapSuite.GalriLix.Drawing.PointF
-        Dim RotatedCrossLines1(1) As MapSuite.GalriLix.Drawing.PointF
-        Dim RotatedCrossLines2(1) As MapSuite.GalriLix.Drawing.PointF
-        Dim RotatedCrossCenterLines1(1) As MapSuite.GalriLix.Drawing.PointF
-        Dim RotatedCrossCenterLines2(1) As MapSuite.GalriLix.Drawing.PointF
+    Private Sub DrawingPointCross(ByVal G As GalriLix.Drawing.GraphicsX, ByVal PointF As GalriLix.Drawing.PointF, ByVal PointSymbol As PointSymbol)
+        Dim ertulh As New GalriLix.Drawing.PointF()
+        Dim CrossLines1(1) As GalriLix.Drawing.PointF
+        Dim CrossLines2(1) As GalriLix.Drawing.PointF
+        Dim CrossCenterLines1(1) As GalriLix.Drawing.PointF
+        Dim CrossCenterLines2(1) As GalriLix.Drawing.PointF
+        Dim RotatedCrossLines1(1) As GalriLix.Drawing.PointF
+        Dim RotatedCrossLines2(1) As GalriLix.Drawing.PointF
+        Dim RotatedCrossCenterLines1(1) As GalriLix.Drawing.PointF
+        Dim RotatedCrossCenterLines2(1) As GalriLix.Drawing.PointF
         Dim rerur As SizeF
         rerur = New SizeF(PointSymbol.Size, PointSymbol.Size)
         Try
@@ -464,8 +464,8 @@ Partial Public Class Layer
                 If PointSymbol.Brush IsNot Nothing Then
                     ' The Brush must be a SolidBrushX; any other brush fails the cast and is
                     ' wrapped in the exception below.
-                    G.DrawLine(New MapSuite.GalriLix.Drawing.PenX(CType(PointSymbol.Brush, GalriLix.Drawing.SolidBrushX).Color), CrossCenterLines1(0), CrossCenterLines1(1))
-                    G.DrawLine(New MapSuite.GalriLix.Drawing.PenX(CType(PointSymbol.Brush, GalriLix.Drawing.SolidBrushX).Color), CrossCenterLines2(0), CrossCenterLines2(1))
+                    G.DrawLine(New GalriLix.Drawing.PenX(CType(PointSymbol.Brush, GalriLix.Drawing.SolidBrushX).Color), CrossCenterLines1(0), CrossCenterLines1(1))
+                    G.DrawLine(New GalriLix.Drawing.PenX(CType(PointSymbol.Brush, GalriLix.Drawing.SolidBrushX).Color), CrossCenterLines2(0), CrossCenterLines2(1))
                 End If
             Else
                 If PointSymbol.Pen IsNot Nothing Then
@@ -477,19 +477,19 @@ Partial Public Class Layer
                 If PointSymbol.Brush IsNot Nothing Then
                     RotatedCrossCenterLines1 = RotateLine(CrossCenterLines1, PointSymbol.Rotation)
                     RotatedCrossCenterLines2 = RotateLine(CrossCenterLines2, PointSymbol.Rotation)
-                    G.DrawLine(New MapSuite.GalriLix.Drawing.PenX(CType(PointSymbol.Brush, GalriLix.Drawing.SolidBrushX).Color), RotatedCrossCenterLines1(0), RotatedCrossCenterLines1(1))
-                    G.DrawLine(New MapSuite.GalriLix.Drawing.PenX(CType(PointSymbol.Brush, GalriLix.Drawing.SolidBrushX).Color), RotatedCrossCenterLines2(0), RotatedCrossCenterLines2(1))
+                    G.DrawLine(New GalriLix.Drawing.PenX(CType(PointSymbol.Brush, GalriLix.Drawing.SolidBrushX).Color), RotatedCrossCenterLines1(0), RotatedCrossCenterLines1(1))
+                    G.DrawLine(New GalriLix.Drawing.PenX(CType(PointSymbol.Brush, GalriLix.Drawing.SolidBrushX).Color), RotatedCrossCenterLines2(0), RotatedCrossCenterLines2(1))
                 End If
             End If
         Catch ex As Exception
             Throw New Exception("Layer.DrawPointCross failed.", ex)
         End Try
     End Sub
-    Private Sub DrawingPointCharacter(ByVal G As MapSuite.GalriLix.Drawing.GraphicsX, ByVal PointF As MapSuite.GalriLix.Drawing.PointF,
+    Private Sub DrawingPointCharacter(ByVal G As GalriLix.Drawing.GraphicsX, ByVal PointF As GalriLix.Drawing.PointF,
                                       ByVal PointSymbol As PointSymbol, ByVal PixelFontSize As Double)
-        Dim TextCenter As New MapSuite.GalriLix.Drawing.PointF() 'The center of the text as though it were a rectangle
-        Dim ertuData As New MapSuite.GalriLix.Drawing.PointF() 'The upper left corner of the text as though it were a rectangle
-        Dim newImageDraw As New MapSuite.GalriLix.Drawing.PointF()
+        Dim TextCenter As New GalriLix.Drawing.PointF() 'The center of the text as though it were a rectangle
+        Dim ertuData As New GalriLix.Drawing.PointF() 'The upper left corner of the text as though it were a rectangle
+        Dim newImageDraw As New GalriLix.Drawing.PointF()
         Try
             Dim ActualFontWidth As Single = CType(PixelFontSize, Single)
             Dim ActualFontHeight As Single = CType(PixelFontSize, Single)
@@ -537,10 +537,10 @@ Partial Public Class Layer
             Throw New Exception("Layer.DrawPointCharacter failed.", ex)
         End Try
     End Sub
-    Private Sub DrawingPointBitmap(ByVal G As MapSuite.GalriLix.Drawing.GraphicsX, ByVal PointF As MapSuite.GalriLix.Drawing.PointF, ByVal PointSymbol As PointSymbol)
+    Private Sub DrawingPointBitmap(ByVal G As GalriLix.Drawing.GraphicsX, ByVal PointF As GalriLix.Drawing.PointF, ByVal PointSymbol As PointSymbol)
         Try
-            Dim newImageDraw As New MapSuite.GalriLix.Drawing.PointF
-            Dim newImageCenterPoint As New MapSuite.GalriLix.Drawing.PointF
+            Dim newImageDraw As New GalriLix.Drawing.PointF
+            Dim newImageCenterPoint As New GalriLix.Drawing.PointF
             Dim imageWidth As Single = PointSymbol.BitMap.Width
             Dim imageHeight As Single = PointSymbol.BitMap.Height
             newImageCenterPoint.X = PointF.X + PointSymbol.XOffset

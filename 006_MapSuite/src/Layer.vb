@@ -189,7 +189,7 @@ Partial Public Class Layer
 		oEncrypt.LoadFile(sTemp2, sTemp3, Password, True)
 		' The DBF is encrypted only if it is not already encrypted, so calling this again with
 		' a different password does not encrypt the DBF a second time.
-		If mDBF.bWasCrypted = False Then DBF.Encrypt(Password)
+		If DBF.bWasCrypted = False Then mDBF.Encrypt(Password)
 		' This must be set before SetLayer, because the lazy getter and OpenDBF both open the
 		' files with mPassword.
 		mPassword = Password

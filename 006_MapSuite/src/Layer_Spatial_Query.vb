@@ -10,11 +10,6 @@ Partial Public Class Layer
        Implements IDisposable
 
        ''' <summary>
-       ''' Record numbers that are removed from query results. Nothing means no record is hidden.
-       ''' </summary>
-       Private mDoNotDraw() As Integer
-
-       ''' <summary>
        ''' Chooses the distance routine for a polygon layer by the concrete type of the search
        ''' shape. A shape of any other type falls through, and the function returns Nothing.
        ''' </summary>
@@ -141,7 +136,7 @@ Partial Public Class Layer
                Else
                    SearchPolygon = GetShapesPolygon(SearchRecord)
                    ' The test is strict, so a record exactly Distance away is left out.
-                   If FromAreaShape(SearchPolygon(0), Unit, DistanceUnit, DistanceTypes.Shortest) < Distance Then
+                   If FromAreaShape.DistanceTo(SearchPolygon(0), Unit, DistanceUnit, DistanceTypes.Shortest) < Distance Then
                        Result(ResultCount) = RecordNumbers(i)
                        ResultCount += 1
                    End If
@@ -473,7 +468,7 @@ Partial Public Class Layer
                SearchPointShape = GetShapesPointShape(SearchRecord)
                ' Point layers have no containment shortcut; every record's point is loaded and
                ' measured.
-               If BaseAreaShape(SearchPointShape(0), Unit, DistanceUnit, DistanceTypes.Shortest) < Distance Then
+               If BaseAreaShape.DistanceTo(SearchPointShape(0), Unit, DistanceUnit, DistanceTypes.Shortest) < Distance Then
                    Result(ResultCount) = RecordNumbers(i)
                    ResultCount += 1
                End If

@@ -1452,8 +1452,8 @@ Public Class MapEngine
                     ' thresholds of 0 and 5000 metres, a view 3 km wide draws the shape and one 6
                     ' km wide does not; both bounds are inclusive.
                     If mapShape.ThresholdUnit <> ThresholdUnits.DecimalDegrees And mapShape.ThresholdUnit <> ThresholdUnits.Scale Then
-                        convertedShapeLowerThreshold = Conversion.ConvertMeasureUnits(mapShape.LowerThreshold, mapShape.ThresholdUnit, MapLengthUnits.metres)
-                        convertedShapeUpperThreshold = Conversion.ConvertMeasureUnits(mapShape.UpperThreshold, mapShape.ThresholdUnit, MapLengthUnits.metres)
+                        convertedShapeLowerThreshold = Conversion.ConvertMeasureUnits(mapShape.LowerThreshold, CType(mapShape.ThresholdUnit, MapLengthUnits), MapLengthUnits.metres)
+                        convertedShapeUpperThreshold = Conversion.ConvertMeasureUnits(mapShape.UpperThreshold, CType(mapShape.ThresholdUnit, MapLengthUnits), MapLengthUnits.metres)
                     ElseIf mapShape.ThresholdUnit = ThresholdUnits.DecimalDegrees Then
                         'convert the Extent width to decimal degrees (the threshold unit) so we can compare it to the threshold
                         ExtentWidthMeasure = Extent.Width

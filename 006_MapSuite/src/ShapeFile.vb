@@ -18,7 +18,7 @@ Friend Class ShapeFile
    Private mShapeFileFull As String
    Private mShapeFilePath As String
    Private mShapeName As String
-   Private mDeCryptoTransform As CryptoAPITransform
+   Private mDeCryptoTransform As ICryptoTransform
 
 
    Private mEncrypt As Boolean
@@ -43,10 +43,10 @@ Friend Class ShapeFile
 
    Friend ReadOnly Property ShapeFilePath() As String
       Get
-         If Me.mShapeFilePath.EndsWith("\") = True Then
+         If Me.mShapeFilePath.EndsWith(Path.DirectorySeparatorChar) = True Then
             Return Me.mShapeFilePath
          Else
-            Return Me.mShapeFilePath & "\"
+            Return Me.mShapeFilePath & Path.DirectorySeparatorChar
          End If
       End Get
    End Property
@@ -103,6 +103,46 @@ Friend Class ShapeFile
       Me.mShapeName = Path.GetFileNameWithoutExtension(ShapeFileFull)
    End Sub
 
+   Friend Sub LoadFile(ByVal ShapeFileFull As String, ByVal Password As String, ByVal UsingIndex As Boolean)
+      Dim index As Integer
+
+      CheckShapeName(ShapeFileFull)
+      Me.mUsingIndex = UsingIndex
+      ' The streams share write access, so EncryptFile can rewrite the records while they are open.
+      Me.mShxFileStream = New FileStream(Me.ShapeFilePath & mShapeName & ".shx", FileMode.Open, FileAccess.Read, FileShare.ReadWrite, 8192)
+      Me.mShxBinaryReader = New BinaryReader(Me.mShxFileStream, Encoding.BigEndianUnicode)
+      Me.mShpFileStream = New FileStream(Me.ShapeFilePath & mShapeName & ".shp", FileMode.Open, FileAccess.Read, FileShare.ReadWrite, 8192)
+      Me.mShpBinaryReader = New BinaryReader(Me.mShpFileStream, Encoding.BigEndianUnicode)
+      Me.mShxHeader = New Header(Me.mShxBinaryReader)
+      Me.mShpHeader = New Header(Me.mShpBinaryReader)
+      Me.mShapeType = CType(Me.mShpHeader.ShapeType, ShapeTypeEnum)
+      Me.mExtent = New RectangleR(Me.mShpHeader.XMin, Me.mShpHeader.YMax, Me.mShpHeader.XMax, Me.mShpHeader.YMin)
+      Me.mRecordCount = (Me.mShxHeader.FileLength * 2 - 100) \ 8
+      If Password <> "" Then
+         Me.mEncrypt = True
+         InitEncryption(Password)
+      End If
+
+      If Not UsingIndex Then
+         ReDim Me.mIndexRecords(Me.mRecordCount - 1)
+         For index = 0 To Me.mRecordCount - 1
+            Me.mIndexRecords(index) = GetIndex(Me.mShxBinaryReader, index + 1)
+         Next
+         For index = 0 To Me.mRecordCount - 1
+            Me.mShpBinaryReader.BaseStream.Seek(Me.mIndexRecords(index).Offset * 2 + 12, SeekOrigin.Begin)
+            If Me.mShapeType = ShapeTypeEnum.Point Or Me.mShapeType = ShapeTypeEnum.PointM Or Me.mShapeType = ShapeTypeEnum.PointZ Then
+               Me.mIndexRecords(index).Point = New PointR(DecryptDouble(Me.mShpBinaryReader.ReadBytes(8)), DecryptDouble(Me.mShpBinaryReader.ReadBytes(8)))
+            Else
+               Dim xmin As Double = DecryptDouble(Me.mShpBinaryReader.ReadBytes(8))
+               Dim ymin As Double = DecryptDouble(Me.mShpBinaryReader.ReadBytes(8))
+               Dim xmax As Double = DecryptDouble(Me.mShpBinaryReader.ReadBytes(8))
+               Me.mIndexRecords(index).BoundingBox = New RectangleR(xmin, DecryptDouble(Me.mShpBinaryReader.ReadBytes(8)), xmax, ymin)
+            End If
+         Next
+      End If
+      Me.mShapeFileLoaded = True
+   End Sub
+
    Private Function DecryptDouble(ByVal Input() As Byte) As Double
       If Me.mEncrypt = True Then
          Dim outputbuff(7) As Byte
@@ -126,7 +166,7 @@ Friend Class ShapeFile
       deCSP.Key = deHashValue
       deCSP.IV = New Byte() {50, 99, 128, 3, 73, 222, 31, 132}
       deCSP.Padding = PaddingMode.None
-      Me.mDeCryptoTransform = CType(deCSP.CreateDecryptor, CryptoAPITransform)
+      Me.mDeCryptoTransform = deCSP.CreateDecryptor
    End Sub
 
    Private Function GetPoint(ByVal BinaryReader As BinaryReader) As PointR

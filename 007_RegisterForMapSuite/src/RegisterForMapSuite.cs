@@ -17,10 +17,10 @@ namespace RegisterForMapSuite
     {
         #region Fields
 
-        const string MrsidReaderPPC = @"\windows\lt_lib_dt_mrsidReader.dll";
-        const string RengPPC = @"\windows\lt_lib_sp_reng.dll";
-        const string SidsWrapperPPC = @"\windows\SidsWrapper.dll";
-        const string RegisterDllPPC = @"\windows\RegsvrceDll.dll";
+        const string MrsidReaderPPC = "/windows/lt_lib_dt_mrsidReader.dll";
+        const string RengPPC = "/windows/lt_lib_sp_reng.dll";
+        const string SidsWrapperPPC = "/windows/SidsWrapper.dll";
+        const string RegisterDllPPC = "/windows/RegsvrceDll.dll";
 
         const string PPC_PLAINTEXT = "*$*987134897342349809087341";
         const string EXPRIATION_KEY = "Expiration 2.0";
@@ -38,17 +38,17 @@ namespace RegisterForMapSuite
             {
                 string AppName;
                 // The source DLLs are expected beside this executable.
-                AppName = System.IO.Path.GetDirectoryName(Assembly.GetExecutingAssembly().GetName().CodeBase);
+                AppName = System.IO.Path.GetDirectoryName(new Uri(Assembly.GetExecutingAssembly().GetName().CodeBase).LocalPath);
                 return AppName;
             }
         }
 
         static void CopyFilestoWindows()
         {
-            File.Copy(AppPath + "\\lt_lib_dt_mrsidReader.dll", MrsidReaderPPC, true);
-            File.Copy(AppPath + "\\lt_lib_sp_reng.dll", RengPPC, true);
-            File.Copy(AppPath + "\\SidsWrapper.dll", SidsWrapperPPC, true);
-            File.Copy(AppPath + "\\RegsvrceDll.dll", RegisterDllPPC, true);
+            File.Copy(AppPath + "/lt_lib_dt_mrsidReader.dll", MrsidReaderPPC, true);
+            File.Copy(AppPath + "/lt_lib_sp_reng.dll", RengPPC, true);
+            File.Copy(AppPath + "/SidsWrapper.dll", SidsWrapperPPC, true);
+            File.Copy(AppPath + "/RegsvrceDll.dll", RegisterDllPPC, true);
             
         }
 

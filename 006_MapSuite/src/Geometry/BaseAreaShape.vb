@@ -7,6 +7,11 @@ Namespace Geometry
     ''' <remarks></remarks>
     Public MustInherit Class BaseAreaShape
         Inherits BaseShape
+        Protected mCurrentPartCount As Integer
+        Protected mCentroid As PointShape
+        Protected mTotalArea As Double
+        Protected mPerimeter As Double
+        Protected mEnvelop As StraightRectangle
         ''' <summary>
         ''' Area shapes must supply Contains, which PointShape uses to report 0 distance for a point
         ''' inside a polygon. They must also supply GetClosestPointTo, which GetShortestLineTo calls

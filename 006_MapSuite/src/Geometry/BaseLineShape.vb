@@ -149,6 +149,11 @@ Namespace Geometry
         ''' <remarks></remarks>
         Public MustOverride Sub ReversePoints()
 
+        ''' <summary>
+        ''' Returns the Polygon that the line delimits
+        ''' </summary>
+        Public MustOverride Function ToPolygon() As Polygon
+
 
     End Class
 End Namespace

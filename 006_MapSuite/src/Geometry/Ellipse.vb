@@ -3,6 +3,9 @@ Imports MapSuite.Geometry
 Namespace Geometry
 Partial Public Class Ellipse
     Inherits BaseAreaShape
+    Private mCenter As PointShape
+    Private mWidth As Double
+    Private mHeight As Double
 
     Public Sub New()
         mCenter = New PointShape

@@ -2213,7 +2213,7 @@ Friend Class MapGeometry
         ' Screen width in metres, from pixels and dots per inch. Example: 320 pixels at 96 dpi is
         ' 3.333 in, about 0.0847 m.
         MapWidthInMeters = ConvertMeasureUnits(MapWidth / DotPerInch, MapLengthUnits.inches, MapLengthUnits.metres)
-        ExtentWidth = Extent(MapUnit, MapLengthUnits.metres)
+        ExtentWidth = Extent.Width(MapUnit, MapLengthUnits.metres)
         ' Scale is ground width divided by screen width, both in metres. Example: 847 m of ground
         ' shown on 0.0847 m of screen gives 10000.
         Distance = ExtentWidth / MapWidthInMeters
@@ -2505,6 +2505,13 @@ Friend Class MapGeometry
             MaskPoints(3) = GetPointFFromDistanceAndDegree(MaskPoints(3), Margin, CType(-Angle + 270, Single))
         End If
         Return MaskPoints
+    End Function
+
+    ''' <summary>
+    ''' The straight mask behind Text as TextSymbol draws it at PointF (plus its offsets).
+    ''' </summary>
+    Friend Shared Function GetPointFsForMask(ByVal Text As String, ByVal PointF As GalriLix.Drawing.PointF, ByVal TextSymbol As TextSymbol, ByVal G As GalriLix.Drawing.GraphicsX) As GalriLix.Drawing.PointF()
+        Return GetStraightMask(New GalriLix.Drawing.PointF(PointF.X + TextSymbol.XOffset, PointF.Y + TextSymbol.YOffset), Misc.Graphics_MeasureString(G, Text, TextSymbol.Font), TextSymbol.MaskMargin)
     End Function
 
     Friend Shared Function GetStraightMask(ByVal StartingPointF As GalriLix.Drawing.PointF, ByVal SizeF As System.Drawing.SizeF, ByVal Margin As Integer) As GalriLix.Drawing.PointF()

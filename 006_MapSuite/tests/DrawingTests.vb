@@ -1,0 +1,90 @@
+''' <summary>
+''' Maps drawn through the GalriLix drawing layer (issue 3): a layer's features and the scale bar
+''' land as pixels in their places and colours, and the Map control shows its drawing.
+''' </summary>
+Public Class DrawingTests
+
+    Public Sub New()
+        TestSupport.Register()
+    End Sub
+
+    ''' <summary>
+    ''' A polygon (red, black outline), a line (blue, 3 px) and a point (green square) for a
+    ''' 200 x 400 view at one metre a pixel: world (x, y) is pixel (x, 400 - y).
+    ''' </summary>
+    Private Shared Function Layers() As Layer()
+        Return {NewLayer(ShapeTypeEnum.Polygon, {40, 300, 100, 300, 100, 240, 40, 240, 40, 300}, New AreaSymbol(New PenX(Color.Black, 1), New SolidBrushX(Color.Red))),
+                NewLayer(ShapeTypeEnum.PolyLine, {20, 200, 180, 200}, New LineSymbol(New PenX(Color.Blue, 3))),
+                NewLayer(ShapeTypeEnum.Point, {150, 120}, New PointSymbol(PointStyleEnum.Square, New SolidBrushX(Color.Lime), 10))}
+    End Function
+
+    Private Shared Function NewLayer(ByVal Type As ShapeTypeEnum, ByVal Shape() As Double, ByVal Symbol As BaseSymbol) As Layer
+        Dim Style As New Threshold()
+        Style.SymbolRenderers.Add(New SymbolRenderer(Symbol))
+        Dim Layer As New Layer(ShapeFileWriter.Write(Type, {Shape}, {"A"}))
+        Layer.Thresholds.Add(Style)
+        Return Layer
+    End Function
+
+    Private Shared Sub AssertFeatures(ByVal Image As Bitmap)
+        Assert.Equal(Color.Red.ToArgb(), Image.GetPixel(70, 130).ToArgb())
+        Assert.Equal(Color.Black.ToArgb(), Image.GetPixel(40, 130).ToArgb())
+        Assert.Equal(Color.Blue.ToArgb(), Image.GetPixel(100, 200).ToArgb())
+        Assert.Equal(Color.Lime.ToArgb(), Image.GetPixel(150, 280).ToArgb())
+        Assert.NotEqual(Color.Red.ToArgb(), Image.GetPixel(120, 130).ToArgb())
+        Assert.NotEqual(Color.Blue.ToArgb(), Image.GetPixel(100, 210).ToArgb())
+    End Sub
+
+    <Fact>
+    Public Sub EngineDrawsPolygonLineAndPointInPlace()
+        Dim Engine As New MapEngine()
+        For Each Layer As Layer In Layers()
+            Engine.Layers.Add(Layer.ShapeType.ToString(), Layer)
+        Next
+        Using G As New GraphicsX(200, 400)
+            Engine.GetMap(G, New RectangleR(0, 400, 200, 0), 200, 400, MapLengthUnits.metres)
+            AssertFeatures(G.ToBitmapX().ToBitmap())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub MapDrawsScaleBarAndShowsItsDrawingAgain()
+        Dim Map As PocketPCEdition.Map = TestSupport.NewMap()
+        Map.Size = New Size(200, 400)
+        Map.MapUnit = MapLengthUnits.metres
+        For Each Layer As Layer In Layers()
+            Map.Layers.Add(Layer.ShapeType.ToString(), Layer)
+        Next
+        ' A first view 50 m further east, drawn; the control's GraphicsX is disposed after each
+        ' drawing and drawn on again for the next view.
+        Map.CurrentExtent = New RectangleR(50, 400, 250, 0)
+        Map.Refresh()
+        Map.CurrentExtent = New RectangleR(0, 400, 200, 0)
+        Map.Refresh()
+        Map.ScaleBar.Visible = True
+        Map.ScaleBar.Location = ScaleBarLocationEnum.Lowerleft
+        Map.ScaleBar.BarBrush = New SolidBrushX(Color.Magenta)
+        Map.ScaleBar.UnitFamily = UnitSystem.Metric
+        Map.ScaleBar.MaxWidth = 150
+
+        ' The scale bar goes into the bottom left corner, over the map.
+        Dim Image As Bitmap = Map.GetBitmap(200, 400, False).ToBitmap()
+        AssertFeatures(Image)
+        Dim BarPixels As Integer
+        For X As Integer = 0 To 199
+            For Y As Integer = 0 To 399
+                If Image.GetPixel(X, Y).ToArgb() = Color.Magenta.ToArgb() Then
+                    Assert.True(X < 150 And Y > 340, "scale bar pixel at " & X & ", " & Y)
+                    BarPixels += 1
+                End If
+            Next
+        Next
+        Assert.True(BarPixels > 20)
+
+        ' The paint copies the last drawing onto the screen.
+        Dim Screen As New Bitmap(200, 400)
+        Map.DrawToBitmap(Screen, New Rectangle(0, 0, 200, 400))
+        AssertFeatures(Screen)
+    End Sub
+
+End Class

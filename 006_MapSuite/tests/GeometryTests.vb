@@ -1,0 +1,84 @@
+''' <summary>
+''' Measuring, distances, great circles and XML files through the shapes' own members (issue 6).
+''' </summary>
+Public Class GeometryTests
+
+    Public Sub New()
+        TestSupport.Register()
+    End Sub
+
+    Private Shared Function Line(ByVal ParamArray XY() As Double) As LineShape
+        Dim Result As New LineShape()
+        For i As Integer = 0 To XY.Length - 1 Step 2
+            Result.Points.Add(New PointShape(XY(i), XY(i + 1)))
+        Next
+        Return Result
+    End Function
+
+    Private Shared Function Square(ByVal Side As Double) As Polygon
+        Dim Ring As New Points()
+        Ring.Add(New PointShape(0, 0))
+        Ring.Add(New PointShape(0, Side))
+        Ring.Add(New PointShape(Side, Side))
+        Ring.Add(New PointShape(Side, 0))
+        Dim Result As New Polygon()
+        Result.Parts.Add(New MultiPoint(Ring))
+        Return Result
+    End Function
+
+    <Fact>
+    Public Sub MeasuresLengthAreaAndPerimeterInAnotherUnit()
+        Assert.Equal(5, Line(0, 0, 3000, 4000).Length(MapLengthUnits.metres, MapLengthUnits.kilometres), 9)
+        Assert.Equal(100, Square(1000).Area(MapLengthUnits.metres, MapAreaUnits.hectares), 6)
+        Assert.Equal(4000 / 1609.344, Square(1000).Perimeter(MapLengthUnits.metres, MapLengthUnits.miles), 9)
+        ' A degree along the equator, and a one-degree cell beside it, on the WGS84 sphere.
+        Assert.Equal(111.319, Line(0, 0, 1, 0).Length(MapLengthUnits.DecimalDegrees, MapLengthUnits.kilometres), 2)
+        Assert.InRange(Square(1).Area(MapLengthUnits.DecimalDegrees, MapAreaUnits.squarekm), 12389, 12394)
+    End Sub
+
+    <Fact>
+    Public Sub MeasuresShortestAndLongestDistanceToALine()
+        Dim Origin As New PointShape(0, 0)
+        Dim Planar As LineShape = Line(-1000, 1000, 1000, 1000, 1000, 3000)
+        Assert.Equal(1, Origin.DistanceTo(Planar, MapLengthUnits.metres, MapLengthUnits.kilometres, DistanceTypes.Shortest), 9)
+        Assert.Equal(Math.Sqrt(2), Origin.DistanceTo(Planar, MapLengthUnits.metres, MapLengthUnits.kilometres, DistanceTypes.Longest), 9)
+        ' On the sphere the first segment bulges north of latitude 1; the second is nearest at (1, 1).
+        Dim Spherical As LineShape = Line(-1, 1, 1, 1, 1, 3)
+        Assert.InRange(Origin.DistanceTo(Spherical, MapLengthUnits.DecimalDegrees, MapLengthUnits.kilometres, DistanceTypes.Shortest), 111.33, 111.34)
+        Assert.InRange(Origin.DistanceTo(Spherical, MapLengthUnits.DecimalDegrees, MapLengthUnits.kilometres, DistanceTypes.Longest), 157.42, 157.44)
+    End Sub
+
+    <Fact>
+    Public Sub GreatCircleArcsNorthAndSplitsAtTheDateLine()
+        Dim Path As MultiLine = CType(New PointShape(-170, 10).GetShortestLineTo(MapLengthUnits.DecimalDegrees, New PointShape(170, 10)), MultiLine)
+        Assert.Equal(2, Path.Lines.Count)
+        Dim West As LineShape = Path.Lines(0)
+        Dim East As LineShape = Path.Lines(1)
+        Assert.Equal(1000, West.Points.Count + East.Points.Count)
+        Assert.Equal(170, East.Points(East.Points.Count - 1).X, 6)
+        ' The path's highest point, at the date line, is at latitude 10.15.
+        Assert.True(West.Points(West.Points.Count - 1).X < -179.9)
+        Assert.InRange(West.Points(West.Points.Count - 1).Y, 10.14, 10.16)
+    End Sub
+
+    <Fact>
+    Public Sub ShapeSavedAsXmlFileReadsBackEqual()
+        Dim File As String = IO.Path.GetTempFileName()
+        Try
+            Dim Hydrant As New PointShape(-97.7431, 30.2672)
+            Hydrant.ToXMLFile(File)
+            Dim LoadedHydrant As PointShape = New PointShape().FromXMLFile(File)
+            Assert.Equal(Hydrant.X, LoadedHydrant.X)
+            Assert.Equal(Hydrant.Y, LoadedHydrant.Y)
+
+            Dim Field As Polygon = Square(1000)
+            Field.ToXMLFile(File)
+            Dim LoadedField As Polygon = CType(New Polygon().FromXMLFile(File), Polygon)
+            Assert.Equal(Field.ToXMLString(), LoadedField.ToXMLString())
+            Assert.Equal(100, LoadedField.Area(MapLengthUnits.metres, MapAreaUnits.hectares), 6)
+        Finally
+            IO.File.Delete(File)
+        End Try
+    End Sub
+
+End Class
