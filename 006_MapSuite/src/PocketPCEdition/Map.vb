@@ -1789,6 +1789,8 @@ Partial Public Class Map
                 End If
             End If
         End If
+        ' The scale bar and track shapes drawn on g reach the control here.
+        g.Flush(e.Graphics, 0, 0)
 
         GC.Collect()
     End Sub
