@@ -90,7 +90,7 @@ namespace RegisterForMapSuite
         static void Main(string[] args)
         {
             // The copy must come first: Register calls into RegsvrceDll.dll and registers files by
-            // their \windows paths, both of which exist only after this step.
+            // their /windows paths (the device's \windows folder), both of which exist only after this step.
             CopyFilestoWindows();
             RegisterForRaster();
             BuildSHA1Expiration();
