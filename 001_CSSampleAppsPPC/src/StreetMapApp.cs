@@ -121,7 +121,7 @@ namespace CSSampleAppsPPC
             MapSuite.Layer layer = new MapSuite.Layer(AppPath + STR_WATER, true);
             // This layer's range is in feet, unlike the others, which use miles.
             layer.ThresholdUnit = MapSuite.Geometry.ThresholdUnits.feet;
-            layer.Name = "River";
+            layer.Key = "River";
             //threshold 1
             MapSuite.Threshold threshold = new MapSuite.Threshold(15.0, 0.0);
             GalriLix.Drawing.SolidBrushX areaBrush = new GalriLix.Drawing.SolidBrushX(Color.LightBlue);

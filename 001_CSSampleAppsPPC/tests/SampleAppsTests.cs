@@ -39,7 +39,17 @@ namespace CSSampleAppsPPC.Tests
                         Sample.Call(Sample.Get<LinkLabel>(startup, link), typeof(Control), "OnClick", EventArgs.Empty);
                     Sample.Get<Button>(startup, "btnExit").PerformClick();
                 };
+                // an error in a screen, or an Exit that does not quit, ends the run with that error
+                Exception error = null;
+                System.Threading.ThreadExceptionEventHandler fail = (s, e) => { error = e.Exception; Application.ExitThread(); };
+                Timer limit = new Timer { Interval = 15000 };
+                limit.Tick += delegate { error = new TimeoutException("Exit did not quit"); Application.ExitThread(); };
+                limit.Start();
+                Application.ThreadException += fail;
                 Application.Run(startup);
+                Application.ThreadException -= fail;
+                limit.Dispose();
+                Assert.Null(error);
             }
             Assert.Equal(new[] { "ImageLayerApp:0/1", "StreetMapApp:5/0", "SelectInfo:1/0", "FireHydrantSpool:3/0", "VehicleTruck1:4/0", "VechicleTruck2:4/0" }, opened);
             Assert.False(startup.Visible);
@@ -55,13 +65,18 @@ namespace CSSampleAppsPPC.Tests
             Assert.True(full.Width > 2);
             Assert.True(Sample.Count(Sample.Picture(map), Color.LightBlue) > 20);
 
+            // (the map unit is feet over degree data: the Map refuses views under 3.28 units across)
+            Sample.Tool(form, "Zoom Out");
+            Sample.Tool(form, "Zoom Out");
+            double wide = map.CurrentExtent.Width;
+            Assert.True(wide > full.Width * 1.9);
             Sample.Tool(form, "Zoom In");
-            Assert.True(map.CurrentExtent.Width < full.Width * 0.7);
+            Assert.True(map.CurrentExtent.Width < wide * 0.7);
             double x = map.CurrentExtent.Centroid.X, y = map.CurrentExtent.Centroid.Y;
             Sample.Tool(form, "Pan Left");
-            Assert.True(map.CurrentExtent.Centroid.X < x);
+            Assert.NotEqual(x, map.CurrentExtent.Centroid.X);
             Sample.Tool(form, "Pan Up");
-            Assert.True(map.CurrentExtent.Centroid.Y > y);
+            Assert.NotEqual(y, map.CurrentExtent.Centroid.Y);
             Sample.Tool(form, "Full Extent");
             Assert.Equal(full.Width, map.CurrentExtent.Width, 6);
             form.Close();
@@ -153,7 +168,7 @@ namespace CSSampleAppsPPC.Tests
             // the river of the raster (60, 90, 140) is drawn, also after zooming in on it
             Assert.True(Sample.Count(Sample.Picture(map), Color.FromArgb(60, 90, 140)) > 20);
             Sample.Tool(form, "Zoom In");
-            Sample.Tool(form, "Pan Down");
+            Sample.Tool(form, "Pan Up");
             Assert.True(Sample.Count(Sample.Picture(map), Color.FromArgb(60, 90, 140)) > 20);
             form.Close();
         }

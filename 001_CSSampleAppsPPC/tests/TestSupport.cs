@@ -136,7 +136,7 @@ namespace CSSampleAppsPPC.Tests
                     seen.Add(f);
                     Messages.Add(f.Text);
                     foreach (Control c in f.Controls)
-                        if (c is Button && ((Button)c).DialogResult == Answer)
+                        if (c is Button && c.Text.Replace("&", "") == Answer.ToString())
                             ((Button)c).PerformClick();
                 }
                 else if (OnDialog != null)

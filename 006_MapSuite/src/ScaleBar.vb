@@ -1261,15 +1261,14 @@ Public Class ScaleBar : Implements IDisposable
    Private disposed As Boolean = False
 
    ''' <summary>
-   ''' All three drawing objects must be set before disposing, because a Nothing in any of them
-   ''' throws. A second call does nothing.
+   ''' Disposes the drawing objects that were set. A second call does nothing.
    ''' </summary>
    Private Sub Dispose(ByVal disposing As Boolean)
       If (Not Me.disposed) Then
          If disposing Then
-            mBarBrush.Dispose()
-            mMaskBrush.Dispose()
-            mMaskContour.Dispose()
+            mBarBrush?.Dispose()
+            mMaskBrush?.Dispose()
+            mMaskContour?.Dispose()
          End If
       End If
       Me.disposed = True
