@@ -29,8 +29,6 @@ Public Class MapControlTests
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        ' The map is left undisposed: ScaleBar.Dispose fails on the brushes that were never set.
-        Host.Controls.Remove(Map)
         Host.Dispose()
     End Sub
 
