@@ -567,12 +567,12 @@ Public Class ImageLayer
 
                 Try
                     ' The cut is scaled onto the whole canvas; parts of it outside the image stay clear.
-                    Dim cut As New System.Drawing.Bitmap(MapWidth, MapHeight)
-                    Dim cutGraphics As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(cut)
-                    cutGraphics.DrawImage(mBitmap, New Rectangle(0, 0, MapWidth, MapHeight), CSng(srcX), CSng(srcY), CSng(width), CSng(cutHeight), GraphicsUnit.Pixel, GetImageAttributes())
-                    cutGraphics.Dispose()
-                    G.DrawImage(New BitmapX(cut), New System.Drawing.Point(0, 0))
-                    cut.Dispose()
+                    Using cut As New BitmapX(MapWidth, MapHeight)
+                        Using cutGraphics As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(cut.ToBitmap)
+                            cutGraphics.DrawImage(mBitmap, New Rectangle(0, 0, MapWidth, MapHeight), CSng(srcX), CSng(srcY), CSng(width), CSng(cutHeight), GraphicsUnit.Pixel, GetImageAttributes())
+                        End Using
+                        G.DrawImage(cut, New System.Drawing.Point(0, 0))
+                    End Using
                 Catch ex As Exception
                     Throw New Exception("ImageLayer.Draw Failed", ex)
                 End Try

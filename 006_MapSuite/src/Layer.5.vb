@@ -297,7 +297,6 @@ Partial Public Class Layer
 
         Dim returnValue As Boolean = True
 
-        Dim tempStopWatch As New Stopwatch()
         mStopWatchRender.Start("")
 
         'If the tempStraightRectangle corners do not intersect with the bounding box of the entire dataset
