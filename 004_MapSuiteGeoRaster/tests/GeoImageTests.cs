@@ -54,6 +54,20 @@ namespace MapSuiteGeoRaster.Tests
                 Bitmap cut = image.GetScaledBitmap(40, 16, 16, 16, 16, 16);
                 Assert.Equal(Color.Blue.ToArgb(), cut.GetPixel(8, 4).ToArgb());
                 Assert.Equal(Color.Lime.ToArgb(), cut.GetPixel(8, 12).ToArgb());
+
+                // An 8 x 8 cut centred at (32, 16) enlarged 8 times (level 3): every pixel is
+                // filled (the drawing blends only the outer ring), with the source's colours.
+                Bitmap zoomed = image.GetScaledBitmap(32, 16, 8, 8, 64, 64);
+                for (int y = 1; y < 63; y++)
+                {
+                    for (int x = 1; x < 63; x++)
+                    {
+                        Assert.Equal(255, zoomed.GetPixel(x, y).A);
+                    }
+                }
+                Assert.Equal(Color.Red.ToArgb(), zoomed.GetPixel(16, 48).ToArgb());
+                Assert.Equal(Color.Blue.ToArgb(), zoomed.GetPixel(48, 16).ToArgb());
+                Assert.Equal(Color.Lime.ToArgb(), zoomed.GetPixel(60, 60).ToArgb());
             }
             finally
             {

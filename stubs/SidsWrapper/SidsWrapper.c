@@ -11,9 +11,11 @@
  *
  * Levels as 005 uses them: level <= 0 reduces the image by 2^-level (a pixel of the level is the
  * mean of its 2^-level square), level > 0 enlarges it by 2^(level-1). x and y are in the pixel
- * space of the level; pixels of the region outside the image are transparent.
+ * space of the level; pixels of the region outside the image are transparent. At a level above 1
+ * the caller reads width * 2^(level-1) by height * 2^(level-1) pixels, so that is the size made.
  */
 #include <dlfcn.h>
+#include <limits.h>
 #include <stdint.h>
 #include <stdio.h>
 #include <stdlib.h>
@@ -265,7 +267,7 @@ void *GetBitmap(void *handle, int x, int y, int width, int height, int level)
 {
     SidsReader *reader = handle;
     BitmapData data;
-    GpRect rect = { 0, 0, width, height };
+    GpRect rect;
     void *bitmap = NULL;
     int i, j;
 
@@ -281,6 +283,21 @@ void *GetBitmap(void *handle, int x, int y, int width, int height, int level)
     {
         level = 31;
     }
+    if (level > 1)
+    {
+        long long factor = 1LL << (level - 1);
+
+        if ((long long)width * factor > INT_MAX || (long long)height * factor > INT_MAX)
+        {
+            return NULL;
+        }
+        width = (int)(width * factor);
+        height = (int)(height * factor);
+    }
+    rect.x = 0;
+    rect.y = 0;
+    rect.width = width;
+    rect.height = height;
 
     if (pGdipCreateBitmapFromScan0(width, height, 0, PIXEL_FORMAT_32BPP_ARGB, NULL, &bitmap) != 0)
     {
