@@ -37,6 +37,18 @@ Public Class GeometryTests
     End Sub
 
     <Fact>
+    Public Sub TranslateConvertsTheDistanceUnitToTheShapeUnit()
+        Dim Hydrant As New PointShape(0, 0)
+        Hydrant.Translate(1, 2, MapLengthUnits.metres, MapLengthUnits.kilometres)
+        Assert.Equal(1000, Hydrant.X, 6)
+        Assert.Equal(2000, Hydrant.Y, 6)
+        Dim Field As Polygon = Square(1000)
+        Field.Translate(1, MapLengthUnits.metres, MapLengthUnits.kilometres, 90)
+        Assert.Equal(1000, Field.Parts(0).Points(0).X, 3)
+        Assert.Equal(0, Field.Parts(0).Points(0).Y, 3)
+    End Sub
+
+    <Fact>
     Public Sub MeasuresShortestAndLongestDistanceToALine()
         Dim Origin As New PointShape(0, 0)
         Dim Planar As LineShape = Line(-1000, 1000, 1000, 1000, 1000, 3000)

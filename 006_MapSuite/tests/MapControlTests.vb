@@ -108,7 +108,7 @@ Public Class MapControlTests
     <InlineData(ModeType.TrackCircle, "D70,70 M80,90 M100,100 | U100,100", 40, 160, 100, 100, True)>
     <InlineData(ModeType.TrackPolygon, "D40,40 U40,40 M100,40 D100,40 U100,40 M100,100 D100,100 U100,100 M40,100 D40,100 U40,100 D40,100 | C", 40, 160, 100, 100, True)>
     <InlineData(ModeType.TrackLine, "D40,40 U40,40 M100,40 D100,40 U100,40 M100,100 D100,100 U100,100 D100,100 | C", 40, 160, 100, 100, True)>
-    <InlineData(ModeType.TrackFreehand, "D40,40 M60,50 M80,70 M100,100 | U100,100", 40, 160, 80, 130, False)>
+    <InlineData(ModeType.TrackFreehand, "D40,40 M60,50 M80,70 M100,100 | U100,100", 40, 160, 100, 100, False)>
     <InlineData(ModeType.TrackPoint, "D40,40 | U40,40", 40, 160, 40, 160, False)>
     Public Sub TrackModeRaisesTheDrawnShapeAndEscapeAborts(ByVal Mode As ModeType, ByVal Steps As String, ByVal Left As Double, ByVal Top As Double, ByVal Right As Double, ByVal Bottom As Double, ByVal Aborts As Boolean)
         Dim Shapes As New List(Of BaseShape)
@@ -158,7 +158,7 @@ Public Class MapControlTests
         Dim Deletable As New AreaMapShape(New StraightRectangle(120, 80, 160, 40), New AreaSymbol(New SolidBrushX(Color.Blue)))
         Deletable.CanDelete = True
         Map.MapShapes.Add(Kept)
-        Map.MapShapes.Add(Deletable)
+        Map.MapShapes.Add("Truck", Deletable)
         Dim Tapped() As BaseMapShape = Nothing
         Dim Cleared As New List(Of BaseMapShape)
         AddHandler Map.SelectMapShapes, Sub(MapShapes) Tapped = MapShapes
@@ -169,6 +169,7 @@ Public Class MapControlTests
         Raise("KeyDown", New KeyEventArgs(Keys.Delete))
         Assert.Same(Deletable, Assert.Single(Cleared))
         Assert.Equal(1, Map.MapShapes.Count)
+        Assert.False(Map.MapShapes.ContainsKey("Truck"))
     End Sub
 
     <Fact>

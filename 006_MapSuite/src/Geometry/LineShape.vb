@@ -791,8 +791,8 @@ Namespace Geometry
             m_Y = tempValue / count
 
             If ShapeUnit <> MapLengthUnits.DecimalDegrees Then
-                XNewCenter = m_X + ConvertMeasureUnits(XOffsetDistance, ShapeUnit, DistanceUnit)
-                YNewCenter = m_Y + ConvertMeasureUnits(YOffsetDistance, ShapeUnit, DistanceUnit)
+                XNewCenter = m_X + ConvertMeasureUnits(XOffsetDistance, DistanceUnit, ShapeUnit)
+                YNewCenter = m_Y + ConvertMeasureUnits(YOffsetDistance, DistanceUnit, ShapeUnit)
             Else
                 If DistanceUnit <> MapLengthUnits.DecimalDegrees Then
                     Dim LatitudeDifference As Double
@@ -845,7 +845,7 @@ Namespace Geometry
 
             If ShapeUnit <> MapLengthUnits.DecimalDegrees Then
                 Dim DistanceValue As Double
-                DistanceValue = ConvertMeasureUnits(Distance, ShapeUnit, DistanceUnit)
+                DistanceValue = ConvertMeasureUnits(Distance, DistanceUnit, ShapeUnit)
                 CalculatedPointShapeByDistance = GetPointShapeFromDistanceAndDegree(RotationPivotPoint, DistanceValue, CSng(Degree))
             Else
                 If DistanceUnit <> MapLengthUnits.DecimalDegrees Then

@@ -511,8 +511,8 @@ Namespace Geometry
         Public Overrides Sub Translate(ByVal XOffsetDistance As Double, ByVal YOffsetDistance As Double, ByVal ShapeUnit As MapLengthUnits, ByVal DistanceUnit As MapLengthUnits)
             If ShapeUnit <> MapLengthUnits.DecimalDegrees Then
                 'Increments the X and Y with the CurrentMeasureUnit
-                X = X + Conversion.ConvertMeasureUnits(XOffsetDistance, ShapeUnit, DistanceUnit)
-                Y = Y + Conversion.ConvertMeasureUnits(YOffsetDistance, ShapeUnit, DistanceUnit)
+                X = X + Conversion.ConvertMeasureUnits(XOffsetDistance, DistanceUnit, ShapeUnit)
+                Y = Y + Conversion.ConvertMeasureUnits(YOffsetDistance, DistanceUnit, ShapeUnit)
             Else
                 If DistanceUnit <> MapLengthUnits.DecimalDegrees Then
                     Dim DeltaLat As Double
@@ -543,7 +543,7 @@ Namespace Geometry
             Dim DeltaX As Double
             Dim DeltaY As Double
             If ShapeUnit <> MapLengthUnits.DecimalDegrees Then
-                ConvertedDistance = Conversion.ConvertMeasureUnits(Distance, ShapeUnit, DistanceUnit)
+                ConvertedDistance = Conversion.ConvertMeasureUnits(Distance, DistanceUnit, ShapeUnit)
                 MovedPoint = MapGeometry.GetPointShapeFromDistanceAndDegree(Me, ConvertedDistance, CSng(Degree))
             Else
                 If DistanceUnit <> MapLengthUnits.DecimalDegrees Then

@@ -1118,9 +1118,9 @@ Namespace Geometry
                 PointsAvarageY = YValues / PointsCount
                 If ShapeUnit <> MapLengthUnits.DecimalDegrees Then
                     XOffsetValue = PointsAvarageX + Conversion.ConvertMeasureUnits(XOffsetDistance, _
-                                        ShapeUnit, DistanceUnit)
+                                        DistanceUnit, ShapeUnit)
                     YOffsetValue = PointsAvarageY + Conversion.ConvertMeasureUnits(YOffsetDistance, _
-                        ShapeUnit, DistanceUnit)
+                        DistanceUnit, ShapeUnit)
                 Else
                     ' The longitude step is computed at the ring's own average Y. Two rings at
                     ' different Y can therefore move by different numbers of degrees for the same
@@ -1180,7 +1180,7 @@ Namespace Geometry
                 PointsAvarageY = YValues / PointsCount
                 Dim CenterPoint As New PointShape(PointsAvarageX, PointsAvarageY)
                 If ShapeUnit <> MapLengthUnits.DecimalDegrees Then
-                    ResultDistance = Conversion.ConvertMeasureUnits(Distance, ShapeUnit, DistanceUnit)
+                    ResultDistance = Conversion.ConvertMeasureUnits(Distance, DistanceUnit, ShapeUnit)
                     Result = MapGeometry.GetPointShapeFromDistanceAndDegree(CenterPoint, _
                                                                 ResultDistance, CSng(Degree))
                 Else

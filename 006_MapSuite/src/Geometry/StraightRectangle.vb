@@ -497,10 +497,10 @@ Public Class StraightRectangle
         ' Both corners get the same offset, so the size is preserved. The points are modified in
         ' place rather than replaced.
         If ShapeUnit <> MapLengthUnits.DecimalDegrees Then
-            mUpperLeftPoint.X = mUpperLeftPoint.X + Conversion.ConvertMeasureUnits(XOffsetDistance, ShapeUnit, DistanceUnit)
-            mUpperLeftPoint.Y = mUpperLeftPoint.Y + Conversion.ConvertMeasureUnits(YOffsetDistance, ShapeUnit, DistanceUnit)
-            mLowerRightPoint.X = mLowerRightPoint.X + Conversion.ConvertMeasureUnits(XOffsetDistance, ShapeUnit, DistanceUnit)
-            mLowerRightPoint.Y = mLowerRightPoint.Y + Conversion.ConvertMeasureUnits(YOffsetDistance, ShapeUnit, DistanceUnit)
+            mUpperLeftPoint.X = mUpperLeftPoint.X + Conversion.ConvertMeasureUnits(XOffsetDistance, DistanceUnit, ShapeUnit)
+            mUpperLeftPoint.Y = mUpperLeftPoint.Y + Conversion.ConvertMeasureUnits(YOffsetDistance, DistanceUnit, ShapeUnit)
+            mLowerRightPoint.X = mLowerRightPoint.X + Conversion.ConvertMeasureUnits(XOffsetDistance, DistanceUnit, ShapeUnit)
+            mLowerRightPoint.Y = mLowerRightPoint.Y + Conversion.ConvertMeasureUnits(YOffsetDistance, DistanceUnit, ShapeUnit)
         Else
             If DistanceUnit <> MapLengthUnits.DecimalDegrees Then
                 ' The degree offsets are derived once, at the upper-left corner's coordinates, and

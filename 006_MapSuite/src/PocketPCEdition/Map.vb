@@ -1652,6 +1652,11 @@ Partial Public Class Map
                 mCurrentExtent = mMapEngine.ZoomOut(mCurrentExtent, mZoomPercentage)
                 CurrentExtent = mCurrentExtent
             Case ModeType.TrackFreehand
+                ' The release point ends the line, followed by the duplicate that GetShape leaves out.
+                If mTrackShapeMode Then
+                    If mTrackLine.mInitX <> e.X Or mTrackLine.mInitY <> e.Y Then mTrackLine.AddVertex(e.X, e.Y)
+                    mTrackLine.AddVertex(e.X, e.Y)
+                End If
                 mTrackLine.Complete()
                 mTrackShapeMode = False
         End Select
@@ -1925,8 +1930,8 @@ Partial Public Class Map
                 RaiseEvent MapShapesCleared(clearedCollection)
 
                 For cnt = 0 To clearedCollection.Count - 1
-                    ' Removal is by key, so earlier removals do not shift later ones.
-                    mMapEngine.MapShapes.Remove(clearedCollection(cnt).Key)
+                    ' Removal is by the shape itself, so it goes whatever key it is stored under.
+                    mMapEngine.MapShapes.Remove(clearedCollection(cnt))
                 Next
 
 
