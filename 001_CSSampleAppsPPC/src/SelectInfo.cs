@@ -254,8 +254,8 @@ namespace CSSampleAppsPPC
 			// The wait cursor covers loading the shapefile and the first draw, and is reset at the
 			// end of the method.
 			Cursor.Current = Cursors.WaitCursor;
-			// set maplengthunit feet
-			map1.MapUnit = MapSuite.Geometry.MapLengthUnits.feet;
+			// set maplengthunit decimal degrees, the unit of the county data
+			map1.MapUnit = MapSuite.Geometry.MapLengthUnits.DecimalDegrees;
 			// add the county layer as background
 			LoadTexasLayer();
 			// The extent is set after the layer is added, so the first Refresh draws the counties

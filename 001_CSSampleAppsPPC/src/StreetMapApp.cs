@@ -73,7 +73,7 @@ namespace CSSampleAppsPPC
         {
             Cursor.Current = Cursors.WaitCursor;
 
-            map1.MapUnit = MapSuite.Geometry.MapLengthUnits.feet;
+            map1.MapUnit = MapSuite.Geometry.MapLengthUnits.DecimalDegrees;
             map1.CanvasColor = Color.LightGoldenrodYellow;
 
             LoadLayers();

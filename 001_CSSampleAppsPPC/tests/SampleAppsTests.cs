@@ -61,17 +61,20 @@ namespace CSSampleAppsPPC.Tests
             StreetMapApp form = Sample.Open<StreetMapApp>();
             Map map = Sample.Map(form);
             RectangleR full = map.CurrentExtent;
-            // the start view is the water layer's extent: the river and lakes are drawn
-            Assert.True(full.Width > 2);
-            Assert.True(Sample.Count(Sample.Picture(map), Color.LightBlue) > 20);
+            // the start view is the water layer's extent, the city: its land and roads are drawn
+            Assert.True(Sample.Count(Sample.Picture(map), Color.Silver) > 20);
 
-            // (the map unit is feet over degree data: the Map refuses views under 3.28 units across)
+            // Zoom In is taken from the start and each time after, down to the street grid
+            for (int i = 0; i < 6; i++)
+            {
+                double before = map.CurrentExtent.Width;
+                Sample.Tool(form, "Zoom In");
+                Assert.True(map.CurrentExtent.Width < before * 0.7);
+            }
+            Assert.True(Sample.Count(Sample.Picture(map), Color.FromArgb(216, 171, 33)) > 20);
+            double narrow = map.CurrentExtent.Width;
             Sample.Tool(form, "Zoom Out");
-            Sample.Tool(form, "Zoom Out");
-            double wide = map.CurrentExtent.Width;
-            Assert.True(wide > full.Width * 1.9);
-            Sample.Tool(form, "Zoom In");
-            Assert.True(map.CurrentExtent.Width < wide * 0.7);
+            Assert.True(map.CurrentExtent.Width > narrow * 1.3);
             double x = map.CurrentExtent.Centroid.X, y = map.CurrentExtent.Centroid.Y;
             Sample.Tool(form, "Pan Left");
             Assert.NotEqual(x, map.CurrentExtent.Centroid.X);
@@ -89,6 +92,13 @@ namespace CSSampleAppsPPC.Tests
             Map map = Sample.Map(form);
             Sample.Tool(form, "Information");
             Assert.Equal(ModeType.SelectFeatures, map.Mode);
+            // Zoom In is taken again and again, and a tap still selects
+            for (int i = 0; i < 3; i++)
+            {
+                double before = map.CurrentExtent.Width;
+                Sample.Tool(form, "Zoom In");
+                Assert.True(map.CurrentExtent.Width < before * 0.7);
+            }
 
             Sample.Tap(map, map.Width / 2, map.Height / 2);
             ListBox list1 = Sample.Get<ListBox>(form, "listBox1"), list2 = Sample.Get<ListBox>(form, "listBox2");
