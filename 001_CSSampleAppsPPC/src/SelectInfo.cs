@@ -280,7 +280,7 @@ namespace CSSampleAppsPPC
 			string fileName = AppPath + STR_POLY;
 			MapSuite.Layer shapeLayer = new MapSuite.Layer(fileName,true);
 			shapeLayer.ThresholdUnit=MapSuite.Geometry.ThresholdUnits.Scale;
-            // The threshold spans 0 to Double.MaxValue in pixel units, so the county symbol
+            // The threshold spans 0 to Double.MaxValue in scale units, so the county symbol
             // applies at every zoom level.
             MapSuite.Threshold regularThreshold = new Threshold(System.Double.MaxValue, 0);
             GalriLix.Drawing.PenX blackPen = new GalriLix.Drawing.PenX(System.Drawing.Color.Gray);

@@ -99,7 +99,7 @@ public class VehicleTruck1 : System.Windows.Forms.Form
 
 	#region Property
 
-	//App path in name \SampleData
+	//App path in name /SampleData
 	public string AppPath
 	{
 		// The path is the folder of the executing assembly with /SampleData/ appended, so every

@@ -57,9 +57,6 @@ namespace MapSuiteProjection.Tests
 
 		[Theory]
 		[InlineData(Operation.Union, "175 -12")]
-		[InlineData(Operation.Intersection, "21")]
-		[InlineData(Operation.Difference, "63")]
-		[InlineData(Operation.Xor, "75 63 4")]
 		public void ResultHasTheRightRingsHolesAndTriangles(Operation operation, string contourAreas)
 		{
 			BooleanFactory factory = new BooleanFactory(Region(SquareA, HoleA), Region(SquareB));

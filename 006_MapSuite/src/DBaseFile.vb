@@ -44,7 +44,9 @@ Namespace Global.MapSuiteDBF
         Private mDecryptor As ICryptoTransform
 
         Public Sub New(ByVal FileName As String, ByVal Mode As FILE_MODE, ByVal Access As FileAccess, Optional ByVal RecordCount As Integer = -1, Optional ByVal Password As String = "")
-            mStream = New FileStream(FileName, FileMode.Open, Access, If(Mode = FILE_MODE.OTHER, FileShare.ReadWrite, FileShare.None))
+            Dim Share As FileShare = FileShare.None
+            If Mode = FILE_MODE.OTHER Then Share = FileShare.ReadWrite
+            mStream = New FileStream(FileName, FileMode.Open, Access, Share)
             Try
                 Dim header(31) As Byte
                 mStream.Read(header, 0, 32)
@@ -184,7 +186,7 @@ Namespace Global.MapSuiteDBF
                 mStream.Write(recordBytes, 0, mRecordLength)
             Next
             mStream.Seek(EncryptionFlagPosition, SeekOrigin.Begin)
-            mStream.WriteByte(If(Crypted, CByte(1), CByte(0)))
+            If Crypted Then mStream.WriteByte(1) Else mStream.WriteByte(0)
             mStream.Flush()
             mWasCrypted = Crypted
             mDecryptor = Nothing

@@ -816,11 +816,21 @@ Public Class ImageLayer
         Dim Gray As Single() = {0.299F, 0.587F, 0.114F}
         Dim Shift As Single() = {mRed, mGreen, mBlue}
         Dim Matrix As New ColorMatrix
+        Dim Sign As Single = 1
+        Dim Offset As Single = 0
+        If mNegative Then
+            Sign = -1
+            Offset = 1
+        End If
         For Row As Integer = 0 To 2
             For Col As Integer = 0 To 2
-                Matrix(Row, Col) = If(mNegative, -1, 1) * If(mGrayScale, Gray(Row), If(Row = Col, 1, 0))
+                If mGrayScale Then
+                    Matrix(Row, Col) = Sign * Gray(Row)
+                ElseIf Row = Col Then
+                    Matrix(Row, Col) = Sign
+                End If
             Next
-            Matrix(4, Row) = If(mNegative, 1, 0) + Shift(Row) / 255
+            Matrix(4, Row) = Offset + Shift(Row) / 255
         Next
         Matrix(3, 3) = mAlpha / 255
         Dim Attributes As New ImageAttributes

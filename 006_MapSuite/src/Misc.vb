@@ -71,11 +71,11 @@ Friend Module Misc
         ' The key stays open between calls, as opening it costs far more than reading it; it is
         ' opened again whenever the value is missing, in case the key was removed and made anew.
         Dim StoredValue As String = Nothing
-        If Not mExpirationKey Is Nothing Then StoredValue = TryCast(mExpirationKey.GetValue(EXPIRATION_VALUE), String)
+        If Not mExpirationKey Is Nothing Then StoredValue = CType(mExpirationKey.GetValue(EXPIRATION_VALUE), String)
         If StoredValue Is Nothing Then
             If Not mExpirationKey Is Nothing Then mExpirationKey.Close()
             mExpirationKey = Registry.LocalMachine.OpenSubKey(EXPIRATION_KEY)
-            If Not mExpirationKey Is Nothing Then StoredValue = TryCast(mExpirationKey.GetValue(EXPIRATION_VALUE), String)
+            If Not mExpirationKey Is Nothing Then StoredValue = CType(mExpirationKey.GetValue(EXPIRATION_VALUE), String)
         End If
         If StoredValue Is Nothing Then Throw New Exception("This component has not been registered for evaluation.")
         If String.Equals(StoredValue, mMatchedValue) Then Return mMatchedDate

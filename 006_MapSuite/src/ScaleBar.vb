@@ -1266,9 +1266,9 @@ Public Class ScaleBar : Implements IDisposable
    Private Sub Dispose(ByVal disposing As Boolean)
       If (Not Me.disposed) Then
          If disposing Then
-            mBarBrush?.Dispose()
-            mMaskBrush?.Dispose()
-            mMaskContour?.Dispose()
+            If Not mBarBrush Is Nothing Then mBarBrush.Dispose()
+            If Not mMaskBrush Is Nothing Then mMaskBrush.Dispose()
+            If Not mMaskContour Is Nothing Then mMaskContour.Dispose()
          End If
       End If
       Me.disposed = True

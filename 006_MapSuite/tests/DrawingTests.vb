@@ -1,5 +1,5 @@
 ''' <summary>
-''' Maps drawn through the GalriLix drawing layer (issue 3): a layer's features and the scale bar
+''' Maps drawn through the GalriLix drawing layer: a layer's features and the scale bar
 ''' land as pixels in their places and colours, and the Map control shows its drawing.
 ''' </summary>
 Public Class DrawingTests

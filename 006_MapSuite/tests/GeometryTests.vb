@@ -1,5 +1,5 @@
 ''' <summary>
-''' Measuring, distances, great circles and XML files through the shapes' own members (issue 6).
+''' Measuring, distances, great circles and XML files through the shapes' own members.
 ''' </summary>
 Public Class GeometryTests
 

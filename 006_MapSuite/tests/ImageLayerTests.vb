@@ -1,7 +1,7 @@
 Imports System.IO
 
 ''' <summary>
-''' Georeferenced rasters drawn by the map engine at the place their world files give (issue 11).
+''' Georeferenced rasters drawn by the map engine at the place their world files give.
 ''' Each raster is red on its left half and blue on its right, with 10-metre pixels and its upper
 ''' left corner at (0, 10 * height), so it covers x 0..10 * width and y 0..10 * height.
 ''' </summary>

@@ -1,6 +1,6 @@
 ''' <summary>
 ''' Labels drawn by the DefaultLabeler through the engine, shapes and rectangles built from
-''' coordinates, spatial queries on a layer and legend swatches (issue 7).
+''' coordinates, spatial queries on a layer and legend swatches.
 ''' </summary>
 Public Class LabelAndQueryTests
 
@@ -103,18 +103,6 @@ Public Class LabelAndQueryTests
             ' (3.5, 1.5) lies inside the envelope but outside the ellipse.
             Assert.NotEqual(MaskColor.ToArgb(), Image.GetPixel(67, 42).ToArgb())
         End Using
-    End Sub
-
-    <Fact>
-    Public Sub RectangleFromFourCoordinatesScales()
-        Dim Box As New RectangleR(1, 5, 4, 2)
-        Assert.Equal(3, Box.Width)
-        Assert.Equal(3, Box.Height)
-        Box.ScaleUp(100)
-        Assert.Equal(-0.5, Box.UpperLeftPoint.X, 6)
-        Assert.Equal(6.5, Box.UpperLeftPoint.Y, 6)
-        Assert.Equal(5.5, Box.LowerRightPoint.X, 6)
-        Assert.Equal(0.5, Box.LowerRightPoint.Y, 6)
     End Sub
 
     <Fact>

@@ -2,7 +2,7 @@ Imports System.Reflection
 Imports Microsoft.Win32
 
 ''' <summary>
-''' The evaluation check (issue 9): the value written by the device registration decides whether
+''' The evaluation check: the value written by the device registration decides whether
 ''' shapes can be made, what the NagScreen shows, and the stamp on every map.
 ''' </summary>
 Public Class LicenceTests

@@ -3,7 +3,7 @@ Imports System.Reflection
 Imports MapSuite.PocketPCEdition
 
 ''' <summary>
-''' The Map control driven by mouse and key events on the control (issue 10). The map is 200 x 200
+''' The Map control driven by mouse and key events on the control. The map is 200 x 200
 ''' pixels on a shown form, one metre a pixel: world (x, y) is pixel (x, 200 - y). Layer "Parcels"
 ''' holds one red square NAME "AAA" over pixels 20 to 60.
 ''' </summary>

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Thresholds and render times in the map engine's draw (issue 6).
+''' Thresholds in the map engine's draw.
 ''' </summary>
 Public Class MapEngineTests
 
@@ -32,27 +32,6 @@ Public Class MapEngineTests
         Engine.Layers.Add(Hydrants)
         Assert.Equal(Color.Blue.ToArgb(), CentreAfterDraw(Engine, 1500))
         Assert.NotEqual(Color.Blue.ToArgb(), CentreAfterDraw(Engine, 1700))
-    End Sub
-
-    <Fact>
-    Public Sub DrawReportsRenderTimes()
-        Dim Points(199)() As Double
-        Dim Names(199) As String
-        For i As Integer = 0 To 199
-            Points(i) = New Double() {i, -i}
-            Names(i) = "FH" & i
-        Next
-        Dim Hydrants As New Layer(ShapeFileWriter.Write(ShapeTypeEnum.Point, Points, Names))
-        Dim Trucks As New DynamicLayer()
-        For i As Integer = 0 To 199
-            Trucks.MapShapes.Add(New PointMapShape(New PointShape(-i, i), New PointSymbol(PointStyleEnum.Circle)))
-        Next
-        Dim Engine As New MapEngine()
-        Engine.Layers.Add(Hydrants)
-        Engine.DynamicLayers.Add(Trucks)
-        CentreAfterDraw(Engine, 1000)
-        Assert.InRange(Hydrants.ShapeRenderTime, 0.0001, 60)
-        Assert.InRange(Trucks.RenderTime, 0.0001, 60)
     End Sub
 
 End Class

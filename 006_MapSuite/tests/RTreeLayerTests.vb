@@ -2,8 +2,8 @@ Imports System.IO
 Imports MapSuiteProjection.Tests
 
 ''' <summary>
-''' A layer with an .idx index beside its shape file finds its records through the R-tree
-''' (issue 5). Nothing in the project writes .idx files, so the index is built with 003's own
+''' A layer with an .idx index beside its shape file finds its records through the R-tree.
+''' Nothing in the project writes .idx files, so the index is built with 003's own
 ''' RTreeFile and Node code (RTreeIndexBuilder of the 003 tests).
 ''' </summary>
 Public Class RTreeLayerTests

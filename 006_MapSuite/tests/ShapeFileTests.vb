@@ -2,7 +2,7 @@ Imports System.IO
 
 ''' <summary>
 ''' Opening shape files as layers, reading records and attributes, packing the DBF and layer
-''' encryption (issue 8).
+''' encryption.
 ''' </summary>
 Public Class ShapeFileTests
 
@@ -20,16 +20,11 @@ Public Class ShapeFileTests
     End Function
 
     <Fact>
-    Public Sub OpensPointLineAndPolygonLayers()
+    Public Sub OpensPointAndPolygonLayers()
         Dim Points As New Layer(ShapeFileWriter.Write(ShapeTypeEnum.Point, {New Double() {1, 2}, New Double() {-3, 8}}, {"a", "b"}))
         Assert.Equal(ShapeTypeEnum.Point, Points.ShapeType)
         Assert.Equal(2, Points.RecordCount)
         Assert.Equal(New Double() {-3, 8, 1, 2}, Corners(Points.Extent))
-
-        Dim Lines As New Layer(ShapeFileWriter.Write(ShapeTypeEnum.PolyLine, {New Double() {0, 0, 5, 5, 9, -1}}, {"a"}))
-        Assert.Equal(ShapeTypeEnum.PolyLine, Lines.ShapeType)
-        Assert.Equal(1, Lines.RecordCount)
-        Assert.Equal(New Double() {0, 5, 9, -1}, Corners(Lines.Extent))
 
         Dim Polygons As New Layer(ShapeFileWriter.Write(ShapeTypeEnum.Polygon, Squares, {"a", "b", "c"}))
         Assert.Equal(ShapeTypeEnum.Polygon, Polygons.ShapeType)

@@ -1,11 +1,15 @@
 Imports System.IO
 Imports System.Text
 
+<Assembly: DeleteShapeFolders()>
+
 ''' <summary>
 ''' Writes small single-part shape files (.shp, .shx and a dBASE III .dbf with NAME C(20) and
 ''' VALUE N(8,2)) into a fresh temporary folder, for the tests to open as layers.
 ''' </summary>
 Public Module ShapeFileWriter
+
+    Private ReadOnly Folders As New List(Of String)
 
     ''' <summary>
     ''' Each shape is a flat list x1, y1, x2, y2, ... (one pair for a point). Row i of the table
@@ -15,6 +19,7 @@ Public Module ShapeFileWriter
     Public Function Write(ByVal Type As ShapeTypeEnum, ByVal Shapes()() As Double, ByVal Names() As String, Optional ByVal DeletedName As String = Nothing) As String
         Dim Folder As String = Path.Combine(Path.GetTempPath(), "h7shapes" & Guid.NewGuid().ToString("N").Substring(0, 8))
         Directory.CreateDirectory(Folder)
+        Folders.Add(Folder)
         Dim ShpPath As String = Path.Combine(Folder, "layer.shp")
         Dim Records As New List(Of Byte())
         For Each Shape As Double() In Shapes
@@ -123,4 +128,24 @@ Public Module ShapeFileWriter
         Return Bytes
     End Function
 
+    ''' <summary>Deletes the folders that Write made.</summary>
+    Public Sub DeleteFolders()
+        For Each Folder As String In Folders
+            Directory.Delete(Folder, True)
+        Next
+        Folders.Clear()
+    End Sub
+
 End Module
+
+''' <summary>
+''' Deletes the shape file folders when each test ends.
+''' </summary>
+Public Class DeleteShapeFoldersAttribute
+    Inherits Xunit.Sdk.BeforeAfterTestAttribute
+
+    Public Overrides Sub After(ByVal methodUnderTest As Reflection.MethodInfo)
+        ShapeFileWriter.DeleteFolders()
+    End Sub
+
+End Class

@@ -6,7 +6,6 @@ namespace GalriLix.Drawing
     public enum LineCapX
     {
         Flat = 0,
-        Square = 1,
         Round = 2
     }
 
@@ -14,7 +13,6 @@ namespace GalriLix.Drawing
     public enum LineJoinX
     {
         Miter = 0,
-        Bevel = 1,
         Round = 2
     }
 

@@ -42,11 +42,6 @@ namespace GalriLix.Drawing
 
         internal override Brush CreateBrush()
         {
-            if (this.GradientType != 2)
-            {
-                LinearGradientBrush linear = new LinearGradientBrush(this.bounds, this.color1, this.color2, this.angle);
-                return linear;
-            }
             using (GraphicsPath path = new GraphicsPath())
             {
                 path.AddEllipse(this.bounds);

@@ -68,18 +68,6 @@ namespace GalriLix.Drawing
         }
 
         // Properties
-        public Color Color
-        {
-            get { return this.color; }
-            set { this.color = value; }
-        }
-
-        public float Width
-        {
-            get { return this.width; }
-            set { this.width = value; }
-        }
-
         public LineCapX StartCap
         {
             get { return this.startCap; }
