@@ -65,12 +65,7 @@ namespace CSSampleAppsPPC.Tests
             Assert.True(Sample.Count(Sample.Picture(map), Color.Silver) > 20);
 
             // Zoom In is taken from the start and each time after, down to the street grid
-            for (int i = 0; i < 6; i++)
-            {
-                double before = map.CurrentExtent.Width;
-                Sample.Tool(form, "Zoom In");
-                Assert.True(map.CurrentExtent.Width < before * 0.7);
-            }
+            Sample.ZoomIn(form, 6);
             Assert.True(Sample.Count(Sample.Picture(map), Color.FromArgb(216, 171, 33)) > 20);
             double narrow = map.CurrentExtent.Width;
             Sample.Tool(form, "Zoom Out");
@@ -93,12 +88,7 @@ namespace CSSampleAppsPPC.Tests
             Sample.Tool(form, "Information");
             Assert.Equal(ModeType.SelectFeatures, map.Mode);
             // Zoom In is taken again and again, and a tap still selects
-            for (int i = 0; i < 3; i++)
-            {
-                double before = map.CurrentExtent.Width;
-                Sample.Tool(form, "Zoom In");
-                Assert.True(map.CurrentExtent.Width < before * 0.7);
-            }
+            Sample.ZoomIn(form, 3);
 
             Sample.Tap(map, map.Width / 2, map.Height / 2);
             ListBox list1 = Sample.Get<ListBox>(form, "listBox1"), list2 = Sample.Get<ListBox>(form, "listBox2");

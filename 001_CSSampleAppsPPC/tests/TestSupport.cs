@@ -70,6 +70,17 @@ namespace CSSampleAppsPPC.Tests
             Application.DoEvents();
         }
 
+        /// <summary>Clicks Zoom In Times times; each click must narrow the view (40 percent: to 0.6).</summary>
+        public static void ZoomIn(Form form, int times)
+        {
+            for (int i = 0; i < times; i++)
+            {
+                double before = Map(form).CurrentExtent.Width;
+                Tool(form, "Zoom In");
+                Assert.True(Map(form).CurrentExtent.Width < before * 0.7);
+            }
+        }
+
         /// <summary>A tap (left button down and up) on the map at a control point.</summary>
         public static void Tap(Control map, int x, int y)
         {
