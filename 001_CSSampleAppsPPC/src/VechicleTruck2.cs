@@ -411,17 +411,17 @@ namespace CSSampleAppsPPC
 			string strA;
 			string[] strArrA = null;
 			string seps = ":";
+			bool reopened = false;
 			
 			strA = mGPSData.ReadLine();
 
-			// Lines that are just "/" are skipped. If no data line is left, the fields stay empty
-			// strings.
+			// Lines that are just "/" or hold fewer than three colon-separated fields are skipped.
+			// If no data line is left, the file is reopened once; if it holds no data line at all,
+			// the fields stay empty strings.
 			while (strA != null)
 			{
-				if (strA != "/")
+				if (strA != "/" && strA.Split(seps.ToCharArray()[0]).Length > 2)
 				{
-					// Expects at least three colon-separated fields. A shorter line throws
-					// IndexOutOfRangeException.
 					strArrA = strA.Split(seps.ToCharArray()[0]);
 
 					strLat = strArrA[1];
@@ -432,6 +432,12 @@ namespace CSSampleAppsPPC
 				else
 				{
 					strA = mGPSData.ReadLine();
+					if (strA == null && !reopened)
+					{
+						mGPSData = new System.IO.StreamReader(AppPath + STR_GPS);
+						reopened = true;
+						strA = mGPSData.ReadLine();
+					}
 				}
 			}
 			
