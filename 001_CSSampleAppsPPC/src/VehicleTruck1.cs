@@ -266,8 +266,10 @@ public class VehicleTruck1 : System.Windows.Forms.Form
 			char[] TokenX = {':'};
 			sData = mGPSData.ReadLine();
 
-			// Lines that are exactly "/" act as separators and are skipped; each call consumes one
+			// Lines that are exactly "/" act as separators and are skipped, as are lines with fewer
+			// than three fields; each call consumes one
 			// data line, so one timer tick moves the truck by one fix.
+			bool rewound = false;
 			while (sData != null)
 			{
 				if (sData != "/")
@@ -275,14 +277,25 @@ public class VehicleTruck1 : System.Windows.Forms.Form
 					//Split the data by token
 					data=sData.Split(TokenX);
 
-					//Get the value by index
-					lo = data[GPS_LONGTITUDE_ID];
-					la = data[GPS_LATTITUDE_ID];
-					hd = data[GPS_HEADING_ID];
-					break;
+					if (data.Length > GPS_HEADING_ID)
+					{
+						//Get the value by index
+						lo = data[GPS_LONGTITUDE_ID];
+						la = data[GPS_LATTITUDE_ID];
+						hd = data[GPS_HEADING_ID];
+						break;
+					}
 				}
 				//Read the next row
 				sData = mGPSData.ReadLine();
+				if (sData == null && !rewound)
+				{
+					//Switch back to begining of GPS file once
+					rewound = true;
+					mGPSData.Close();
+					mGPSData = new StreamReader(AppPath + STR_GPS);
+					sData = mGPSData.ReadLine();
+				}
 			}
 
 			//Set GPS data to data table
