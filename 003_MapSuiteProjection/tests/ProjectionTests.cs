@@ -1,3 +1,4 @@
+using System.Threading.Tasks;
 using Xunit;
 
 namespace MapSuiteProjection.Tests
@@ -21,6 +22,8 @@ namespace MapSuiteProjection.Tests
 			MollweidProj proj = new MollweidProj();
 			Assert.Equal(18019929.5, proj.GeodeticToMollweide(new Geodetic(0, 180)).Easting, 1.0);
 			Assert.Equal(9009964.8, proj.GeodeticToMollweide(new Geodetic(90, 0)).Northing, 1.0);
+			// near a pole the Newton steps end in rounding noise and must still stop
+			Assert.True(Task.Run(() => proj.GeodeticToMollweide(new Geodetic(-89.999074655790281, 0))).Wait(10000));
 			Geodetic back = proj.MollweideToGeodetic(proj.GeodeticToMollweide(new Geodetic(-30, -60)));
 			Assert.Equal(-30, back.Latitude, 1e-7);
 			Assert.Equal(-60, back.Longitude, 1e-7);

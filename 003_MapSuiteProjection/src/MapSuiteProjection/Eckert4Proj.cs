@@ -233,7 +233,7 @@ namespace MapSuiteProjection
             Northing = 0;
 
             double SinLat = Math.Sin(Latitude);
-            double Theta, SinTheta, CosTheta, f;
+            double Theta, SinTheta, CosTheta, f, Step;
             double Delta_Theta = Latitude / 2.0;
             double Delta = 1.0;
             double ConvergenceCriterion = .000000000485;
@@ -266,13 +266,16 @@ namespace MapSuiteProjection
                 }
                 // Newton iteration on NUM(theta) - (2+PI/2)*sin(lat), starting at lat/2. The
                 // divisor 2*cos(theta)*(1+cos(theta)) is the derivative of NUM. The loop has no
-                // iteration cap and stops only once a step is at most 4.85e-10 rad.
+                // iteration cap and stops once a step is at most 4.85e-10 rad or no longer shrinks.
                 while (Math.Abs(Delta) > ConvergenceCriterion)
                 {
                     SinTheta = Math.Sin(Delta_Theta);
                     CosTheta = Math.Cos(Delta_Theta);
                     f = NUM(Delta_Theta, SinTheta, CosTheta);
-                    Delta = -(f - two_PLUS_PI_OVER_2 * SinLat) / (2.0 * CosTheta * (1.0 + CosTheta));
+                    Step = -(f - two_PLUS_PI_OVER_2 * SinLat) / (2.0 * CosTheta * (1.0 + CosTheta));
+                    if (Math.Abs(Step) >= Math.Abs(Delta))
+                        break;
+                    Delta = Step;
                     Delta_Theta += Delta;
                 }
                 // At the equator with Lambda = PI this gives 2*PI*Ra0, about 16902287 m, plus the

@@ -291,12 +291,13 @@ namespace MapSuiteProjection
             Northing = 0;
             // The forward projection solves 2θ + sin 2θ = π sin φ by Newton iteration. Phi is the
             // right-hand side, and Delta_Phi starts at the latitude and converges to 2θ. Epsilon
-            // starts above Tolerance only so the loop runs at least once.
+            // starts above Tolerance and above any first step so the loop runs at least once.
             double Phi = PI * Math.Sin(Latitude);
             double Delta_Long;
             double Theta;
             double Delta_Phi = Latitude;
-            double Epsilon = 0.1745329E0;
+            double Epsilon = 1.0;
+            double Step;
             double Tolerance = .000000000485E0;
             long Error_Code = MOLL_NO_ERROR;
             /*  Check for errors  */
@@ -326,10 +327,13 @@ namespace MapSuiteProjection
                     Delta_Long += TWO_PI;
                 }
                 // Newton step for x + sin x − π sin φ, with derivative 1 + cos x. There is no
-                // iteration cap; the loop ends only once a step falls below Tolerance.
+                // iteration cap; the loop ends once a step falls below Tolerance or no longer shrinks.
                 while (Math.Abs(Epsilon) > Tolerance)
                 {
-                    Epsilon = -(Delta_Phi + Math.Sin(Delta_Phi) - Phi) / (1.0 + Math.Cos(Delta_Phi));
+                    Step = -(Delta_Phi + Math.Sin(Delta_Phi) - Phi) / (1.0 + Math.Cos(Delta_Phi));
+                    if (Math.Abs(Step) >= Math.Abs(Epsilon))
+                        break;
+                    Epsilon = Step;
                     Delta_Phi += Epsilon;
                 }
                 Theta = Delta_Phi / 2.0;
