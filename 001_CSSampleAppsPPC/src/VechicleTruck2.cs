@@ -347,8 +347,8 @@ namespace CSSampleAppsPPC
 			// Attaching a new table each tick is how the label's name and speed values reach the
 			// shape.
 			map1.MapShapes[TRUCK].DataTable = truckData;
-			double latitude = Convert.ToDouble((drCurRow)["LAT"]);
-			double longtitude = Convert.ToDouble((drCurRow)["LONG"]);
+			double latitude = Convert.ToDouble((drCurRow)["LAT"], System.Globalization.CultureInfo.InvariantCulture);
+			double longtitude = Convert.ToDouble((drCurRow)["LONG"], System.Globalization.CultureInfo.InvariantCulture);
 
 			// A zero coordinate converts to false, so a fix with latitude or longitude exactly 0
 			// is skipped and the truck stays put.
@@ -356,7 +356,7 @@ namespace CSSampleAppsPPC
 			
 			if (bExist)
 			{
-				float heading = Convert.ToSingle((drCurRow)["HEADING"]);
+				float heading = Convert.ToSingle((drCurRow)["HEADING"], System.Globalization.CultureInfo.InvariantCulture);
 				// Headings from 0 to 180 use one bitmap; other headings use the second bitmap
 				// turned 180 degrees further. For example, heading 90 gives rotation 0 and heading
 				// 270 gives rotation 360.

@@ -199,8 +199,8 @@ public class VehicleTruck1 : System.Windows.Forms.Form
 			// row.
 			map1.MapShapes[TRUCK].DataTable = dtGPS;
 
-			double Latd = Convert.ToDouble(rowGPS["LAT"]);
-			double Longd = Convert.ToDouble(rowGPS["LONG"]);
+			double Latd = Convert.ToDouble(rowGPS["LAT"], System.Globalization.CultureInfo.InvariantCulture);
+			double Longd = Convert.ToDouble(rowGPS["LONG"], System.Globalization.CultureInfo.InvariantCulture);
 
 			//convert to double for true comparison
 			Double LatAsDbl = Convert.ToDouble(Latd);
@@ -210,7 +210,7 @@ public class VehicleTruck1 : System.Windows.Forms.Form
 			bool goodCoords = Convert.ToBoolean(LatAsDbl) && Convert.ToBoolean(LongAsDbl);
 			if (goodCoords)
 			{
-				float htdg = Convert.ToSingle(rowGPS["HEADING"]);
+				float htdg = Convert.ToSingle(rowGPS["HEADING"], System.Globalization.CultureInfo.InvariantCulture);
 
 				// Headings from 0 to 180 inclusive use the first bitmap turned by heading - 90, so
 				// 90 gives 0 and 180 gives 90. Other headings use the second bitmap turned by

@@ -1,3 +1,5 @@
+using System.Globalization;
+using System.Threading;
 using System.Threading.Tasks;
 using Xunit;
 
@@ -92,6 +94,18 @@ namespace MapSuiteProjection.Tests
 			// Clarke 1866 takes the alternate row letters.
 			Assert.Equal("18TXV2710684124", proj.GeodeticToMGRS(new Geodetic(40.5, -73.5), ref datum, Datum_Index.NAD27));
 			Assert.Equal("18TXK2710384335", proj.GeodeticToMGRS(new Geodetic(40.5, -73.5)));
+			// the ellipsoid table reads the same under a culture that writes decimal commas
+			CultureInfo culture = Thread.CurrentThread.CurrentCulture;
+			try
+			{
+				Thread.CurrentThread.CurrentCulture = new CultureInfo("de-DE");
+				datum = new Datum();
+				Assert.Equal("18TXV2710684124", proj.GeodeticToMGRS(new Geodetic(40.5, -73.5), ref datum, Datum_Index.NAD27));
+			}
+			finally
+			{
+				Thread.CurrentThread.CurrentCulture = culture;
+			}
 		}
 
 		[Fact]

@@ -70,9 +70,10 @@ Partial Public Class Layer
                     Dim tempLabelClassBreakRenderer As LabelClassBreakRenderer = CType(tempTextSymbolRenderer, LabelClassBreakRenderer)
                     If tempLabelClassBreakRenderer.FieldName = "" Then Throw New Exception("LabelClassBreakRenderer.FieldName needs a valid FieldName")
                     Dim tempValue As String = GetFieldValue(RecordNumber, tempLabelClassBreakRenderer.FieldName)
-                    ' CDbl throws on an empty or non-numeric field value. The error ends the
-                    ' whole call, not just this renderer.
-                    Dim tempValueAsDouble As Double = CDbl(tempValue)
+                    ' Field values are read with the invariant culture, as the file stores them.
+                    ' An empty or non-numeric value throws. The error ends the whole call, not
+                    ' just this renderer.
+                    Dim tempValueAsDouble As Double = Double.Parse(tempValue, Globalization.CultureInfo.InvariantCulture)
                     Dim usingCustomField As Boolean
                     If tempLabelClassBreakRenderer.TextAngleFieldName = "" And tempLabelClassBreakRenderer.FontSizeFieldName = "" And tempLabelClassBreakRenderer.FontNameFieldName = "" And tempLabelClassBreakRenderer.TextAngleFieldName = "" And tempLabelClassBreakRenderer.FontColorFieldName = "" And tempLabelClassBreakRenderer.FontStyleFieldName = "" Then
                         usingCustomField = False

@@ -74,9 +74,9 @@ Partial Public Class Layer
 
                     Dim myRenderer As SymbolClassBreakRenderer = CType(iSymbolRenderer, SymbolClassBreakRenderer)
                     Dim fieldValueString As String = GetFieldValue(RecordNumber, myRenderer.FieldName)
-                    ' The string converts implicitly to Double, so an empty or non-numeric field
-                    ' value throws here.
-                    Dim fieldValue As Double = fieldValueString
+                    ' Field values are read with the invariant culture, as the file stores them.
+                    ' An empty or non-numeric field value throws here.
+                    Dim fieldValue As Double = Double.Parse(fieldValueString, Globalization.CultureInfo.InvariantCulture)
                     ' Breaks must be in ascending order. current holds the previous break value,
                     ' so a break matches when previous <= value < break (or <= break when
                     ' inclusive). With breaks 10 and 20, the value 15 fails the first and matches

@@ -79,7 +79,7 @@ namespace MapSuiteProjection
         /// Each line is fixed-width. The name is in columns 0-29, followed by one separator and a
         /// 2-character code at 31. Then come A (12 characters at 34), B (12 at 46) and reciprocal
         /// flattening (14 at 58). A line shorter than 72 characters makes Substring throw. Numbers
-        /// are parsed with the current culture.
+        /// are parsed with the invariant culture.
         /// </summary>
         internal long _Initialize_Ellipsoids()
         {
@@ -110,11 +110,11 @@ namespace MapSuiteProjection
                 // acts as a separator.
                 Ellipsoid_Table[ellipsoid_count].Code = lineStr.Substring(Start, (int)ELLIPSOID_CODE_LENGTH - 1).Trim();
                 Start = Start + (int)ELLIPSOID_CODE_LENGTH;
-                Ellipsoid_Table[ellipsoid_count].A = System.Convert.ToDouble(lineStr.Substring(Start, 12).Trim());
+                Ellipsoid_Table[ellipsoid_count].A = System.Convert.ToDouble(lineStr.Substring(Start, 12).Trim(), System.Globalization.CultureInfo.InvariantCulture);
                 Start = Start + 12;
-                Ellipsoid_Table[ellipsoid_count].B = System.Convert.ToDouble(lineStr.Substring(Start, 12).Trim());
+                Ellipsoid_Table[ellipsoid_count].B = System.Convert.ToDouble(lineStr.Substring(Start, 12).Trim(), System.Globalization.CultureInfo.InvariantCulture);
                 Start = Start + 12;
-                Ellipsoid_Table[ellipsoid_count].Recp_F = System.Convert.ToDouble(lineStr.Substring(Start, 14).Trim());
+                Ellipsoid_Table[ellipsoid_count].Recp_F = System.Convert.ToDouble(lineStr.Substring(Start, 14).Trim(), System.Globalization.CultureInfo.InvariantCulture);
                 Ellipsoid_Table[ellipsoid_count].User_Defined = FALSE;
 
                 ellipsoid_count++;
