@@ -83,6 +83,8 @@ namespace MapSuiteProjection.Tests
 			Geodetic polar = proj.MGRSToGeodetic(proj.GeodeticToMGRS(new Geodetic(89, 45)));
 			Assert.Equal(89, polar.Latitude, 1e-4);
 			Assert.Equal(45, polar.Longitude, 1e-4);
+			// a polar reference starts with A, B, Y or Z
+			Assert.Null(proj.MGRSToGeodetic("DAN1234512345"));
 		}
 
 		[Fact]

@@ -2421,6 +2421,11 @@ namespace MapSuiteProjection {
 
                 error_code |= MGRS_STRING_ERROR;
 
+            else if ((error_code == MGRS_NO_ERROR) && (Letters[0] != LETTER_A) && (Letters[0] != LETTER_B)
+                     && (Letters[0] != LETTER_Y) && (Letters[0] != LETTER_Z))
+
+                error_code |= MGRS_STRING_ERROR;
+
             else if (error_code == MGRS_NO_ERROR) { /*Polar Zone*/
 
                 if (Letters[0] >= LETTER_Y) {
