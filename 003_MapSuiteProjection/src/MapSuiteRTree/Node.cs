@@ -47,7 +47,7 @@ namespace MapSuiteRTree
 		#region
 		/// <summary>
 		/// Walks every record to check that the page cursor reaches end of file, then recurses into
-		/// each sub-node; the result is the check of the last non-null sub-node visited.
+		/// each sub-node; the result is false if any non-null sub-node fails its check.
 		/// </summary>
 		internal bool Check()
 		{
@@ -69,7 +69,7 @@ namespace MapSuiteRTree
 				{
 					Node n = this.GetSubNode(i);
 					if (n != null)
-						ret = n.Check();
+						ret &= n.Check();
 				}
 			}
 			return ret;
