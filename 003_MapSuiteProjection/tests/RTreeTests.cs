@@ -86,6 +86,8 @@ namespace MapSuiteProjection.Tests
 				RTree index = new RTree();
 				Exception ex = Assert.Throws<Exception>(() => index.Open(file, true));
 				Assert.Equal("This file is not index file!", ex.Message);
+				// the failed open leaves the index closed, so a second try is refused again
+				Assert.Throws<Exception>(() => index.Open(file, true));
 			}
 			finally
 			{

@@ -189,11 +189,20 @@ namespace MapSuiteRTree
 			// file.
 			this.m_bIsOpen		= true;
 			this.m_HeaderPage	= new HeaderPage( this );
-			bRet = this.ReadFileHeader();
-			//If thire is a file , but it's not an index file, throw an exception
-			if(this.m_HeaderPage.FileHeader.magicStr != RTreeFile.MAGICSTR)
+			try
 			{
-				throw new Exception( RTreeFile.ERR_FILETYPE );
+				bRet = this.ReadFileHeader();
+				//If thire is a file , but it's not an index file, throw an exception
+				if(this.m_HeaderPage.FileHeader.magicStr != RTreeFile.MAGICSTR)
+				{
+					throw new Exception( RTreeFile.ERR_FILETYPE );
+				}
+			}
+			catch
+			{
+				this.m_FileStream.Close();
+				this.m_bIsOpen = false;
+				throw;
 			}
 			if(bRet)
 			{
