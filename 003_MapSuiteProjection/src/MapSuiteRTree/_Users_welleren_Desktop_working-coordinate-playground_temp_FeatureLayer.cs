@@ -171,6 +171,7 @@ namespace MapSuiteRTree
             // The header is written into the page buffer. Flush then writes the whole buffer at
             // this page's own position, so seeking the file stream beforehand does not decide
             // where it lands.
+            this.m_Writer.BaseStream.Seek(0, SeekOrigin.Begin);
             bResult = this.m_FileHeader.Write(this.m_Writer);
             this.m_bIsDirty = true;
             this.Flush();
