@@ -2,6 +2,7 @@ using System;
 using System.IO;
 using System.Drawing;
 using System.Diagnostics;
+using System.Runtime.InteropServices;
 
 namespace MapSuiteGeoRasterPPC
 {
@@ -12,6 +13,9 @@ namespace MapSuiteGeoRasterPPC
         /// Dispose destroys it.
         /// </summary>
         private IntPtr m_sids;
+
+        [DllImport("coredll.dll")]
+        private static extern bool DeleteObject(IntPtr hObject);
 
         public IntPtr SidsObject
         {
@@ -171,6 +175,7 @@ namespace MapSuiteGeoRasterPPC
             g.DrawImage(img, destRect, srcRect, GraphicsUnit.Pixel);
 
             g.Dispose();
+            DeleteObject(hBitmap);
             hBitmap = IntPtr.Zero;
             img.Dispose();
 
@@ -185,7 +190,9 @@ namespace MapSuiteGeoRasterPPC
 
             GalriLix.Drawing.BitmapX bitmapx = new GalriLix.Drawing.BitmapX(destWidth, destHeight);
 
-            bitmapx.FromHBitmap(bmp.GetHbitmap());
+            IntPtr hBitmap = bmp.GetHbitmap();
+            bitmapx.FromHBitmap(hBitmap);
+            DeleteObject(hBitmap);
 
             // bmp is no longer needed once FromHBitmap has been called.
             bmp.Dispose();

@@ -40,6 +40,8 @@ Public Class ImageLayer
     Private mImageHeight As Integer
     Private mSidImage As GeoImage
     Private mImageAttributes As ImageAttributes
+
+    Private Declare Function DeleteObject Lib "coredll.dll" (ByVal hObject As IntPtr) As Boolean
 #End Region ' Fields
 
 #Region "Properties - standard approach"
@@ -778,7 +780,9 @@ Public Class ImageLayer
                 ' One Change Made in XRoss - Calling Bitmap FromHBitmap Changed to FromHBitmap
 
                 Dim cachedImageBitmap As New BitmapX(bmp.Width, bmp.Height)
-                cachedImageBitmap.FromHBitmap(bmp.GetHbitmap())
+                Dim hBitmap As IntPtr = bmp.GetHbitmap()
+                cachedImageBitmap.FromHBitmap(hBitmap)
+                DeleteObject(hBitmap)
 
 
                 ' Tiles are placed at 1000-pixel steps from the clipped window's screen

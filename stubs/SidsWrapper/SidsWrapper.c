@@ -6,8 +6,8 @@
  * height * 3 bytes R, G, B, row by row from the top.
  *
  * GetBitmap returns what Image.FromHbitmap takes under mono: a libgdiplus GpBitmap (libgdiplus is
- * opened at run time, the same copy that System.Drawing uses). The reader keeps the last bitmap
- * and frees it on the next call or on destroy, since the caller copies it and never frees it.
+ * opened at run time, the same copy that System.Drawing uses). The bitmap is the caller's, who
+ * deletes it with coredll's DeleteObject (see stubs/coredll).
  *
  * Levels as 005 uses them: level <= 0 reduces the image by 2^-level (a pixel of the level is the
  * mean of its 2^-level square), level > 0 enlarges it by 2^(level-1). x and y are in the pixel
@@ -54,7 +54,6 @@ typedef struct
     int width;
     int height;
     unsigned char *rgb;
-    void *bitmap;
 } SidsReader;
 
 static int (*pGdiplusStartup)(uintptr_t *, const StartupInput *, void *);
@@ -98,11 +97,6 @@ static int LoadGdiplus(void)
 
 static void FreeImage(SidsReader *reader)
 {
-    if (reader->bitmap != NULL)
-    {
-        pGdipDisposeImage(reader->bitmap);
-        reader->bitmap = NULL;
-    }
     free(reader->rgb);
     reader->rgb = NULL;
     reader->loaded = 0;
@@ -346,11 +340,5 @@ void *GetBitmap(void *handle, int x, int y, int width, int height, int level)
         }
     }
     pGdipBitmapUnlockBits(bitmap, &data);
-
-    if (reader->bitmap != NULL)
-    {
-        pGdipDisposeImage(reader->bitmap);
-    }
-    reader->bitmap = bitmap;
     return bitmap;
 }
