@@ -20,8 +20,8 @@ Partial Public Class Layer
         Dim TempRecordNumbers() As Integer
         Dim i As Integer
         Dim RecordNumber(0) As Integer
-        Dim Exit1 As Boolean = False
-        Dim Temp, Temp2 As Integer
+        Dim IsMatch As Boolean = False
+        Dim InsideCount, OutsideCount As Integer
 
         If VisibleRecordsOnly = False Then
             ' Candidates come from the bounding rectangle of the search shape as a cheap first
@@ -43,15 +43,15 @@ Partial Public Class Layer
 
                     For Each PointCurrent In SearchingMultiPoint.Points
                         ' Every point must lie inside the polygon. The first point outside clears
-                        ' Exit1 and stops the scan for this record.
+                        ' IsMatch and stops the scan for this record.
                         If Polygons(0).Contains(PointCurrent) Then
-                            Exit1 = True
+                            IsMatch = True
                         Else
-                            Exit1 = False
+                            IsMatch = False
                             Exit For
                         End If
                     Next
-                    If Exit1 = True Then
+                    If IsMatch = True Then
                         TempRecordNumbers(i) = RecordsToProcess(t)
                         i += 1
                     End If
@@ -64,21 +64,21 @@ Partial Public Class Layer
                     Polygons = GetShapesPolygonForSpatialQuery(RecordNumber)
                     For Each PointCurrent In SearchingMultiPoint.Points
                         If Polygons(0).Contains(PointCurrent) Then
-                            Temp += 1
+                            InsideCount += 1
                         Else
-                            Temp2 += 1
+                            OutsideCount += 1
                         End If
                     Next
                     ' A record counts only when the point set lies on both sides of its boundary:
                     ' at least one point inside and one outside. For example, with 3 points, 2
-                    ' inside and 1 outside gives Temp 2 and Temp2 1, and the record is added.
-                    If (Temp >= 1) And (Temp2 >= 1) Then
+                    ' inside and 1 outside gives InsideCount 2 and OutsideCount 1, and the record is added.
+                    If (InsideCount >= 1) And (OutsideCount >= 1) Then
                         TempRecordNumbers(i) = RecordsToProcess(t)
                         i += 1
                     End If
-                    ' Temp and Temp2 are declared for the whole function, so they must be cleared
+                    ' InsideCount and OutsideCount are declared for the whole function, so they must be cleared
                     ' before the next record or its counts would add to this one's.
-                    Temp = 0 : Temp2 = 0
+                    InsideCount = 0 : OutsideCount = 0
                 Next
 
             Case MapSuite.SpatialQueryContainment.Outside, MapSuite.SpatialQueryContainment.FullyOutside
@@ -96,13 +96,13 @@ Partial Public Class Layer
 
                     For Each PointCurrent In SearchingMultiPoint.Points
                         If Not Polygons(0).Contains(PointCurrent) Then
-                            Exit1 = False
+                            IsMatch = False
                             Exit For
                         Else
-                            Exit1 = True
+                            IsMatch = True
                         End If
                     Next
-                    If Exit1 = True Then
+                    If IsMatch = True Then
                         TempRecordNumbers(i) = t + 1
                         i += 1
                     End If
@@ -131,7 +131,7 @@ Partial Public Class Layer
         Dim TempRecordNumbers() As Integer
         Dim i As Integer
         Dim Temp(0) As Integer
-        Dim Exit1 As Boolean = False
+        Dim IsMatch As Boolean = False
 
         If VisibleRecordsOnly = False Then
             RecordsToProcess = GetRecordNumbersFromStraightRectangle(SearchingBaseAreaShape.Envelope, False, 0)
@@ -151,13 +151,13 @@ Partial Public Class Layer
                         ' Every line piece of the record must be inside the area. One piece
                         ' outside rejects the record.
                         If SearchingBaseAreaShape.Contains(LineCurrent) Then
-                            Exit1 = True
+                            IsMatch = True
                         Else
-                            Exit1 = False
+                            IsMatch = False
                             Exit For
                         End If
                     Next
-                    If Exit1 = True Then
+                    If IsMatch = True Then
                         TempRecordNumbers(i) = RecordsToProcess(t)
                         i += 1
                     End If
@@ -173,14 +173,14 @@ Partial Public Class Layer
                         ' One piece that lies inside or crosses the area is enough, so the scan
                         ' stops at the first such piece.
                         If SearchingBaseAreaShape.Contains(LineCurrent) OrElse (LineCurrent.Intersects(SearchingBaseAreaShape)) Then
-                            Exit1 = True
+                            IsMatch = True
                             Exit For
                         Else
-                            Exit1 = False
+                            IsMatch = False
                         End If
 
                     Next
-                    If Exit1 = True Then
+                    If IsMatch = True Then
                         TempRecordNumbers(i) = RecordsToProcess(t)
                         i += 1
                     End If
@@ -195,13 +195,13 @@ Partial Public Class Layer
                         ' with envelope (0,0)-(4,2) is tested at (2,1). Any piece whose center
                         ' falls in the area qualifies the record.
                         If SearchingBaseAreaShape.Contains(LineCurrent.Envelope.Center) = True Then
-                            Exit1 = True
+                            IsMatch = True
                             Exit For
                         Else
-                            Exit1 = False
+                            IsMatch = False
                         End If
                     Next
-                    If Exit1 = True Then
+                    If IsMatch = True Then
                         TempRecordNumbers(i) = RecordsToProcess(t)
                         i += 1
                     End If
@@ -215,14 +215,14 @@ Partial Public Class Layer
 
                     For Each LineCurrent In MultiLines(0).Lines
                         If LineCurrent.Intersects(SearchingBaseAreaShape) = True Then
-                            Exit1 = True
+                            IsMatch = True
                             Exit For
                         Else
-                            Exit1 = False
+                            IsMatch = False
                         End If
 
                     Next
-                    If Exit1 = True Then
+                    If IsMatch = True Then
                         TempRecordNumbers(i) = RecordsToProcess(t)
                         i += 1
                     End If
@@ -238,13 +238,13 @@ Partial Public Class Layer
                         ' A record is reported as outside as soon as one of its pieces is not
                         ' wholly inside the area, even if other pieces are inside.
                         If SearchingBaseAreaShape.Contains(LineCurrent) Then
-                            Exit1 = True
+                            IsMatch = True
                         Else
-                            Exit1 = False
+                            IsMatch = False
                             Exit For
                         End If
                     Next
-                    If Not (Exit1) Then
+                    If Not (IsMatch) Then
                         TempRecordNumbers(i) = t + 1
                         i += 1
                     End If
@@ -261,13 +261,13 @@ Partial Public Class Layer
                         ' A record is fully outside only when none of its pieces lies inside or
                         ' crosses the area.
                         If SearchingBaseAreaShape.Contains(LineCurrent) OrElse (LineCurrent.Intersects(SearchingBaseAreaShape)) Then
-                            Exit1 = False
+                            IsMatch = False
                             Exit For
                         Else
-                            Exit1 = True
+                            IsMatch = True
                         End If
                     Next
-                    If Exit1 = True Then
+                    If IsMatch = True Then
                         TempRecordNumbers(i) = t + 1
                         i += 1
                     End If
@@ -288,7 +288,7 @@ Partial Public Class Layer
         Dim TempRecordNumbers() As Integer
         Dim i As Integer
         Dim Temp(0) As Integer
-        Dim Exit1 As Boolean = False
+        Dim IsMatch As Boolean = False
 
         If VisibleRecordsOnly = False Then
             RecordsToProcess = GetRecordNumbersFromStraightRectangle(SearchingLineShape.Envelope, False, 0)
@@ -309,13 +309,13 @@ Partial Public Class Layer
                     MultiLines = GetShapesMultiLine(Temp)
                     For Each LineCurrent In MultiLines(0).Lines
                         If LineCurrent.Intersects(SearchingLineShape) = True Then
-                            Exit1 = True
+                            IsMatch = True
                             Exit For
                         Else
-                            Exit1 = False
+                            IsMatch = False
                         End If
                     Next
-                    If Exit1 = True Then
+                    If IsMatch = True Then
                         TempRecordNumbers(i) = RecordsToProcess(t)
                         i += 1
                     End If
@@ -330,13 +330,13 @@ Partial Public Class Layer
                         ' Both outside modes keep a record only if none of its pieces crosses the
                         ' search line.
                         If LineCurrent.Intersects(SearchingLineShape) = True Then
-                            Exit1 = False
+                            IsMatch = False
                             Exit For
                         Else
-                            Exit1 = True
+                            IsMatch = True
                         End If
                     Next
-                    If Exit1 = True Then
+                    If IsMatch = True Then
                         TempRecordNumbers(i) = t + 1
                         i += 1
                     End If
@@ -358,7 +358,7 @@ Partial Public Class Layer
         Dim TempRecordNumbers() As Integer
         Dim i As Integer
         Dim Temp(0) As Integer
-        Dim Exit1 As Boolean = False
+        Dim IsMatch As Boolean = False
 
         If VisibleRecordsOnly = False Then
             RecordsToProcess = GetRecordNumbersFromStraightRectangle(SearchingMultiLine.Envelope, False, 0)
@@ -382,20 +382,20 @@ Partial Public Class Layer
                         ' lines. Any crossing pair is enough.
                         For Each MultiLineCurrent In SearchingMultiLine.Lines
                             If MultiLineCurrent.Intersects(LineCurrent) = True Then
-                                Exit1 = True
+                                IsMatch = True
                                 Exit For
                             Else
-                                Exit1 = False
+                                IsMatch = False
                             End If
                         Next
                         ' The inner Exit For leaves only the loop over the search lines, so this
                         ' check is needed to stop scanning the record's remaining pieces once a
                         ' crossing is found.
-                        If Exit1 = True Then
+                        If IsMatch = True Then
                             Exit For
                         End If
                     Next
-                    If Exit1 = True Then
+                    If IsMatch = True Then
                         TempRecordNumbers(i) = RecordsToProcess(t)
                         i += 1
                     End If
@@ -409,20 +409,20 @@ Partial Public Class Layer
                     For Each LineCurrent In MultiLines(0).Lines
                         For Each MultiLineCurrent In SearchingMultiLine.Lines
                             If MultiLineCurrent.Intersects(LineCurrent) = True Then
-                                Exit1 = False
+                                IsMatch = False
                                 Exit For
                             Else
-                                Exit1 = True
+                                IsMatch = True
                             End If
                         Next
                         ' As in the Intersecting case, the inner Exit For only leaves the loop
                         ' over the search lines, so the outer loop is stopped here once any pair
                         ' of pieces crosses.
-                        If Exit1 = False Then
+                        If IsMatch = False Then
                             Exit For
                         End If
                     Next
-                    If Exit1 = True Then
+                    If IsMatch = True Then
                         TempRecordNumbers(i) = t + 1
                         i += 1
                     End If

@@ -65,30 +65,30 @@ Partial Public Class Layer
             ' and searching its envelope. The envelope is larger than the view: a 100 by 100
             ' rectangle turned 45 degrees gives about 141 by 141.
             If MapRotation = 0 Then
-                Me.ac = tempStraightRectangle.UpperLeftPoint.X
-                Me.ad = tempStraightRectangle.UpperLeftPoint.Y
-                Me.ae = tempStraightRectangle.LowerRightPoint.X
-                Me.af = tempStraightRectangle.LowerRightPoint.Y
+                Me.mSearchLeft = tempStraightRectangle.UpperLeftPoint.X
+                Me.mSearchTop = tempStraightRectangle.UpperLeftPoint.Y
+                Me.mSearchRight = tempStraightRectangle.LowerRightPoint.X
+                Me.mSearchBottom = tempStraightRectangle.LowerRightPoint.Y
             Else
                 Dim polygon As MapSuite.Geometry.Polygon
                 polygon = tempStraightRectangle.ToPolygon()
                 polygon.Rotate(tempStraightRectangle.Center, MapRotation)
-                Me.ac = polygon.Envelope.UpperLeftPoint.X
-                Me.ad = polygon.Envelope.UpperLeftPoint.Y
-                Me.ae = polygon.Envelope.LowerRightPoint.X
-                Me.af = polygon.Envelope.LowerRightPoint.Y
+                Me.mSearchLeft = polygon.Envelope.UpperLeftPoint.X
+                Me.mSearchTop = polygon.Envelope.UpperLeftPoint.Y
+                Me.mSearchRight = polygon.Envelope.LowerRightPoint.X
+                Me.mSearchBottom = polygon.Envelope.LowerRightPoint.Y
             End If
 
             If ShapeFileFunctions.ShapeType = ShapeTypeEnum.Point Or ShapeFileFunctions.ShapeType = ShapeTypeEnum.PointM Or ShapeFileFunctions.ShapeType = ShapeTypeEnum.PointZ Then
                 For i As Integer = 0 To ShapeFileFunctions.IndexRecs.Length - 1
 
-                    Me.ag = ShapeFileFunctions.IndexRecs(i).Point.X
-                    Me.ah = ShapeFileFunctions.IndexRecs(i).Point.Y
+                    Me.mPointX = ShapeFileFunctions.IndexRecs(i).Point.X
+                    Me.mPointY = ShapeFileFunctions.IndexRecs(i).Point.Y
 
                     ' Y grows upward here, so the upper Y is the larger value and the point
                     ' must lie between the lower and upper Y. When mAlwaysRenderAllRecords is
                     ' True, records that fail the test are kept anyway.
-                    If Me.ag >= Me.ac And Me.ag <= Me.ae And Me.ah <= Me.ad And Me.ah >= Me.af Then
+                    If Me.mPointX >= Me.mSearchLeft And Me.mPointX <= Me.mSearchRight And Me.mPointY <= Me.mSearchTop And Me.mPointY >= Me.mSearchBottom Then
                     Else
                         If mAlwaysRenderAllRecords = False Then
 
@@ -101,21 +101,21 @@ Partial Public Class Layer
                 Next
             Else
                 For i As Integer = 0 To ShapeFileFunctions.IndexRecs.Length - 1
-                    Me.ai = ShapeFileFunctions.IndexRecs(i).BoundingBox.UpperLeftPoint.X
-                    Me.aj = ShapeFileFunctions.IndexRecs(i).BoundingBox.UpperLeftPoint.Y
-                    Me.aa = ShapeFileFunctions.IndexRecs(i).BoundingBox.LowerRightPoint.X
-                    Me.ab = ShapeFileFunctions.IndexRecs(i).BoundingBox.LowerRightPoint.Y
+                    Me.mBoxLeft = ShapeFileFunctions.IndexRecs(i).BoundingBox.UpperLeftPoint.X
+                    Me.mBoxTop = ShapeFileFunctions.IndexRecs(i).BoundingBox.UpperLeftPoint.Y
+                    Me.mBoxRight = ShapeFileFunctions.IndexRecs(i).BoundingBox.LowerRightPoint.X
+                    Me.mBoxBottom = ShapeFileFunctions.IndexRecs(i).BoundingBox.LowerRightPoint.Y
                     ' Each empty branch is one way the record's bounding box and the search
                     ' rectangle can overlap. Only reaching Else means no overlap.
-                    If Me.aa >= Me.ac And Me.aa <= Me.ae And Me.ab <= Me.ad And Me.ab >= Me.af Then
-                    ElseIf Me.ai >= Me.ac And Me.ai <= Me.ae And Me.ab <= Me.ad And Me.ab >= Me.af Then
-                    ElseIf Me.ai >= Me.ac And Me.ai <= Me.ae And Me.aj <= Me.ad And Me.aj >= Me.af Then
-                    ElseIf Me.aa >= Me.ac And Me.aa <= Me.ae And Me.aj <= Me.ad And Me.aj >= Me.af Then
-                    ElseIf Me.ai >= Me.ac And Me.ai <= Me.ae And Me.af <= Me.aj And Me.af >= Me.ab Then
-                    ElseIf Me.aa >= Me.ac And Me.aa <= Me.ae And Me.ad <= Me.aj And Me.ad >= Me.ab Then
-                    ElseIf Me.ab <= Me.ad And Me.ab >= Me.af And Me.ac >= Me.ai And Me.ac <= Me.aa Then
-                    ElseIf Me.aj <= Me.ad And Me.aj >= Me.af And Me.ae >= Me.ai And Me.ae <= Me.aa Then
-                    ElseIf Me.ac >= Me.ai And Me.ac <= Me.aa And Me.af <= Me.aj And Me.af >= Me.ab Then
+                    If Me.mBoxRight >= Me.mSearchLeft And Me.mBoxRight <= Me.mSearchRight And Me.mBoxBottom <= Me.mSearchTop And Me.mBoxBottom >= Me.mSearchBottom Then
+                    ElseIf Me.mBoxLeft >= Me.mSearchLeft And Me.mBoxLeft <= Me.mSearchRight And Me.mBoxBottom <= Me.mSearchTop And Me.mBoxBottom >= Me.mSearchBottom Then
+                    ElseIf Me.mBoxLeft >= Me.mSearchLeft And Me.mBoxLeft <= Me.mSearchRight And Me.mBoxTop <= Me.mSearchTop And Me.mBoxTop >= Me.mSearchBottom Then
+                    ElseIf Me.mBoxRight >= Me.mSearchLeft And Me.mBoxRight <= Me.mSearchRight And Me.mBoxTop <= Me.mSearchTop And Me.mBoxTop >= Me.mSearchBottom Then
+                    ElseIf Me.mBoxLeft >= Me.mSearchLeft And Me.mBoxLeft <= Me.mSearchRight And Me.mSearchBottom <= Me.mBoxTop And Me.mSearchBottom >= Me.mBoxBottom Then
+                    ElseIf Me.mBoxRight >= Me.mSearchLeft And Me.mBoxRight <= Me.mSearchRight And Me.mSearchTop <= Me.mBoxTop And Me.mSearchTop >= Me.mBoxBottom Then
+                    ElseIf Me.mBoxBottom <= Me.mSearchTop And Me.mBoxBottom >= Me.mSearchBottom And Me.mSearchLeft >= Me.mBoxLeft And Me.mSearchLeft <= Me.mBoxRight Then
+                    ElseIf Me.mBoxTop <= Me.mSearchTop And Me.mBoxTop >= Me.mSearchBottom And Me.mSearchRight >= Me.mBoxLeft And Me.mSearchRight <= Me.mBoxRight Then
+                    ElseIf Me.mSearchLeft >= Me.mBoxLeft And Me.mSearchLeft <= Me.mBoxRight And Me.mSearchBottom <= Me.mBoxTop And Me.mSearchBottom >= Me.mBoxBottom Then
                     Else
                         If mAlwaysRenderAllRecords = False Then
                             Continue For
@@ -564,39 +564,39 @@ Partial Public Class Layer
                     'Query the polytype out of the shape file given the extent information given
                     Dim tempPolyType As MultiObject = Me.ShapeFileFunctions.QueryPolyTypeByRecordNumberFast(RecordNumbers(i) - 1)
 
-                    Dim TempDataBoolean(tempPolyType.NumberOfPoints - 1) As GalriLix.Drawing.PointF
-                    Dim tempDataBooleanR As New ArrayList(tempPolyType.NumberOfPoints - 1)
-                    Dim currectIndex As Integer = 0 'idx in ArrayBoolean that increments after every value
+                    Dim ScreenPoints(tempPolyType.NumberOfPoints - 1) As GalriLix.Drawing.PointF
+                    Dim KeptScreenPoints As New ArrayList(tempPolyType.NumberOfPoints - 1)
+                    Dim currectIndex As Integer = 0 'index in ScreenPoints that increments after every value
                     For j As Integer = 0 To tempPolyType.NumberOfPoints - 1
                         ' This maps world to screen as (X - left) * MapWidth / (right - left).
                         ' With left 0, right 1000 and a width of 500, X = 250 gives 125.
-                        TempDataBoolean(currectIndex).X = CSng((tempPolyType.Points(j).X - tempExtent_UpperLeftPoint_X) * (MapWidth / (tempExtent_LowerRightPoint_X - tempExtent_UpperLeftPoint_X)))
+                        ScreenPoints(currectIndex).X = CSng((tempPolyType.Points(j).X - tempExtent_UpperLeftPoint_X) * (MapWidth / (tempExtent_LowerRightPoint_X - tempExtent_UpperLeftPoint_X)))
                         ' The denominator is negative because the lower Y is below the upper
                         ' Y, so screen Y grows downward. With top 800, bottom 0 and a height
                         ' of 400, Y = 600 gives 100.
-                        TempDataBoolean(currectIndex).Y = CSng((tempPolyType.Points(j).Y - tempExtent_UpperLeftPoint_Y) * (MapHeight / (tempExtent_LowerRightPoint_Y - tempExtent_UpperLeftPoint_Y)))
+                        ScreenPoints(currectIndex).Y = CSng((tempPolyType.Points(j).Y - tempExtent_UpperLeftPoint_Y) * (MapHeight / (tempExtent_LowerRightPoint_Y - tempExtent_UpperLeftPoint_Y)))
                         If MapRotation <> 0.0F Then
                             ' Points are rotated about the screen centre, not the world
                             ' centre, after projection. MapRotation is in degrees.
-                            TempDataBoolean(currectIndex) = RotatePointF(TempDataBoolean(currectIndex), CenterPoint, MapSuite.Geometry.Conversion.DegreesToRadians(MapRotation))
+                            ScreenPoints(currectIndex) = RotatePointF(ScreenPoints(currectIndex), CenterPoint, MapSuite.Geometry.Conversion.DegreesToRadians(MapRotation))
                         End If
                         ' The first and last points are always kept. An inner point is dropped
                         ' when it rounds to the same pixel as the point just before it. For
                         ' example, 10.2,5.1 followed by 10.4,4.9 both round to 10,5, so the
                         ' second point is dropped.
                         If currectIndex > 0 And currectIndex <> tempPolyType.NumberOfPoints - 1 Then
-                            If Math.Round(TempDataBoolean(currectIndex).X, 0) <> Math.Round(TempDataBoolean(currectIndex - 1).X, 0) Or Math.Round(TempDataBoolean(currectIndex).Y, 0) <> Math.Round(TempDataBoolean(currectIndex - 1).Y, 0) Then
-                                tempDataBooleanR.Add(TempDataBoolean(currectIndex))
+                            If Math.Round(ScreenPoints(currectIndex).X, 0) <> Math.Round(ScreenPoints(currectIndex - 1).X, 0) Or Math.Round(ScreenPoints(currectIndex).Y, 0) <> Math.Round(ScreenPoints(currectIndex - 1).Y, 0) Then
+                                KeptScreenPoints.Add(ScreenPoints(currectIndex))
                             End If
                         Else
-                            tempDataBooleanR.Add(TempDataBoolean(currectIndex))
+                            KeptScreenPoints.Add(ScreenPoints(currectIndex))
                         End If
                         currectIndex += 1
                     Next
 
 
-                    Dim newArray(tempDataBooleanR.Count - 1) As GalriLix.Drawing.PointF
-                    tempDataBooleanR.CopyTo(newArray)
+                    Dim newArray(KeptScreenPoints.Count - 1) As GalriLix.Drawing.PointF
+                    KeptScreenPoints.CopyTo(newArray)
 
                     ' mPointsArrays and mSymbolsArrays are always appended together, so one
                     ' index refers to the same record in both.
@@ -613,15 +613,15 @@ Partial Public Class Layer
 
                     ' Selected records skip the pixel thinning and the empty-symbol check, so
                     ' every point of the record is kept.
-                    Dim TempDataBoolean(tempPolyType.NumberOfPoints - 1) As GalriLix.Drawing.PointF
-                    Dim currectIndex As Integer = 0 'idx in ArrayBoolean that increments after every value
+                    Dim ScreenPoints(tempPolyType.NumberOfPoints - 1) As GalriLix.Drawing.PointF
+                    Dim currectIndex As Integer = 0 'index in ScreenPoints that increments after every value
                     For j As Integer = 0 To tempPolyType.NumberOfPoints - 1
-                        TempDataBoolean(currectIndex).X = CSng((tempPolyType.Points(j).X - tempExtent_UpperLeftPoint_X) * (MapWidth / (tempExtent_LowerRightPoint_X - tempExtent_UpperLeftPoint_X)))
-                        TempDataBoolean(currectIndex).Y = CSng((tempPolyType.Points(j).Y - tempExtent_UpperLeftPoint_Y) * (MapHeight / (tempExtent_LowerRightPoint_Y - tempExtent_UpperLeftPoint_Y)))
-                        If MapRotation <> 0.0F Then TempDataBoolean(currectIndex) = RotatePointF(TempDataBoolean(currectIndex), CenterPoint, MapSuite.Geometry.Conversion.DegreesToRadians(MapRotation))
+                        ScreenPoints(currectIndex).X = CSng((tempPolyType.Points(j).X - tempExtent_UpperLeftPoint_X) * (MapWidth / (tempExtent_LowerRightPoint_X - tempExtent_UpperLeftPoint_X)))
+                        ScreenPoints(currectIndex).Y = CSng((tempPolyType.Points(j).Y - tempExtent_UpperLeftPoint_Y) * (MapHeight / (tempExtent_LowerRightPoint_Y - tempExtent_UpperLeftPoint_Y)))
+                        If MapRotation <> 0.0F Then ScreenPoints(currectIndex) = RotatePointF(ScreenPoints(currectIndex), CenterPoint, MapSuite.Geometry.Conversion.DegreesToRadians(MapRotation))
                         currectIndex += 1
                     Next
-                    mSelectedPointsArrays.Add(TempDataBoolean)
+                    mSelectedPointsArrays.Add(ScreenPoints)
                 End If
             Catch ex As System.Exception
 
@@ -629,15 +629,15 @@ Partial Public Class Layer
         Next
     End Sub
 
-    Private aa As Double
-    Private ab As Double
-    Private ac As Double
-    Private ad As Double
-    Private ae As Double
-    Private af As Double
-    Private ag As Double
-    Private ah As Double
-    Private ai As Double
-    Private aj As Double
+    Private mBoxRight As Double
+    Private mBoxBottom As Double
+    Private mSearchLeft As Double
+    Private mSearchTop As Double
+    Private mSearchRight As Double
+    Private mSearchBottom As Double
+    Private mPointX As Double
+    Private mPointY As Double
+    Private mBoxLeft As Double
+    Private mBoxTop As Double
 
 End Class

@@ -337,43 +337,43 @@ Partial Public Class Layer
         Return NewPointF
     End Function
     Private Sub DrawingPointCircle(ByVal G As GalriLix.Drawing.GraphicsX, ByVal PointF As GalriLix.Drawing.PointF, ByVal PointSymbol As PointSymbol)
-        Dim ertul As New System.Drawing.RectangleF()
-        Dim ertulh As New GalriLix.Drawing.PointF()
+        Dim SymbolBounds As New System.Drawing.RectangleF()
+        Dim TopLeft As New GalriLix.Drawing.PointF()
         Try
             ' This is the top-left corner of a Size box centered on the point plus offset:
             ' Size 10 at (50,50) gives the box (45,45,10,10).
-            ertulh.X = PointF.X - PointSymbol.Size / 2.0F + PointSymbol.XOffset
-            ertulh.Y = PointF.Y - PointSymbol.Size / 2.0F + PointSymbol.YOffset
-            ertul = New System.Drawing.RectangleF(ertulh.X, ertulh.Y, PointSymbol.Size, PointSymbol.Size)
+            TopLeft.X = PointF.X - PointSymbol.Size / 2.0F + PointSymbol.XOffset
+            TopLeft.Y = PointF.Y - PointSymbol.Size / 2.0F + PointSymbol.YOffset
+            SymbolBounds = New System.Drawing.RectangleF(TopLeft.X, TopLeft.Y, PointSymbol.Size, PointSymbol.Size)
             If PointSymbol.Pen IsNot Nothing Then
-                G.DrawEllipse(PointSymbol.Pen, ertul)
+                G.DrawEllipse(PointSymbol.Pen, SymbolBounds)
             End If
             ' The fill is painted after the outline, so it lies over it.
             If PointSymbol.Brush IsNot Nothing Then
-                G.FillEllipse(PointSymbol.Brush, ertul)
+                G.FillEllipse(PointSymbol.Brush, SymbolBounds)
             End If
         Catch ex As Exception
             Throw New Exception("Layer.DrawingPointCircle failed.", ex)
         End Try
     End Sub
     Private Sub DrawingPointSquare(ByVal G As GalriLix.Drawing.GraphicsX, ByVal PointF As GalriLix.Drawing.PointF, ByVal PointSymbol As PointSymbol)
-        Dim ertul As New System.Drawing.RectangleF()
-        Dim ertulh As New GalriLix.Drawing.PointF()
+        Dim SymbolBounds As New System.Drawing.RectangleF()
+        Dim TopLeft As New GalriLix.Drawing.PointF()
         Dim RotatedRectanglePoints(3) As GalriLix.Drawing.PointF
         Try
-            ertulh.X = PointF.X - PointSymbol.Size / 2.0F + PointSymbol.XOffset
-            ertulh.Y = PointF.Y - PointSymbol.Size / 2.0F + PointSymbol.YOffset
+            TopLeft.X = PointF.X - PointSymbol.Size / 2.0F + PointSymbol.XOffset
+            TopLeft.Y = PointF.Y - PointSymbol.Size / 2.0F + PointSymbol.YOffset
             If PointSymbol.Rotation = 0.0F Then
-                ertul = New System.Drawing.RectangleF(ertulh.X, ertulh.Y, PointSymbol.Size, PointSymbol.Size)
+                SymbolBounds = New System.Drawing.RectangleF(TopLeft.X, TopLeft.Y, PointSymbol.Size, PointSymbol.Size)
                 If PointSymbol.Pen IsNot Nothing Then
-                    G.DrawRectangle(PointSymbol.Pen, ertul.X, ertul.Y, ertul.Width, ertul.Height)
+                    G.DrawRectangle(PointSymbol.Pen, SymbolBounds.X, SymbolBounds.Y, SymbolBounds.Width, SymbolBounds.Height)
                 End If
                 If PointSymbol.Brush IsNot Nothing Then
-                    G.FillRectangle(PointSymbol.Brush, ertul.X, ertul.Y, ertul.Width, ertul.Height)
+                    G.FillRectangle(PointSymbol.Brush, SymbolBounds.X, SymbolBounds.Y, SymbolBounds.Width, SymbolBounds.Height)
                 End If
             Else
                 ' A nonzero Rotation is drawn as a four-point polygon instead of a rectangle.
-                RotatedRectanglePoints = RotateSquare(ertulh.X, ertulh.Y, PointSymbol.Size, PointSymbol.Size, PointSymbol.Rotation)
+                RotatedRectanglePoints = RotateSquare(TopLeft.X, TopLeft.Y, PointSymbol.Size, PointSymbol.Size, PointSymbol.Rotation)
                 If PointSymbol.Pen IsNot Nothing Then
                     G.DrawPolygon(PointSymbol.Pen, RotatedRectanglePoints)
                 End If
@@ -386,36 +386,36 @@ Partial Public Class Layer
         End Try
     End Sub
     Private Sub DrawingPointTriangle(ByVal G As GalriLix.Drawing.GraphicsX, ByVal PointF As GalriLix.Drawing.PointF, ByVal PointSymbol As PointSymbol)
-        Dim ertulh As New GalriLix.Drawing.PointF()
-        Dim FillRectangles(2) As GalriLix.Drawing.PointF
-        Dim RotatedRectanglePoints(2) As GalriLix.Drawing.PointF
-        Dim rerur As SizeF
-        rerur = New SizeF(PointSymbol.Size, PointSymbol.Size)
+        Dim TopLeft As New GalriLix.Drawing.PointF()
+        Dim TrianglePoints(2) As GalriLix.Drawing.PointF
+        Dim RotatedTrianglePoints(2) As GalriLix.Drawing.PointF
+        Dim SymbolSize As SizeF
+        SymbolSize = New SizeF(PointSymbol.Size, PointSymbol.Size)
         Try
-            ertulh.X = PointF.X - rerur.Width / 2 + PointSymbol.XOffset
-            ertulh.Y = PointF.Y - rerur.Width / 2 + PointSymbol.YOffset
+            TopLeft.X = PointF.X - SymbolSize.Width / 2 + PointSymbol.XOffset
+            TopLeft.Y = PointF.Y - SymbolSize.Width / 2 + PointSymbol.YOffset
             ' The apex is at the top middle and the base runs along the bottom: Size 10 at
             ' (50,50) gives (50,45), (45,55) and (55,55).
-            FillRectangles(0).X = ertulh.X + rerur.Width / 2
-            FillRectangles(0).Y = ertulh.Y
-            FillRectangles(1).X = ertulh.X
-            FillRectangles(1).Y = ertulh.Y + rerur.Height
-            FillRectangles(2).X = ertulh.X + rerur.Width
-            FillRectangles(2).Y = ertulh.Y + rerur.Height
+            TrianglePoints(0).X = TopLeft.X + SymbolSize.Width / 2
+            TrianglePoints(0).Y = TopLeft.Y
+            TrianglePoints(1).X = TopLeft.X
+            TrianglePoints(1).Y = TopLeft.Y + SymbolSize.Height
+            TrianglePoints(2).X = TopLeft.X + SymbolSize.Width
+            TrianglePoints(2).Y = TopLeft.Y + SymbolSize.Height
             If PointSymbol.Rotation = 0.0F Then
                 If PointSymbol.Pen IsNot Nothing Then
-                    G.DrawPolygon(PointSymbol.Pen, FillRectangles)
+                    G.DrawPolygon(PointSymbol.Pen, TrianglePoints)
                 End If
                 If PointSymbol.Brush IsNot Nothing Then
-                    G.FillPolygon(PointSymbol.Brush, FillRectangles)
+                    G.FillPolygon(PointSymbol.Brush, TrianglePoints)
                 End If
             Else
-                RotatedRectanglePoints = RotateTriangle(FillRectangles, PointSymbol.Rotation)
+                RotatedTrianglePoints = RotateTriangle(TrianglePoints, PointSymbol.Rotation)
                 If PointSymbol.Pen IsNot Nothing Then
-                    G.DrawPolygon(PointSymbol.Pen, RotatedRectanglePoints)
+                    G.DrawPolygon(PointSymbol.Pen, RotatedTrianglePoints)
                 End If
                 If PointSymbol.Brush IsNot Nothing Then
-                    G.FillPolygon(PointSymbol.Brush, RotatedRectanglePoints)
+                    G.FillPolygon(PointSymbol.Brush, RotatedTrianglePoints)
                 End If
             End If
         Catch ex As Exception
@@ -423,7 +423,7 @@ Partial Public Class Layer
         End Try
     End Sub
     Private Sub DrawingPointCross(ByVal G As GalriLix.Drawing.GraphicsX, ByVal PointF As GalriLix.Drawing.PointF, ByVal PointSymbol As PointSymbol)
-        Dim ertulh As New GalriLix.Drawing.PointF()
+        Dim TopLeft As New GalriLix.Drawing.PointF()
         Dim CrossLines1(1) As GalriLix.Drawing.PointF
         Dim CrossLines2(1) As GalriLix.Drawing.PointF
         Dim CrossCenterLines1(1) As GalriLix.Drawing.PointF
@@ -432,30 +432,30 @@ Partial Public Class Layer
         Dim RotatedCrossLines2(1) As GalriLix.Drawing.PointF
         Dim RotatedCrossCenterLines1(1) As GalriLix.Drawing.PointF
         Dim RotatedCrossCenterLines2(1) As GalriLix.Drawing.PointF
-        Dim rerur As SizeF
-        rerur = New SizeF(PointSymbol.Size, PointSymbol.Size)
+        Dim SymbolSize As SizeF
+        SymbolSize = New SizeF(PointSymbol.Size, PointSymbol.Size)
         Try
-            ertulh.X = PointF.X - rerur.Width / 2 + PointSymbol.XOffset
-            ertulh.Y = PointF.Y - rerur.Width / 2 + PointSymbol.YOffset
+            TopLeft.X = PointF.X - SymbolSize.Width / 2 + PointSymbol.XOffset
+            TopLeft.Y = PointF.Y - SymbolSize.Width / 2 + PointSymbol.YOffset
             ' The Pen draws two full-size strokes through the center.
-            CrossLines1(0).X = ertulh.X + rerur.Width / 2
-            CrossLines1(0).Y = ertulh.Y
-            CrossLines1(1).X = ertulh.X + rerur.Width / 2
-            CrossLines1(1).Y = ertulh.Y + rerur.Height
-            CrossLines2(0).X = ertulh.X
-            CrossLines2(0).Y = ertulh.Y + rerur.Height / 2
-            CrossLines2(1).X = ertulh.X + rerur.Width
-            CrossLines2(1).Y = ertulh.Y + rerur.Height / 2
+            CrossLines1(0).X = TopLeft.X + SymbolSize.Width / 2
+            CrossLines1(0).Y = TopLeft.Y
+            CrossLines1(1).X = TopLeft.X + SymbolSize.Width / 2
+            CrossLines1(1).Y = TopLeft.Y + SymbolSize.Height
+            CrossLines2(0).X = TopLeft.X
+            CrossLines2(0).Y = TopLeft.Y + SymbolSize.Height / 2
+            CrossLines2(1).X = TopLeft.X + SymbolSize.Width
+            CrossLines2(1).Y = TopLeft.Y + SymbolSize.Height / 2
             ' The inner strokes run from 10% to 90% of Size, e.g. 1 to 9 in a box of 10, so
             ' the Pen strokes show past their ends.
-            CrossCenterLines1(0).X = ertulh.X + rerur.Width / 2
-            CrossCenterLines1(0).Y = ertulh.Y + rerur.Height * 0.1F
-            CrossCenterLines1(1).X = ertulh.X + rerur.Width / 2
-            CrossCenterLines1(1).Y = ertulh.Y + rerur.Height * 0.9F
-            CrossCenterLines2(0).X = ertulh.X + rerur.Width * 0.1F
-            CrossCenterLines2(0).Y = ertulh.Y + rerur.Height / 2
-            CrossCenterLines2(1).X = ertulh.X + rerur.Width * 0.9F
-            CrossCenterLines2(1).Y = ertulh.Y + rerur.Height / 2
+            CrossCenterLines1(0).X = TopLeft.X + SymbolSize.Width / 2
+            CrossCenterLines1(0).Y = TopLeft.Y + SymbolSize.Height * 0.1F
+            CrossCenterLines1(1).X = TopLeft.X + SymbolSize.Width / 2
+            CrossCenterLines1(1).Y = TopLeft.Y + SymbolSize.Height * 0.9F
+            CrossCenterLines2(0).X = TopLeft.X + SymbolSize.Width * 0.1F
+            CrossCenterLines2(0).Y = TopLeft.Y + SymbolSize.Height / 2
+            CrossCenterLines2(1).X = TopLeft.X + SymbolSize.Width * 0.9F
+            CrossCenterLines2(1).Y = TopLeft.Y + SymbolSize.Height / 2
             If PointSymbol.Rotation = 0.0F Then
                 If PointSymbol.Pen IsNot Nothing Then
                     G.DrawLine(PointSymbol.Pen, CrossLines1(0), CrossLines1(1))
@@ -488,7 +488,7 @@ Partial Public Class Layer
     Private Sub DrawingPointCharacter(ByVal G As GalriLix.Drawing.GraphicsX, ByVal PointF As GalriLix.Drawing.PointF,
                                       ByVal PointSymbol As PointSymbol, ByVal PixelFontSize As Double)
         Dim TextCenter As New GalriLix.Drawing.PointF() 'The center of the text as though it were a rectangle
-        Dim ertuData As New GalriLix.Drawing.PointF() 'The upper left corner of the text as though it were a rectangle
+        Dim TextTopLeft As New GalriLix.Drawing.PointF() 'The upper left corner of the text as though it were a rectangle
         Dim newImageDraw As New GalriLix.Drawing.PointF()
         Try
             Dim ActualFontWidth As Single = CType(PixelFontSize, Single)
@@ -497,29 +497,29 @@ Partial Public Class Layer
             TextCenter.Y = PointF.Y + PointSymbol.YOffset
             newImageDraw.X = CType(TextCenter.X - PixelFontSize / 2, Single)
             newImageDraw.Y = CType(TextCenter.Y - PixelFontSize / 2, Single)
-            ertuData.X = CType(PointF.X - PixelFontSize / 2 + PointSymbol.XOffset, Single)
-            ertuData.Y = CType(PointF.Y - PixelFontSize / 2 + PointSymbol.YOffset, Single)
+            TextTopLeft.X = CType(PointF.X - PixelFontSize / 2 + PointSymbol.XOffset, Single)
+            TextTopLeft.Y = CType(PointF.Y - PixelFontSize / 2 + PointSymbol.YOffset, Single)
             If PointSymbol.Rotation = 0.0F Then
                 ' Only Brush-drawn characters are supported, and a Pen raises an exception.
                 ' The character drawn is the one whose code is CharacterIndex.
                 If PointSymbol.Pen Is Nothing Then
-                    G.DrawString(Convert.ToChar(PointSymbol.CharacterIndex), PointSymbol.Font, PointSymbol.Brush, ertuData.X, ertuData.Y)
+                    G.DrawString(Convert.ToChar(PointSymbol.CharacterIndex), PointSymbol.Font, PointSymbol.Brush, TextTopLeft.X, TextTopLeft.Y)
                 Else
                     Throw New Exception("Layer.DrawingPointCharacter does not support Pens on PocketPC")
                 End If
             Else
-                Dim Hangle As Double
+                Dim DiagonalAngle As Double
                 Dim distance As Double
-                Dim ic As Double
+                Dim ReverseAngle As Double
                 Dim RadiantAngle As Double = Conversion.DegreesToRadians(PointSymbol.Rotation)
                 ' c1 and c2 shift the origin so that, after turning about it, the glyph box
                 ' stays where it sits unrotated. They are 0 at 0 degrees; for a 20-pixel font
                 ' at 90 degrees c1 is 20 and c2 is 0.
-                Hangle = Math.Atan(ActualFontWidth / ActualFontHeight)
+                DiagonalAngle = Math.Atan(ActualFontWidth / ActualFontHeight)
                 distance = Math.Sqrt((Math.Pow(ActualFontWidth, 2) + Math.Pow(ActualFontHeight, 2)) / 4)
-                ic = 2 * Math.PI - RadiantAngle
-                Dim c1 As Double = ActualFontWidth / 2 - distance * Math.Sin(Hangle + ic)
-                Dim c2 As Double = ActualFontHeight / 2 - distance * Math.Cos(Hangle + ic)
+                ReverseAngle = 2 * Math.PI - RadiantAngle
+                Dim c1 As Double = ActualFontWidth / 2 - distance * Math.Sin(DiagonalAngle + ReverseAngle)
+                Dim c2 As Double = ActualFontHeight / 2 - distance * Math.Cos(DiagonalAngle + ReverseAngle)
                 G.TranslateTransform((newImageDraw.X + c1), (newImageDraw.Y + c2))
                 G.RotateTransform(PointSymbol.Rotation)
 
@@ -554,17 +554,17 @@ Partial Public Class Layer
                 ' The Single corner is rounded to whole pixels to build the Point.
                 G.DrawImage(PointSymbol.BitMap, New System.Drawing.Point(newImageDraw.X, newImageDraw.Y))
             Else
-                Dim Hangle As Double
+                Dim DiagonalAngle As Double
                 Dim distance As Double
-                Dim ic As Double
+                Dim ReverseAngle As Double
                 Dim RadiantAngle As Double = Conversion.DegreesToRadians(PointSymbol.Rotation)
                 ' This is the same origin shift as for characters, using the bitmap's own
                 ' width and height; at 0 degrees c1 and c2 are 0.
-                Hangle = Math.Atan(imageWidth / imageHeight)
+                DiagonalAngle = Math.Atan(imageWidth / imageHeight)
                 distance = Math.Sqrt((Math.Pow(imageWidth, 2) + Math.Pow(imageHeight, 2)) / 4)
-                ic = 2 * Math.PI - RadiantAngle
-                Dim c1 As Double = imageWidth / 2 - distance * Math.Sin(Hangle + ic)
-                Dim c2 As Double = imageHeight / 2 - distance * Math.Cos(Hangle + ic)
+                ReverseAngle = 2 * Math.PI - RadiantAngle
+                Dim c1 As Double = imageWidth / 2 - distance * Math.Sin(DiagonalAngle + ReverseAngle)
+                Dim c2 As Double = imageHeight / 2 - distance * Math.Cos(DiagonalAngle + ReverseAngle)
                 G.TranslateTransform(newImageDraw.X + c1, newImageDraw.Y + c2)
                 G.RotateTransform(PointSymbol.Rotation)
                 G.DrawImage(PointSymbol.BitMap, New System.Drawing.Point(0, 0))

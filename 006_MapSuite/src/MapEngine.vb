@@ -411,7 +411,7 @@ Public Class MapEngine
     ''' labeler returns, so a labeler must not keep them.
     ''' </summary>
     Private Sub DrawLabelsPointType(ByVal Layer As Layer, ByVal RecordNumbers() As Int32, ByVal CurrentThreshold As Threshold, ByRef LabeledAreas As SimplePolygonF(), ByVal G As GraphicsX)
-        Dim recordNumber As Int32
+        Dim recordIndex As Int32
 
         Dim symbolsArray(RecordNumbers.Length - 1) As Array
         Dim labelsArray(RecordNumbers.Length - 1) As Array
@@ -437,10 +437,10 @@ Public Class MapEngine
                 Next
             End If
             If NonSelectedRecords Is Nothing = False Then
-                For recordNumber = 0 To NonSelectedRecords.Length - 1
-                    symbolsArray(labelIndex) = Layer.GetSymbolsArrayBasedOnRenderers(CurrentThreshold.SymbolRenderers, NonSelectedRecords(recordNumber) - 1)
-                    labelsArray(labelIndex) = Layer.GetTextSymbolsBasedOnRenderers(CurrentThreshold.LabelRenderers, NonSelectedRecords(recordNumber) - 1)
-                    pointArray(labelIndex) = Layer.ShapeFileFunctions.QueryPointByRecordNumber(NonSelectedRecords(recordNumber) - 1).ToScreenPointF(mCurrentExtent, mMapWidth, mMapHeight)
+                For recordIndex = 0 To NonSelectedRecords.Length - 1
+                    symbolsArray(labelIndex) = Layer.GetSymbolsArrayBasedOnRenderers(CurrentThreshold.SymbolRenderers, NonSelectedRecords(recordIndex) - 1)
+                    labelsArray(labelIndex) = Layer.GetTextSymbolsBasedOnRenderers(CurrentThreshold.LabelRenderers, NonSelectedRecords(recordIndex) - 1)
+                    pointArray(labelIndex) = Layer.ShapeFileFunctions.QueryPointByRecordNumber(NonSelectedRecords(recordIndex) - 1).ToScreenPointF(mCurrentExtent, mMapWidth, mMapHeight)
                     labelIndex += 1
                 Next
             End If
@@ -452,10 +452,10 @@ Public Class MapEngine
                 Next
             End If
         Else
-            For recordNumber = 0 To RecordNumbers.Length - 1
-                symbolsArray(recordNumber) = Layer.GetSymbolsArrayBasedOnRenderers(CurrentThreshold.SymbolRenderers, RecordNumbers(recordNumber) - 1)
-                labelsArray(recordNumber) = Layer.GetTextSymbolsBasedOnRenderers(CurrentThreshold.LabelRenderers, RecordNumbers(recordNumber) - 1)
-                pointArray(recordNumber) = Layer.ShapeFileFunctions.QueryPointByRecordNumber(RecordNumbers(recordNumber) - 1).ToScreenPointF(mCurrentExtent, mMapWidth, mMapHeight)
+            For recordIndex = 0 To RecordNumbers.Length - 1
+                symbolsArray(recordIndex) = Layer.GetSymbolsArrayBasedOnRenderers(CurrentThreshold.SymbolRenderers, RecordNumbers(recordIndex) - 1)
+                labelsArray(recordIndex) = Layer.GetTextSymbolsBasedOnRenderers(CurrentThreshold.LabelRenderers, RecordNumbers(recordIndex) - 1)
+                pointArray(recordIndex) = Layer.ShapeFileFunctions.QueryPointByRecordNumber(RecordNumbers(recordIndex) - 1).ToScreenPointF(mCurrentExtent, mMapWidth, mMapHeight)
             Next
         End If
 

@@ -57,25 +57,25 @@ Public Class ThresholdCollection
             ' same position in Keys. Hashtable enumerates both in the same bucket order while
             ' it is unchanged. For example, if values enumerate as A, B, C and B is the
             ' target, count is 1 and the second key is removed.
-            Dim testRegion As Threshold
+            Dim currentThreshold As Threshold
             Dim count As Integer = 0
-            For Each testRegion In mKeys.Values
-                If testRegion.Equals(Threshold) Then
+            For Each currentThreshold In mKeys.Values
+                If currentThreshold.Equals(Threshold) Then
                     Exit For
                 End If
                 count += 1
             Next
 
-            Dim card As Integer = 0
+            Dim keyIndex As Integer = 0
             Dim key As String
             For Each key In mKeys.Keys
-                If card = count Then
+                If keyIndex = count Then
                     mKeys.Remove(key)
                     ' Return stops after one key. A threshold stored under two keys keeps the
                     ' later one.
                     Return
                 End If
-                card += 1
+                keyIndex += 1
             Next
         End If
     End Sub
@@ -246,23 +246,23 @@ Public Class ThresholdCollection
         ElseIf mKeys.ContainsValue(value) Then
             ' Same positional lookup as in Remove(Threshold). The value's index in Values
             ' selects the key at that index in Keys.
-            Dim testRegion As Threshold
+            Dim currentThreshold As Threshold
             Dim count As Integer = 0
-            For Each testRegion In mKeys.Values
-                If testRegion.Equals(value) Then
+            For Each currentThreshold In mKeys.Values
+                If currentThreshold.Equals(value) Then
                     Exit For
                 End If
                 count += 1
             Next
 
-            Dim card As Integer = 0
+            Dim keyIndex As Integer = 0
             Dim key As String
             For Each key In mKeys.Keys
-                If card = count Then
+                If keyIndex = count Then
                     mKeys.Remove(key)
                     Return
                 End If
-                card += 1
+                keyIndex += 1
             Next
         End If
     End Sub

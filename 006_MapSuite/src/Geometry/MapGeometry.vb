@@ -2590,7 +2590,7 @@ Friend Class MapGeometry
         Dim ClippedPolygon As PolygonF
         Dim SimpleClippedPolygon As SimplePolygonF
         Dim i, Counter As Integer
-        Dim Testing As Boolean
+        Dim HasPartOutside As Boolean
 
         ClippedPolygon = New PolygonF
         SimpleClippedPolygon = New SimplePolygonF
@@ -2599,11 +2599,11 @@ Friend Class MapGeometry
                 ' checking if completly outside
                 For i = 0 To PolygonF.Parts.GetLength(0) - 1
                     If Not AreAllPointFsInsideRectangleF(PolygonF.Parts(i).Points, RectangleF) Then
-                        Testing = True
+                        HasPartOutside = True
                         Exit For
                     End If
                 Next i
-                If Testing Then
+                If HasPartOutside Then
                     For Counter = 0 To PolygonF.Parts.GetLength(0) - 1
                         ReDim Preserve ClippedPolygon.Parts(Counter)
                         ClippedPolygon.Parts(Counter) = PolygonF.Parts(Counter)
