@@ -95,9 +95,7 @@ Public Class BaseMapShapeCollection
     ''' </summary>
     Default Public Overloads ReadOnly Property Item(ByVal Key As String) As BaseMapShape
         Get
-            Dim BaseMapShape As BaseMapShape
-            BaseMapShape = CType(mKeys.Item(Key), BaseMapShape)
-            Return BaseMapShape
+            Return CType(mKeys.Item(Key), BaseMapShape)
         End Get
     End Property
 

@@ -78,9 +78,7 @@ Public Class DynamicLayerCollection
     ''' </summary>
     Default Public Overloads ReadOnly Property Item(ByVal Key As String) As DynamicLayer
         Get
-            Dim DynamicLayer As DynamicLayer
-            DynamicLayer = CType(mKeys.Item(Key), DynamicLayer)
-            Return DynamicLayer
+            Return CType(mKeys.Item(Key), DynamicLayer)
         End Get
     End Property
 

@@ -73,13 +73,11 @@ Public Class LabelRendererBaseCollection
     End Property
 
     Public Function ContainsKey(ByVal Key As String) As Boolean
-        Dim bools As Boolean = mKeys.ContainsKey(Key)
-        Return bools
+        Return mKeys.ContainsKey(Key)
     End Function
 
     Public Function ContainsValue(ByVal LabelRendererBase As LabelRendererBase) As Boolean
-        Dim bools As Boolean = mKeys.ContainsValue(LabelRendererBase)
-        Return bools
+        Return mKeys.ContainsValue(LabelRendererBase)
     End Function
 
     Public Sub InsertBefore(ByVal BeforeLabelRendererBase As LabelRendererBase, ByVal LabelRendererBase As LabelRendererBase)

@@ -75,13 +75,11 @@ Public Class LabelValueCollection
     End Property
 
     Public Function ContainsKey(ByVal Key As String) As Boolean
-        Dim bools As Boolean = mKeys.ContainsKey(Key)
-        Return bools
+        Return mKeys.ContainsKey(Key)
     End Function
 
     Public Function ContainsValue(ByVal LabelValue As LabelValueRenderer.LabelValue) As Boolean
-        Dim bools As Boolean = mKeys.ContainsValue(LabelValue)
-        Return bools
+        Return mKeys.ContainsValue(LabelValue)
     End Function
 
     Public Sub InsertBefore(ByVal BeforeLabelValue As LabelValueRenderer.LabelValue, ByVal LabelValue As LabelValueRenderer.LabelValue)

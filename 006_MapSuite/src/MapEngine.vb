@@ -958,8 +958,7 @@ Public Class MapEngine
                 End If
             Next index
         End If
-        Dim newExtent As RectangleR = New RectangleR(newLeft, newTop, newRight, newBottom)
-        Return newExtent
+        Return New RectangleR(newLeft, newTop, newRight, newBottom)
     End Function
 
     ''' <summary>

@@ -458,10 +458,10 @@ Friend Class ShapeFile
       Else
          BinaryWriter.Write(CType(ShapeType, Integer))
       End If
-      BinaryWriter.Write(CDbl(BoundingBox.UpperLeftPoint.X))
-      BinaryWriter.Write(CDbl(BoundingBox.LowerRightPoint.Y))
-      BinaryWriter.Write(CDbl(BoundingBox.LowerRightPoint.X))
-      BinaryWriter.Write(CDbl(BoundingBox.UpperLeftPoint.Y))
+      BinaryWriter.Write(BoundingBox.UpperLeftPoint.X)
+      BinaryWriter.Write(BoundingBox.LowerRightPoint.Y)
+      BinaryWriter.Write(BoundingBox.LowerRightPoint.X)
+      BinaryWriter.Write(BoundingBox.UpperLeftPoint.Y)
       BinaryWriter.Write(CDbl(0))
       BinaryWriter.Write(CDbl(0))
       BinaryWriter.Write(CDbl(0))
@@ -488,10 +488,10 @@ Friend Class ShapeFile
       Else
          SHXBinaryWriter.Write(CType(ShapeType, Integer))
       End If
-      SHXBinaryWriter.Write(CDbl(BoundingBox.UpperLeftPoint.X))
-      SHXBinaryWriter.Write(CDbl(BoundingBox.LowerRightPoint.Y))
-      SHXBinaryWriter.Write(CDbl(BoundingBox.LowerRightPoint.X))
-      SHXBinaryWriter.Write(CDbl(BoundingBox.UpperLeftPoint.Y))
+      SHXBinaryWriter.Write(BoundingBox.UpperLeftPoint.X)
+      SHXBinaryWriter.Write(BoundingBox.LowerRightPoint.Y)
+      SHXBinaryWriter.Write(BoundingBox.LowerRightPoint.X)
+      SHXBinaryWriter.Write(BoundingBox.UpperLeftPoint.Y)
       SHXBinaryWriter.Write(CDbl(0))
       SHXBinaryWriter.Write(CDbl(0))
       SHXBinaryWriter.Write(CDbl(0))

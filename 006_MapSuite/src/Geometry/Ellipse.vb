@@ -167,8 +167,7 @@ Partial Public Class Ellipse
 
     Public Overrides ReadOnly Property Perimeter(ByVal ShapeUnit As MapLengthUnits, ByVal DisplayUnit As MapLengthUnits) As Double
         Get
-            Dim PerimeterValue As Double = ToPolygon.Perimeter(ShapeUnit, DisplayUnit)
-            Return PerimeterValue
+            Return ToPolygon.Perimeter(ShapeUnit, DisplayUnit)
         End Get
     End Property
 

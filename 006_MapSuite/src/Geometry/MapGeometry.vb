@@ -1208,7 +1208,7 @@ Friend Class MapGeometry
             CrossingPoints = GetCrossingPoints(Polygon, PointShape)
 
             'Does it pass through an odd or even amount of polygon boundaries?
-            Residue = Math.IEEERemainder(CDbl(CrossingPoints.Count), 2)
+            Residue = Math.IEEERemainder(CrossingPoints.Count, 2)
 
             ' IEEERemainder is nonzero for every odd count. For 3 crossings, 3/2 = 1.5 rounds to
             ' 2, giving 3 - 4 = -1. With zero crossings or any even count the point is outside.

@@ -1064,7 +1064,7 @@ Namespace Geometry
         Public Overrides Sub Rotate(ByVal PivotPointShape As PointShape, ByVal DegreeAngle As Single)
             ' DegreeAngle is converted once, and every vertex of every line is turned about the
             ' same pivot.
-            Dim Radian As Double = Conversion.DegreesToRadians(CDbl(DegreeAngle))
+            Dim Radian As Double = Conversion.DegreesToRadians(DegreeAngle)
             For Each Line As LineShape In Me.Lines
                 For Each Point As PointShape In Line.Points
                     Dim mDistance As Double = MapGeometry.GetDistanceBetweenTwoPointShapes(Point, PivotPointShape)

@@ -116,9 +116,7 @@ Namespace Geometry
 
 #Region "Methods"
         Public Function GetClosestPointTo(ByVal ShapesUnit As MapLengthUnits, ByVal BaseShape As BaseShape) As PointShape
-            Dim ClosestPointShape As PointShape
-            ClosestPointShape = GetClosestPointToBaseShape(ShapesUnit, BaseShape)
-            Return ClosestPointShape
+            Return GetClosestPointToBaseShape(ShapesUnit, BaseShape)
         End Function
 
         ''' <summary>

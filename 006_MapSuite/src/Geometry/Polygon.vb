@@ -1733,9 +1733,7 @@ Namespace Geometry
         End Function
 
         Private Function ContainsPointShape(ByVal Point As PointShape) As Boolean
-            Dim IsContained As Boolean
-            IsContained = MapGeometry.DoesPolygonContainsPointShape(Me, Point)
-            Return IsContained
+            Return MapGeometry.DoesPolygonContainsPointShape(Me, Point)
         End Function
 
         Private Function ContainsMultiPoint(ByVal MultiPoint As MultiPoint) As Boolean

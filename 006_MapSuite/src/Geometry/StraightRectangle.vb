@@ -128,17 +128,13 @@ Public Class StraightRectangle
     ''' </summary>
     Public ReadOnly Property Width() As Double
         Get
-            Dim ReturnValue As Double
-            ReturnValue = mLowerRightPoint.X - mUpperLeftPoint.X
-            Return ReturnValue
+            Return mLowerRightPoint.X - mUpperLeftPoint.X
         End Get
     End Property
 
     Public ReadOnly Property Height() As Double
         Get
-            Dim ReturnValue As Double
-            ReturnValue = mUpperLeftPoint.Y - mLowerRightPoint.Y
-            Return ReturnValue
+            Return mUpperLeftPoint.Y - mLowerRightPoint.Y
         End Get
     End Property
 

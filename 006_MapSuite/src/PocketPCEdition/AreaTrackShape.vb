@@ -33,17 +33,13 @@ Namespace PocketPCEdition
         ''' </summary>
         Default Public Overridable ReadOnly Property Area(ByVal AreaUnit As MapAreaUnits) As Double
             Get
-                Dim dblArea As Double
-                dblArea = Conversion.ConvertMeasureUnits(mArea, MapAreaUnits.squaremetres, AreaUnit)
-                Return dblArea
+                Return Conversion.ConvertMeasureUnits(mArea, MapAreaUnits.squaremetres, AreaUnit)
             End Get
         End Property
 
         Public Overridable ReadOnly Property Perimeter(ByVal Unit As MapLengthUnits) As Double
             Get
-                Dim dblPerimeter As Double
-                dblPerimeter = Conversion.ConvertMeasureUnits(mPerimeter, MapLengthUnits.metres, Unit)
-                Return dblPerimeter
+                Return Conversion.ConvertMeasureUnits(mPerimeter, MapLengthUnits.metres, Unit)
             End Get
         End Property
 

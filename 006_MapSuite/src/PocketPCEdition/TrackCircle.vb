@@ -24,9 +24,7 @@ Namespace PocketPCEdition
 
         Default Public ReadOnly Property Radius(ByVal Unit As MapLengthUnits) As Double
             Get
-                Dim CircleRadius As Double
-                CircleRadius = Conversion.ConvertMeasureUnits(mRadius, MapLengthUnits.metres, Unit)
-                Return CircleRadius
+                Return Conversion.ConvertMeasureUnits(mRadius, MapLengthUnits.metres, Unit)
             End Get
         End Property
 

@@ -14,17 +14,13 @@ Namespace PocketPCEdition
         ''' </summary>
         Default Public ReadOnly Property HorizontalRadius(ByVal Unit As MapLengthUnits) As Double
             Get
-                Dim Radius As Double
-                Radius = Conversion.ConvertMeasureUnits(mHorizontalRadius, MapLengthUnits.metres, Unit)
-                Return Radius
+                Return Conversion.ConvertMeasureUnits(mHorizontalRadius, MapLengthUnits.metres, Unit)
             End Get
         End Property
 
         Public ReadOnly Property VericalRadius(ByVal Unit As MapLengthUnits) As Double
             Get
-                Dim Radius As Double
-                Radius = Conversion.ConvertMeasureUnits(mVerticalRadius, MapLengthUnits.metres, Unit)
-                Return Radius
+                Return Conversion.ConvertMeasureUnits(mVerticalRadius, MapLengthUnits.metres, Unit)
             End Get
         End Property
 
