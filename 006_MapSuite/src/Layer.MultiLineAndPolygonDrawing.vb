@@ -244,7 +244,7 @@ Partial Public Class Layer
                         If Symbols.Length <> 0 Then
                             'We have a symbol so add this RecordNumber to mIsVisible
                             mIsVisible.Add(RecordNumbers(i), RecordNumbers(i))
-                            If MultiObject.NumberOfParts > 1 Then   'QC#143842
+                            If MultiObject.NumberOfParts > 1 Then
                                 For ii = 0 To Symbols.Length - 1
                                     Try
                                         'We have multiparts so draw those rather than just one area
@@ -303,7 +303,7 @@ Partial Public Class Layer
 
             For i = 0 To RecordNumbersToBeDrawn.GetLength(0) - 1
                 MultiObject = Me.ShapeFileFunctions.QueryPolyTypeByRecordNumberFast(RecordNumbersToBeDrawn(i) - 1)
-                If MultiObject.NumberOfParts > 1 Then   'QC#143842
+                If MultiObject.NumberOfParts > 1 Then
                     Try
                         'We have multiparts so draw those rather than just one area
                         DrawMultiPartPolygonLayerRecord(MultiObject, SelectSymbols, MapWidth, MapHeight, ULx, ULy, LRx, LRy, G, MapRotation)

@@ -119,8 +119,7 @@ Public Class ScaleBar : Implements IDisposable
    Private mMaxWidth As Integer
 
    ''' <summary>
-   ''' Besides being the minimum tick offset, LOWERX supplies the literal 30 in the v30 formulas
-   ''' of UpdateScale. Changing it also moves the 30-unit tick.
+   ''' The minimum tick offset.
    ''' </summary>
    Private Const LOWERX As Integer = 30
    ''' <summary>
@@ -128,8 +127,7 @@ Public Class ScaleBar : Implements IDisposable
    ''' </summary>
    Private Const INCREMENTGAP As Integer = 35
    ''' <summary>
-   ''' LEFTSTART is the corner margin and the gap from Location to the zero tick. It is also the
-   ''' literal 10 in the v10 formulas, so changing it changes the 10-unit tick.
+   ''' LEFTSTART is the corner margin and the gap from Location to the zero tick.
    ''' </summary>
    Private Const LEFTSTART As Integer = 10
    Private Const YPOSITION As Integer = 25
@@ -140,8 +138,7 @@ Public Class ScaleBar : Implements IDisposable
    Private Const FONTSIZE As Integer = 9
 
    ''' <summary>
-   ''' BARSCALEWIDTH places the bar in the right-hand corners. It is also the literal 400 in the
-   ''' v400 formulas.
+   ''' BARSCALEWIDTH places the bar in the right-hand corners.
    ''' </summary>
    Private Const BARSCALEWIDTH As Integer = 400
    Private Const BARSCALEHEIGHT As Integer = 32
@@ -362,15 +359,15 @@ Public Class ScaleBar : Implements IDisposable
             ' covering 1000 ft gives v100 = 100 * 392 / 1000 = 39.2 and v10 = 3.92, and the
             ' filter later drops v10. A zero BarLength makes every value infinite or NaN. These
             ' then fail the range test, so no exception is raised.
-            mFeetValues.v10 = (LEFTSTART * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.feet)
+            mFeetValues.v10 = (10 * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.feet)
             mFeetValues.v20 = (20 * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.feet)
-            mFeetValues.v30 = (LOWERX * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.feet)
+            mFeetValues.v30 = (30 * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.feet)
             mFeetValues.v40 = (40 * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.feet)
             mFeetValues.v50 = (50 * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.feet)
             mFeetValues.v100 = (100 * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.feet)
             mFeetValues.v200 = (200 * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.feet)
             mFeetValues.v300 = (300 * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.feet)
-            mFeetValues.v400 = (BARSCALEWIDTH * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.feet)
+            mFeetValues.v400 = (400 * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.feet)
             mFeetValues.v500 = (500 * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.feet)
             mFeetValues.v1000 = (1000 * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.feet)
             mFeetValues.v2000 = (2000 * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.feet)
@@ -385,30 +382,30 @@ Public Class ScaleBar : Implements IDisposable
             mMilesValues.v3 = (3 * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.miles)
             mMilesValues.v4 = (4 * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.miles)
             mMilesValues.v5 = (5 * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.miles)
-            mMilesValues.v10 = (LEFTSTART * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.miles)
+            mMilesValues.v10 = (10 * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.miles)
             mMilesValues.v20 = (20 * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.miles)
-            mMilesValues.v30 = (LOWERX * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.miles)
+            mMilesValues.v30 = (30 * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.miles)
             mMilesValues.v40 = (40 * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.miles)
             mMilesValues.v50 = (50 * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.miles)
             mMilesValues.v100 = (100 * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.miles)
             mMilesValues.v200 = (200 * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.miles)
             mMilesValues.v300 = (300 * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.miles)
-            mMilesValues.v400 = (BARSCALEWIDTH * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.miles)
+            mMilesValues.v400 = (400 * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.miles)
             mMilesValues.v500 = (500 * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.miles)
             mMilesValues.v1000 = (1000 * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.miles)
             mMilesValues.v2000 = (2000 * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.miles)
             mMilesValues.v4000 = (4000 * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.miles)
 
          Case UnitSystem.Metric
-            mMetersValues.v10 = (LEFTSTART * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.metres)
+            mMetersValues.v10 = (10 * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.metres)
             mMetersValues.v20 = (20 * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.metres)
-            mMetersValues.v30 = (LOWERX * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.metres)
+            mMetersValues.v30 = (30 * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.metres)
             mMetersValues.v40 = (40 * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.metres)
             mMetersValues.v50 = (50 * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.metres)
             mMetersValues.v100 = (100 * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.metres)
             mMetersValues.v200 = (200 * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.metres)
             mMetersValues.v300 = (300 * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.metres)
-            mMetersValues.v400 = (BARSCALEWIDTH * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.metres)
+            mMetersValues.v400 = (400 * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.metres)
             mMetersValues.v500 = (500 * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.metres)
             mMetersValues.v1000 = (1000 * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.metres)
 
@@ -417,15 +414,15 @@ Public Class ScaleBar : Implements IDisposable
             mKiloMetersValues.v3 = (3 * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.kilometres)
             mKiloMetersValues.v4 = (4 * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.kilometres)
             mKiloMetersValues.v5 = (5 * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.kilometres)
-            mKiloMetersValues.v10 = (LEFTSTART * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.kilometres)
+            mKiloMetersValues.v10 = (10 * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.kilometres)
             mKiloMetersValues.v20 = (20 * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.kilometres)
-            mKiloMetersValues.v30 = (LOWERX * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.kilometres)
+            mKiloMetersValues.v30 = (30 * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.kilometres)
             mKiloMetersValues.v40 = (40 * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.kilometres)
             mKiloMetersValues.v50 = (50 * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.kilometres)
             mKiloMetersValues.v100 = (100 * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.kilometres)
             mKiloMetersValues.v200 = (200 * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.kilometres)
             mKiloMetersValues.v300 = (300 * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.kilometres)
-            mKiloMetersValues.v400 = (BARSCALEWIDTH * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.kilometres)
+            mKiloMetersValues.v400 = (400 * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.kilometres)
             mKiloMetersValues.v500 = (500 * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.kilometres)
             mKiloMetersValues.v1000 = (1000 * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.kilometres)
             mKiloMetersValues.v2000 = (2000 * Width) / Conversion.ConvertMeasureUnits(BarLength, MapUnit, MapLengthUnits.kilometres)

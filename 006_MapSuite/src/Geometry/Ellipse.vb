@@ -787,7 +787,7 @@ Partial Public Class Ellipse
     Private Function IntersectsEllipse(ByVal Ellipse As Ellipse) As Boolean
         ' Uses a 16-step-per-quarter polygon of this ellipse, so contact near the outline is
         ' judged against that approximation.
-        Return Me.ToPolygon(16).Intersects(Ellipse)
+        Return Me.ToPolygon(QUATERVERTEX).Intersects(Ellipse)
     End Function
 
     Private Function IntersectsStraightRectangle(ByVal StraightRectangle As StraightRectangle) As Boolean
@@ -1001,9 +1001,9 @@ Partial Public Class Ellipse
         ' Whichever ellipse is narrower is turned into a 16-step polygon and crossed against the
         ' other. The crossing points therefore lie on that polygonal approximation.
         If Width < Ellipse.Width Then
-            Return Me.ToPolygon(16).GetCrossings(Ellipse)
+            Return Me.ToPolygon(QUATERVERTEX).GetCrossings(Ellipse)
         Else
-            Return GetCrossingsPolygon(Ellipse.ToPolygon(16))
+            Return GetCrossingsPolygon(Ellipse.ToPolygon(QUATERVERTEX))
         End If
     End Function
 

@@ -18,7 +18,7 @@ Public Class TrackLine
     ''' An upper bound of 1000 gives 1001 slots. A vertex past that throws inside AddVertex, and its
     ''' catch ends forming.
     ''' </summary>
-    Friend mLinePointsConst(1000) As PointF
+    Friend mLinePointsConst(MAXVERTEX) As PointF
     Friend mInitX As Integer
     Friend mInitY As Integer
     Friend mTotalPoints As Integer

@@ -11,7 +11,7 @@ Namespace PocketPCEdition
         ''' Vertices are stored at indices 0 to 1000, so there are 1001 slots. The 1002nd tap throws
         ''' inside AddVertex's Try, and its Catch stops forming.
         ''' </summary>
-        Friend mPolyPointsConst(1000) As GalriLix.Drawing.PointF
+        Friend mPolyPointsConst(MAXVERTEX) As GalriLix.Drawing.PointF
         Friend mInitX As Integer
         Friend mInitY As Integer
         Friend mTotalPoints As Integer
