@@ -17,12 +17,12 @@ namespace MapSuiteCommon
             [MethodImpl(MethodImplOptions.Synchronized)]
             add
             {
-                OverrideStream = (OverrideStreamHandler)OverrideStream + value;
+                OverrideStream = OverrideStream + value;
             }
             [MethodImpl(MethodImplOptions.Synchronized)]
             remove
             {
-                OverrideStream = (OverrideStreamHandler)OverrideStream - value;
+                OverrideStream = OverrideStream - value;
             }
         }
 
@@ -31,12 +31,12 @@ namespace MapSuiteCommon
             [MethodImpl(MethodImplOptions.Synchronized)]
             add
             {
-                OverrideExists = (OverrideFileExistsHandler)OverrideExists + value;
+                OverrideExists = OverrideExists + value;
             }
             [MethodImpl(MethodImplOptions.Synchronized)]
             remove
             {
-                OverrideExists = (OverrideFileExistsHandler)OverrideExists - value;
+                OverrideExists = OverrideExists - value;
             }
         }
 

@@ -230,16 +230,16 @@ namespace MapSuiteRTree
 		/// in a node not yet opened.
 		/// </summary>
 		private void GetNearest(Node node, POINT p, double nearest, int nMax,
-			ref ArrayList nodeStack, ref ArrayList candidateStack, ref ArrayList resuLtStack)
+			ref ArrayList nodeStack, ref ArrayList candidateStack, ref ArrayList resultStack)
 		{
 			if (node.IsLeaf())
 			{
-				AddToCandiateStack(node, p, ref candidateStack);
+				AddToCandidateStack(node, p, ref candidateStack);
 				/*Add all items from candidate stack
                     that are closer than the nearest, that are remaining
                     until enough items from the candidatestack to fill resultstack
                     till candidatestack is empty */
-				AddCandiatesToResuLbStack(ref candidateStack, ref resuLtStack, nMax, nearest);
+				AddCandidatesToResultStack(ref candidateStack, ref resultStack, nMax, nearest);
 				return;
 			}
 			/* With the node stack contain all children, order them by mindist
@@ -248,7 +248,7 @@ namespace MapSuiteRTree
 			AddNodeToNodeStack(ref nodeStack, node, p);
 			// Pops the closest node. The bound becomes infinity when the queue is empty, since
 			// nothing unopened can then be closer.
-			while (nodeStack.Count > 0 && resuLtStack.Count < nMax)
+			while (nodeStack.Count > 0 && resultStack.Count < nMax)
 			{
 				NodeElement ne = (NodeElement)nodeStack[0];
 				nodeStack.RemoveAt(0);
@@ -261,7 +261,7 @@ namespace MapSuiteRTree
 					nearest = ((NodeElement)nodeStack[0]).MINDIST;
 				}
 				GetNearest(ne.NODE, p, nearest, nMax, ref nodeStack, ref candidateStack,
-					ref resuLtStack);
+					ref resultStack);
 			}
 		}
 		private void AddNodeToNodeStack(ref ArrayList nodeStack, Node node, POINT p)
@@ -281,19 +281,19 @@ namespace MapSuiteRTree
 		/// Moves candidates to the result in distance order until nMax is reached or the next
 		/// candidate lies beyond the bound. Candidates left behind stay for later leaves.
 		/// </summary>
-		private void AddCandiatesToResuLbStack(ref ArrayList candidateStack, ref ArrayList resuLbStack,
+		private void AddCandidatesToResultStack(ref ArrayList candidateStack, ref ArrayList resultStack,
 			int nMax, double nearest)
 		{
-			while (candidateStack.Count > 0 && resuLbStack.Count < nMax)
+			while (candidateStack.Count > 0 && resultStack.Count < nMax)
 			{
 				// A negated <= comparison, so a NaN distance also stops the transfer.
 				if (!(((RecordElement)candidateStack[0]).MINDIST <= nearest))
 					break;
-				resuLbStack.Add((int)((RecordElement)candidateStack[0]).RECORD.Data);
+				resultStack.Add((int)((RecordElement)candidateStack[0]).RECORD.Data);
 				candidateStack.RemoveAt(0);
 			}
 		}
-		private void AddToCandiateStack(Node node, POINT p, ref ArrayList candidateStack)
+		private void AddToCandidateStack(Node node, POINT p, ref ArrayList candidateStack)
 		{
 			int cntRecords = node.GetRecordCount();
 			for (int i = 0; i < cntRecords; i++)
@@ -645,7 +645,7 @@ namespace MapSuiteRTree
 		/// </summary>
 		internal int FindLeastEnlargement(RECTANGLE_D rt)
 		{
-			double greatest = Double.MaxValue;
+			double leastEnlargement = Double.MaxValue;
 			int nIdx = 0;
 			int c = GetRecordCount();
 			for (int i = 0; i < c; i++)
@@ -658,12 +658,12 @@ namespace MapSuiteRTree
 				double maxY = Math.Max(rt.Rt.Y, ent.GetMaxY());
 				RECTANGLE_D newMBR = new RECTANGLE_D(minX, minY, maxX, maxY);
 				double	nTemp = newMBR.GetArea() - area;
-				if (nTemp < greatest)
+				if (nTemp < leastEnlargement)
 				{
-					greatest = nTemp;
+					leastEnlargement = nTemp;
 					nIdx = i;
 				}
-				else if (nTemp == greatest)
+				else if (nTemp == leastEnlargement)
 				{
 					Entry e = (Entry)GetRecord(nIdx);
 					RECTANGLE_D eRt = e.GetRectangle();
@@ -1102,8 +1102,8 @@ namespace MapSuiteRTree
 		}
 		public int CompareTo(object rhs)
 		{
-			NodeElement lhs = (NodeElement)rhs;
-			return MINDIST.CompareTo(lhs.MINDIST);
+			NodeElement other = (NodeElement)rhs;
+			return MINDIST.CompareTo(other.MINDIST);
 		}
 	}
 
@@ -1121,8 +1121,8 @@ namespace MapSuiteRTree
 		}
 		public int CompareTo(object rhs)
 		{
-			RecordElement lhs = (RecordElement)rhs;
-			return MINDIST.CompareTo(lhs.MINDIST);  
+			RecordElement other = (RecordElement)rhs;
+			return MINDIST.CompareTo(other.MINDIST);  
 		}
 	}
 }

@@ -116,7 +116,7 @@ namespace MapSuiteRTree
             Stream stream = this.GetFileStream();
             // The write goes to the file stream even when pages are loaded from the in-memory
             // copy.
-            stream.Seek((long)(m_PageNo * m_PageSize), SeekOrigin.Begin);
+            stream.Seek(m_PageNo * m_PageSize, SeekOrigin.Begin);
             // The dirty flag is not cleared here, so every later call writes the page again.
             stream.Write(m_BufferArr, 0, m_PageSize);
             stream.Flush();
@@ -513,7 +513,7 @@ namespace MapSuiteRTree
             SLOT_T slotObj;
             int recSize = rec.GetSize();
             slotObj.length = (UInt16)recSize;
-            slotObj.offset = (UInt16)m_PageHeader.end;
+            slotObj.offset = m_PageHeader.end;
             // nslots must be incremented before `left` is computed. With the new count, the first
             // record's slot lands at End-12, matching GetRecord.
             m_PageHeader.nslots++;
@@ -525,7 +525,7 @@ namespace MapSuiteRTree
             int left = SIZE_OF_SLOT * (m_PageHeader.nslots + 1);
             m_Writer.BaseStream.Seek(-left, SeekOrigin.End);
             bResult = slotObj.Write(m_Writer);
-            int offset = (int)(slotObj.offset + SIZE_OF_PAGEHEADER);
+            int offset = slotObj.offset + SIZE_OF_PAGEHEADER;
             m_Writer.BaseStream.Seek(offset, SeekOrigin.Begin);
             rec.Write(m_Writer);
             m_bIsDirty = true;
@@ -545,14 +545,14 @@ namespace MapSuiteRTree
             // records keep consecutive indexes.
             for (int i = idx; i < count; i++)
             {
-                int recSize = offset + SIZE_OF_SLOT;
-                m_Reader.BaseStream.Seek(-recSize, SeekOrigin.End);
+                int nextOffset = offset + SIZE_OF_SLOT;
+                m_Reader.BaseStream.Seek(-nextOffset, SeekOrigin.End);
                 slotObj.Read(m_Reader);
                 slotObjReal.length = slotObj.length;
                 slotObjReal.offset = slotObj.offset;
                 m_Writer.BaseStream.Seek(-offset, SeekOrigin.End);
                 slotObjReal.Write(m_Writer);
-                offset = recSize;
+                offset = nextOffset;
             }
             m_PageHeader.nslots--;
             // Only the slot is given back to free space. The record's bytes stay in place until
