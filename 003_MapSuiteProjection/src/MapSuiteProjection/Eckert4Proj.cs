@@ -88,7 +88,7 @@ namespace MapSuiteProjection
             // 1/298.257223563 lies inside 250..350. An f of zero gives infinity and fails the
             // check.
             double inv_f = 1 / f;
-            long Error_Code = 0;
+            long Error_Code = ECK4_NO_ERROR;
 
             if (a <= 0.0)
             {						        /* Semi-major axis must be greater than zero */
@@ -331,13 +331,13 @@ namespace MapSuiteProjection
         {
             Latitude = 0;
             Longitude = 0;
-            double radlat, radot;
-            long ret = _Convert_Eckert4_To_Geodetic(Easting, Northing, out radlat, out radot);
+            double radlat, radlon;
+            long ret = _Convert_Eckert4_To_Geodetic(Easting, Northing, out radlat, out radlon);
             bool result = (ret == ((long)ECK4_NO_ERROR));
             if (result)
             {
                 Latitude = HelpFunc.Radian2Degree(radlat);
-                Longitude = HelpFunc.Radian2Degree(radot);
+                Longitude = HelpFunc.Radian2Degree(radlon);
             }
             return result;
         }
@@ -388,7 +388,7 @@ namespace MapSuiteProjection
                 // sin(lat) = NUM(theta)/(2+PI/2) inverts the forward equation directly, so no
                 // iteration is needed.
                 Big_Theta = NUM(Theta_Prime, Sin_Theta1, Cos_Theta1);
-                Latitude = Math.Asin(Big_Theta / (2.0 + PI / 2.0));
+                Latitude = Math.Asin(Big_Theta / two_PLUS_PI_OVER_2);
                 // Theta lies in [-PI/2, PI/2], so 1 + cos(theta) is at least 1 and the divisor is
                 // never zero.
                 Longitude = Eck4_Origin_Long + DX / (Ra0 * (1.0 + Cos_Theta1));

@@ -83,7 +83,7 @@ namespace MapSuiteProjection
         /// </summary>
         internal long _Initialize_Ellipsoids()
         {
-            long ellipsoid_count = FALSE;
+            long ellipsoid_count = 0;
             long Error_Code = ELLIPSE_NO_ERROR;
             StreamReader file = null;
 
@@ -134,7 +134,7 @@ namespace MapSuiteProjection
             if (Error_Code != ELLIPSE_NO_ERROR)
             {
                 Ellipsoid_Initialized = FALSE;
-                Number_of_Ellipsoids = FALSE;
+                Number_of_Ellipsoids = 0;
             }
             else
             {
@@ -165,7 +165,7 @@ namespace MapSuiteProjection
 
             long Error_Code = ELLIPSE_NO_ERROR;
 
-            Count = FALSE;
+            Count = 0;
 
             if (Ellipsoid_Initialized != TRUE) Error_Code |= ELLIPSE_NOT_INITIALIZED_ERROR;
             Count = Number_of_Ellipsoids;

@@ -266,13 +266,13 @@ namespace MapSuiteProjection
             double v;
             double w;
             X = Y = Z = 0;
-            long Error_Code = 0;
+            long Error_Code = LOCCART_NO_ERROR;
 
             if ((Latitude < -PI_OVER_2) || (Latitude > PI_OVER_2)) /* Latitude out of range */
                 Error_Code |= LOCCART_LAT_ERROR;
             if ((Longitude < -PI) || (Longitude > TWO_PI)) /* Longitude out of range */
                 Error_Code |= LOCCART_LON_ERROR;
-            if (Error_Code == 0)
+            if (Error_Code == LOCCART_NO_ERROR)
             { /* no errors */
 
                 // A new converter is built on each call with this object's current a and f, so an
@@ -551,7 +551,7 @@ namespace MapSuiteProjection
 																   out x,
 																   out y,
 																   out z);
-            if (err_code == 0)
+            if (err_code == LOCCART_NO_ERROR)
             {
                 ret = true;
             }

@@ -638,7 +638,7 @@ namespace MapSuiteProjection {
 
         private Int64 Get_Latitude_Band_Min_Northing(int letter, out Double min_northing) {
 
-            Int64 error_code = 0;
+            Int64 error_code = MGRS_NO_ERROR;
 
             min_northing = 0;
 
@@ -739,7 +739,7 @@ namespace MapSuiteProjection {
 
             else if ((lat_deg > -80.5) && (lat_deg < 72)) {
 
-                temp = ((latitude + (PI / 180.0e0 * 80)) / (8.0 * (PI / 180.0e0))) + 0.000000000001;
+                temp = ((latitude + (DEG_TO_RAD * 80)) / (8.0 * DEG_TO_RAD)) + 0.000000000001;
 
                 letter = (int)Latitude_Band_Table[(int)temp].letter;
 
@@ -1115,13 +1115,13 @@ namespace MapSuiteProjection {
 
                 if (n > 0) {
 
-                    string c_digitiztion = MGRS.Substring(start, n);
+                    string easting_digits = MGRS.Substring(start, n);
 
-                    long east = int.Parse(c_digitiztion);
+                    long east = int.Parse(easting_digits);
 
-                    string n_digitiztion = MGRS.Substring(start + n, n);
+                    string northing_digits = MGRS.Substring(start + n, n);
 
-                    long north = int.Parse(n_digitiztion);
+                    long north = int.Parse(northing_digits);
 
                     /* compute Easting & Northing */
 
@@ -2486,23 +2486,23 @@ namespace MapSuiteProjection {
 
 
 
-                    grid_northing = Letters[2] * 100000.0 + false_northing;
+                    grid_northing = Letters[2] * ONEHT + false_northing;
 
                     if (Letters[2] > LETTER_I)
 
-                        grid_northing = grid_northing - 100000.0;
+                        grid_northing = grid_northing - ONEHT;
 
 
 
                     if (Letters[2] > LETTER_O)
 
-                        grid_northing = grid_northing - 100000.0;
+                        grid_northing = grid_northing - ONEHT;
 
 
 
                     // This reverses the encoder's letter gaps: 300 km for the three letters after
                     // L, 200 km for two, and 100 km for I.
-                    grid_easting = (Letters[1] - ltr2_low_value) * 100000.0 + false_easting;
+                    grid_easting = (Letters[1] - ltr2_low_value) * ONEHT + false_easting;
 
 
 
@@ -2530,7 +2530,7 @@ namespace MapSuiteProjection {
 
                         if (Letters[1] > LETTER_I)
 
-                            grid_easting = grid_easting - 100000.0;
+                            grid_easting = grid_easting - ONEHT;
 
 
 

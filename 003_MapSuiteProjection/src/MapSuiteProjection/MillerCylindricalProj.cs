@@ -135,7 +135,7 @@ namespace MapSuiteProjection
             double cm = HelpFunc.Degree2Radian(Central_Meridian);
             // a and f are passed back unchanged, so only the meridian and offsets change here.
             long alg_status = _Set_MillerCylindrical_Parameters(a, f, cm, False_Easting, False_Northing);
-            if (alg_status == 0) status = true;
+            if (alg_status == MILL_NO_ERROR) status = true;
             return status;
         }
 
@@ -160,7 +160,7 @@ namespace MapSuiteProjection
             if ((inv_f < 250.0) || (inv_f > 350.0)) ret_val |= (Int32)MILL_INV_F_ERROR;
             // Meridians from -pi up to 2*pi are accepted. Values above pi are shifted into the
             // -pi..pi range further down.
-            if ((Central_Meridian < -PI) || (Central_Meridian > (2 * PI))) ret_val |= (Int32)MILL_CENT_MER_ERROR;
+            if ((Central_Meridian < -PI) || (Central_Meridian > TWO_PI)) ret_val |= (Int32)MILL_CENT_MER_ERROR;
             // State is only changed when every check passes, so a rejected call leaves the old
             // settings in place.
             if (ret_val == (Int32)MILL_NO_ERROR)
@@ -214,9 +214,8 @@ namespace MapSuiteProjection
         public void Get_MillerCylindrical_Parameters(out double Central_Meridian, out double False_Easting, out double False_Northing)
         {
             double a, f, cm;
-            // The out arguments swap a and f relative to the callee's order. Both are discarded,
-            // so only the meridian and offsets are returned.
-            _Get_MillerCylindrical_Parameters(out f, out a, out cm, out False_Easting, out False_Northing);
+            // a and f are discarded, so only the meridian and offsets are returned.
+            _Get_MillerCylindrical_Parameters(out a, out f, out cm, out False_Easting, out False_Northing);
             Central_Meridian = HelpFunc.Radian2Degree(cm);
         }
 
@@ -325,7 +324,7 @@ namespace MapSuiteProjection
             double lat = HelpFunc.Degree2Radian(Latitude);
             double lon = HelpFunc.Degree2Radian(Longitude);
             long alg_status = _Convert_Geodetic_To_MillerCylindrical(lat, lon, out easting, out northing);
-            if (alg_status == 0) status = true;
+            if (alg_status == MILL_NO_ERROR) status = true;
             return status;
         }
         ///<summary>
@@ -348,7 +347,7 @@ namespace MapSuiteProjection
             if ((Latitude < -PI_OVER_2) || (Latitude > PI_OVER_2))
                 ret_val |= (int)MILL_LAT_ERROR;
             // Longitude is accepted from -pi up to 2*pi, the same range as the central meridian.
-            if ((Longitude < -PI) || (Longitude > (2 * PI)))
+            if ((Longitude < -PI) || (Longitude > TWO_PI))
                 ret_val |= (int)MILL_LON_ERROR;
             if (ret_val != (int)MILL_NO_ERROR)
                 return ret_val;

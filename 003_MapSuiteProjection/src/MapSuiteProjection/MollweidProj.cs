@@ -84,7 +84,7 @@ namespace MapSuiteProjection
             double flattening = Moll_f;
             double centralMeridian = HelpFunc.Degree2Radian(Central_Meridian);
             long error_Code = _Set_Mollweide_Parameters(a, flattening, centralMeridian, False_Easting, False_Northing);
-            if (error_Code == 0)
+            if (error_Code == MOLL_NO_ERROR)
             {
                 f = true;
             }
@@ -103,7 +103,7 @@ namespace MapSuiteProjection
             // An f of zero gives an infinite inverse, which fails the 250–350 check below; WGS84
             // (about 298.26) passes.
             double inv_f = 1 / f;
-            long Error_Code = 0;
+            long Error_Code = MOLL_NO_ERROR;
 
             if (a <= 0.0)
             { /* Semi-major axis must be greater than zero */
@@ -271,7 +271,7 @@ namespace MapSuiteProjection
             double latitude_Radian = HelpFunc.Degree2Radian(Latitude);
             double longitude_Radian = HelpFunc.Degree2Radian(Longitude);
             long ret = _Convert_Geodetic_To_Mollweide(latitude_Radian, longitude_Radian, out Easting, out Northing);
-            if (ret == 0)
+            if (ret == MOLL_NO_ERROR)
             {
                 f = true;
             }
@@ -409,7 +409,7 @@ namespace MapSuiteProjection
             double latitdute_Radian, longitude_Radian;
             bool f = false;
             long ret = _Convert_Mollweide_To_Geodetic(Easting, Northing, out latitdute_Radian, out longitude_Radian);
-            if (ret == 0)
+            if (ret == MOLL_NO_ERROR)
             {
                 f = true;
             }

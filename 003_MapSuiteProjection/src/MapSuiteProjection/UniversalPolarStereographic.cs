@@ -128,7 +128,7 @@ namespace MapSuiteProjection
                 error |= UniversalPolarStereographic_A_ERROR;
             if ((inv_f < 250) || (inv_f > 350))
                 error |= UniversalPolarStereographic_INV_F_ERROR;
-            if (error == 0)
+            if (error == UniversalPolarStereographic_NO_ERROR)
             {
                 UniversalPolarStereographic_a = a;
                 UniversalPolarStereographic_f = f;
@@ -272,11 +272,11 @@ namespace MapSuiteProjection
                 // false_easting, false_northing and the origin longitude are never assigned in
                 // this class, so they stay 0.0. The 2,000,000 m offsets are added afterwards
                 // instead.
-                PolarStereographicProj ups = new PolarStereographicProj();
-                ups._Set_PolarStereographic_Parameters(UniversalPolarStereographic_a, UniversalPolarStereographic_f,
+                PolarStereographicProj polar = new PolarStereographicProj();
+                polar._Set_PolarStereographic_Parameters(UniversalPolarStereographic_a, UniversalPolarStereographic_f,
                     UniversalPolarStereographic_Origin_Latitude, UniversalPolarStereographic_Origin_Longitude, false_easting, false_northing);
 
-                ups._Convert_Geodetic_To_PolarStereographic(Latitude, Longitude, out easting_pr, out northing_pr);
+                polar._Convert_Geodetic_To_PolarStereographic(Latitude, Longitude, out easting_pr, out northing_pr);
                 // The pole lands at (2,000,000, 2,000,000), and the polar stereographic offsets
                 // are measured from it.
                 UniversalPolarStereographic_Easting = UniversalPolarStereographic_False_Easting + easting_pr;
@@ -409,11 +409,11 @@ namespace MapSuiteProjection
             {
                 // Unlike the forward direction, the 2,000,000 m offsets are passed in here rather
                 // than subtracted by hand.
-                PolarStereographicProj ups = new PolarStereographicProj();
-                ups._Set_PolarStereographic_Parameters(UniversalPolarStereographic_a, UniversalPolarStereographic_f,
+                PolarStereographicProj polar = new PolarStereographicProj();
+                polar._Set_PolarStereographic_Parameters(UniversalPolarStereographic_a, UniversalPolarStereographic_f,
                     UniversalPolarStereographic_Origin_Latitude, UniversalPolarStereographic_Origin_Longitude,
                     UniversalPolarStereographic_False_Easting, UniversalPolarStereographic_False_Northing);
-                ups._Convert_PolarStereographic_To_Geodetic(Easting, Northing, out Latitude, out Longitude);
+                polar._Convert_PolarStereographic_To_Geodetic(Easting, Northing, out Latitude, out Longitude);
                 // The grid square reaches lower latitudes than the accepted caps. Results outside
                 // them are flagged even though the easting and northing were in range.
                 if ((Latitude < 0) && (Latitude > MIN_SOUTH_LAT))
