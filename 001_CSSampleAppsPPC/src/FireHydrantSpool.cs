@@ -112,8 +112,8 @@ namespace CSSampleAppsPPC
             {
                 // Only files whose full path contains the PointShape type name are read back. A
                 // match at index 0 is skipped, which cannot happen for a full path.
-                int lastIndex = f.IndexOf(typeof(MapSuite.Geometry.PointShape).Name);
-                if (lastIndex > 0)
+                int shapeIndex = f.IndexOf(typeof(MapSuite.Geometry.PointShape).Name);
+                if (shapeIndex > 0)
                 {
                     //Load Point File
                     PointShape p = new PointShape();
@@ -259,28 +259,28 @@ namespace CSSampleAppsPPC
         private SymbolRenderer GetSymbolRender(Color color, float width)
         {
             //Symbols for the Highway thick with orange inside
-            GalriLix.Drawing.PenX outine = new GalriLix.Drawing.PenX(color, width);
+            GalriLix.Drawing.PenX pen = new GalriLix.Drawing.PenX(color, width);
             // Round caps join consecutive segments of a street smoothly when they are drawn with a
             // wide pen.
-            outine.StartCap = GalriLix.Drawing.LineCapX.Round;
-            outine.EndCap = GalriLix.Drawing.LineCapX.Round;
+            pen.StartCap = GalriLix.Drawing.LineCapX.Round;
+            pen.EndCap = GalriLix.Drawing.LineCapX.Round;
 
-            MapSuite.LineSymbol outlineline = new MapSuite.LineSymbol(outine);
+            MapSuite.LineSymbol lineSymbol = new MapSuite.LineSymbol(pen);
 
-            MapSuite.SymbolRenderer rr = new MapSuite.SymbolRenderer(outlineline);
-            return rr;
+            MapSuite.SymbolRenderer renderer = new MapSuite.SymbolRenderer(lineSymbol);
+            return renderer;
         }
 
-        private LabelRenderer GetLabelRenderer(string Type, int Offint)
+        private LabelRenderer GetLabelRenderer(string fieldName, int yOffset)
         {
             //Labels for the streets
             GalriLix.Drawing.FontX fnt = new GalriLix.Drawing.FontX("Arial", 7, FontStyle.Bold);
-            MapSuite.TextSymbol txtt = new MapSuite.TextSymbol(fnt, new GalriLix.Drawing.SolidBrushX(Color.Black));
-            // Offint shifts the label vertically so it sits off the line instead of on top of it.
-            txtt.YOffset = Offint;
+            MapSuite.TextSymbol textSymbol = new MapSuite.TextSymbol(fnt, new GalriLix.Drawing.SolidBrushX(Color.Black));
+            // yOffset shifts the label vertically so it sits off the line instead of on top of it.
+            textSymbol.YOffset = yOffset;
 
             //Render the name field
-            MapSuite.LabelRenderer streetLabelRenderer = new MapSuite.LabelRenderer(Type, txtt);
+            MapSuite.LabelRenderer streetLabelRenderer = new MapSuite.LabelRenderer(fieldName, textSymbol);
             return streetLabelRenderer;
         }
         #endregion

@@ -268,7 +268,7 @@ namespace CSSampleAppsPPC
 			get 
 			{
 				// Gets application path.
-				string strPath = System.IO.Path.GetDirectoryName(new System.Uri(System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase as string).LocalPath);
+				string strPath = System.IO.Path.GetDirectoryName(new System.Uri(System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase).LocalPath);
 				// The shapefile path is resolved against a SampleData folder beside the executing
 				// assembly, so the data must ship there.
 				strPath += "/SampleData/";
@@ -283,12 +283,12 @@ namespace CSSampleAppsPPC
             // The threshold spans 0 to Double.MaxValue in scale units, so the county symbol
             // applies at every zoom level.
             MapSuite.Threshold regularThreshold = new Threshold(System.Double.MaxValue, 0);
-            GalriLix.Drawing.PenX blackPen = new GalriLix.Drawing.PenX(System.Drawing.Color.Gray);
+            GalriLix.Drawing.PenX grayPen = new GalriLix.Drawing.PenX(System.Drawing.Color.Gray);
             // This is the fill color for every county. Selected counties are drawn over it in red
             // with a black outline by GetAreaSymbol.
             System.Drawing.Color bcolor = System.Drawing.Color.FromArgb(224,201,208);
             GalriLix.Drawing.SolidBrushX redBrush = new GalriLix.Drawing.SolidBrushX(bcolor);
-            MapSuite.AreaSymbol areaSymbol1 = new MapSuite.AreaSymbol(blackPen, redBrush);
+            MapSuite.AreaSymbol areaSymbol1 = new MapSuite.AreaSymbol(grayPen, redBrush);
             MapSuite.SymbolRenderer symbolRenderer1 = new SymbolRenderer(areaSymbol1);
             regularThreshold.SymbolRenderers.Add(symbolRenderer1);
             shapeLayer.Thresholds.Add(regularThreshold);
@@ -395,12 +395,12 @@ namespace CSSampleAppsPPC
 			// 1. A negative index, such as after Items.Clear, returns here.
 			if (listBox1.SelectedIndex < 0 || mFeatureInfos == null || featureIndex >= mFeatureInfos.Length)
 				return;
-			System.Data.DataTable columns = mFeatureInfos[featureIndex].Data;
-			for (int i = 0; i < columns.Columns.Count;i++)
+			System.Data.DataTable table = mFeatureInfos[featureIndex].Data;
+			for (int i = 0; i < table.Columns.Count;i++)
 			{
 				// Only the first row of the feature's Data table is shown, one line per column in
 				// "name:value" form.
-				string str = string.Format("{0}:{1}", columns.Columns[i].ColumnName,columns.Rows[0][i].ToString());
+				string str = string.Format("{0}:{1}", table.Columns[i].ColumnName,table.Rows[0][i].ToString());
 				listBox2.Items.Add(str);
 			}
 		}
@@ -436,7 +436,7 @@ namespace CSSampleAppsPPC
                 // Buttons[3] is the Pan button only because of the order of the Buttons.Add calls
                 // in InitializeComponent. Reordering the toolbar moves this index.
                 case TEXT_MODE_PAN:
-                    ((ToolBarButton)ToolBar1.Buttons[3]).Pushed = true;
+                    ToolBar1.Buttons[3].Pushed = true;
                     map1.Mode = ModeType.Pan;
                     break;
                 case TEXT_MODE_PANLEFT:

@@ -236,13 +236,13 @@ namespace CSSampleAppsPPC
         /// Type is the attribute field whose value becomes the label; Offint is the label's
         /// vertical offset.
         /// </summary>
-        private MapSuite.LabelRenderer GetLabelRenderer(string Type, int Offint)
+        private MapSuite.LabelRenderer GetLabelRenderer(string fieldName, int yOffset)
         {            
             GalriLix.Drawing.FontX _font1 = new GalriLix.Drawing.FontX("Arial", 8, FontStyle.Bold);
             GalriLix.Drawing.SolidBrushX _brush1 = new GalriLix.Drawing.SolidBrushX(Color.Black);
             MapSuite.TextSymbol ft1 = new MapSuite.TextSymbol(_font1, _brush1);
-            ft1.YOffset = Offint;
-            MapSuite.LabelRenderer labelRenderer = new MapSuite.LabelRenderer(Type, ft1);
+            ft1.YOffset = yOffset;
+            MapSuite.LabelRenderer labelRenderer = new MapSuite.LabelRenderer(fieldName, ft1);
             return labelRenderer;
         }
         #endregion

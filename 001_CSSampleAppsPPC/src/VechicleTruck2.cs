@@ -52,7 +52,7 @@ namespace CSSampleAppsPPC
 		const string STR_STREET											= @"USA/Austin/austinstreets.shp";
 		const string STR_HIGHWAY										= @"USA/Austin/austinhighway.shp";
 		const string STR_BITMAP_TRUCK1									= @"images/Truck1.gif";
-		const string STR_BITMAP_TRICK2									= @"images/Truck2.gif";
+		const string STR_BITMAP_TRUCK2									= @"images/Truck2.gif";
 		const string STR_GPS											= @"images/GPS.txt";
 		const string TRUCK												= "Truck";
 		#endregion
@@ -327,8 +327,7 @@ namespace CSSampleAppsPPC
 			LabelRenderer label = new LabelRenderer();			
 			// [NAME] and [SPEED] are filled from the DataTable columns that SetCoordinate
 			// attaches.
-			string textFieldName = string.Format("[NAME]\nSpeed: [SPEED]");
-			label.TextFieldName = textFieldName;
+			label.TextFieldName = "[NAME]\nSpeed: [SPEED]";
 			label.Symbols.Add(text);
 			threshold.LabelRenderers.Add(label);
 			
@@ -367,7 +366,7 @@ namespace CSSampleAppsPPC
 				}
 				else
 				{
-					pointSymbol.BitMap = new GalriLix.Drawing.BitmapX(AppPath + STR_BITMAP_TRICK2);
+					pointSymbol.BitMap = new GalriLix.Drawing.BitmapX(AppPath + STR_BITMAP_TRUCK2);
 					pointSymbol.Rotation = heading + 90;
 				}
 
@@ -408,35 +407,35 @@ namespace CSSampleAppsPPC
 				mGPSData = new System.IO.StreamReader(AppPath + STR_GPS);	
 			}
 
-			string strA;
-			string[] strArrA = null;
+			string gpsLine;
+			string[] fields = null;
 			string seps = ":";
 			bool reopened = false;
 			
-			strA = mGPSData.ReadLine();
+			gpsLine = mGPSData.ReadLine();
 
 			// Lines that are just "/" or hold fewer than three colon-separated fields are skipped.
 			// If no data line is left, the file is reopened once; if it holds no data line at all,
 			// the fields stay empty strings.
-			while (strA != null)
+			while (gpsLine != null)
 			{
-				if (strA != "/" && strA.Split(seps.ToCharArray()[0]).Length > 2)
+				if (gpsLine != "/" && gpsLine.Split(seps.ToCharArray()[0]).Length > 2)
 				{
-					strArrA = strA.Split(seps.ToCharArray()[0]);
+					fields = gpsLine.Split(seps.ToCharArray()[0]);
 
-					strLat = strArrA[1];
-					strLong = strArrA[0];	
-					strHeading = strArrA[2];
+					strLat = fields[1];
+					strLong = fields[0];	
+					strHeading = fields[2];
 					break;									
 				}
 				else
 				{
-					strA = mGPSData.ReadLine();
-					if (strA == null && !reopened)
+					gpsLine = mGPSData.ReadLine();
+					if (gpsLine == null && !reopened)
 					{
 						mGPSData = new System.IO.StreamReader(AppPath + STR_GPS);
 						reopened = true;
-						strA = mGPSData.ReadLine();
+						gpsLine = mGPSData.ReadLine();
 					}
 				}
 			}
@@ -552,13 +551,13 @@ namespace CSSampleAppsPPC
 			return linerender;
 		}
 
-		private LabelRenderer GetLabelRenderer(string Type, int Offint)
+		private LabelRenderer GetLabelRenderer(string fieldName, int yOffset)
 		{
 			FontX destFont = new FontX("Arial", 8 , FontStyle.Bold);
 			SolidBrushX destFontBrush = new SolidBrushX(Color.Black);
 			TextSymbol destFontSymbol = new TextSymbol (destFont, destFontBrush);
-			destFontSymbol.YOffset = Offint;
-			LabelRenderer destLabelRender = new LabelRenderer(Type, destFontSymbol);
+			destFontSymbol.YOffset = yOffset;
+			LabelRenderer destLabelRender = new LabelRenderer(fieldName, destFontSymbol);
 			return destLabelRender;
 		}
 		#endregion

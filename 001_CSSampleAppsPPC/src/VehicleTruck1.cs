@@ -36,7 +36,7 @@ public class VehicleTruck1 : System.Windows.Forms.Form
 	private const string STR_STREET = @"USA/Austin/austinstreets.shp";
 	private const string STR_HIGHWAY = @"USA/Austin/austinhighway.shp";
 	private const string STR_BITMAP_TRUCK1 = @"images/Truck1.gif";
-	private const string STR_BITMAP_TRICK2 = @"images/Truck2.gif";
+	private const string STR_BITMAP_TRUCK2 = @"images/Truck2.gif";
 	private const string STR_GPS = @"images/GPS.txt";
 	private const string TRUCK = "Truck";
 
@@ -161,9 +161,9 @@ public class VehicleTruck1 : System.Windows.Forms.Form
 			// visible at every zoom this sample reaches.
 			truckPointMapShape.ThresholdUnit = ThresholdUnits.miles;
 		
-			Threshold thresHold = new Threshold();
-			thresHold.UpperExtent = 100;
-			thresHold.LowerExtent = 0;
+			Threshold threshold = new Threshold();
+			threshold.UpperExtent = 100;
+			threshold.LowerExtent = 0;
 
 			GalriLix.Drawing.FontX fontX = new GalriLix.Drawing.FontX("Arial",8,FontStyle.Bold);
 			GalriLix.Drawing.SolidBrushX solidBrushX = new GalriLix.Drawing.SolidBrushX(Color.Black); 
@@ -173,17 +173,16 @@ public class VehicleTruck1 : System.Windows.Forms.Form
 			textSymbol.XOffset = -34;
 			textSymbol.YOffset = -30;
 
-			LabelRenderer labelRenderr  = new LabelRenderer();
+			LabelRenderer labelRenderer  = new LabelRenderer();
 			// The bracketed names must match the SPEED and NAME column names of the table built in
 			// GetTruckData.
-			string name1 = string.Format("[NAME]\nSpeed: [SPEED]");  
-			labelRenderr.TextFieldName = name1;
-			labelRenderr.Symbols.Add(textSymbol);
-			thresHold.LabelRenderers.Add(labelRenderr);
+			labelRenderer.TextFieldName = "[NAME]\nSpeed: [SPEED]";
+			labelRenderer.Symbols.Add(textSymbol);
+			threshold.LabelRenderers.Add(labelRenderer);
 
 			SymbolRenderer symRender = new SymbolRenderer(truckSymbol);
-			thresHold.SymbolRenderers.Add(symRender);
-			truckPointMapShape.Thresholds.Add(thresHold);
+			threshold.SymbolRenderers.Add(symRender);
+			truckPointMapShape.Thresholds.Add(threshold);
 		
 			//add 
 			map1.MapShapes.Add(TRUCK, truckPointMapShape);
@@ -202,12 +201,8 @@ public class VehicleTruck1 : System.Windows.Forms.Form
 			double Latd = Convert.ToDouble(rowGPS["LAT"], System.Globalization.CultureInfo.InvariantCulture);
 			double Longd = Convert.ToDouble(rowGPS["LONG"], System.Globalization.CultureInfo.InvariantCulture);
 
-			//convert to double for true comparison
-			Double LatAsDbl = Convert.ToDouble(Latd);
-			Double LongAsDbl = Convert.ToDouble(Longd);
-
 			//Make sure valid lat long values are received
-			bool goodCoords = Convert.ToBoolean(LatAsDbl) && Convert.ToBoolean(LongAsDbl);
+			bool goodCoords = Convert.ToBoolean(Latd) && Convert.ToBoolean(Longd);
 			if (goodCoords)
 			{
 				float htdg = Convert.ToSingle(rowGPS["HEADING"], System.Globalization.CultureInfo.InvariantCulture);
@@ -224,15 +219,15 @@ public class VehicleTruck1 : System.Windows.Forms.Form
 				}
 				else
 				{
-					pointSymbol.BitMap = new GalriLix.Drawing.BitmapX(AppPath + STR_BITMAP_TRICK2);
+					pointSymbol.BitMap = new GalriLix.Drawing.BitmapX(AppPath + STR_BITMAP_TRUCK2);
 					//the bitmap images heading to the left by default
 					//so substract up to 90 degree amount
 					pointSymbol.Rotation = htdg + 90;					
 				}
 
 				//IMPORTANT>>>> make sure that row[x] POINT is lon/lat not lat/lon
-				pointShp.X = LongAsDbl;
-				pointShp.Y = LatAsDbl;
+				pointShp.X = Longd;
+				pointShp.Y = Latd;
 			}
 		}
 
@@ -418,13 +413,13 @@ public class VehicleTruck1 : System.Windows.Forms.Form
 		return symblRndr;
 	}
 
-	private LabelRenderer GetLabelRenderer(string Type, int Offint)
+	private LabelRenderer GetLabelRenderer(string fieldName, int yOffset)
 	{
 		GalriLix.Drawing.FontX fntLbl = new GalriLix.Drawing.FontX("Arial", 8, FontStyle.Bold);
 		GalriLix.Drawing.SolidBrushX brshLbl = new GalriLix.Drawing.SolidBrushX(Color.Black);
 		TextSymbol txtLbl = new TextSymbol(fntLbl, brshLbl);
-		txtLbl.YOffset = Offint;
-		LabelRenderer lblRndr = new LabelRenderer(Type, txtLbl);
+		txtLbl.YOffset = yOffset;
+		LabelRenderer lblRndr = new LabelRenderer(fieldName, txtLbl);
 		return lblRndr;
 	}
 
