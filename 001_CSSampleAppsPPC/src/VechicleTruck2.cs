@@ -419,10 +419,9 @@ namespace CSSampleAppsPPC
 			// the fields stay empty strings.
 			while (gpsLine != null)
 			{
-				if (gpsLine != "/" && gpsLine.Split(seps.ToCharArray()[0]).Length > 2)
+				fields = gpsLine.Split(seps.ToCharArray()[0]);
+				if (gpsLine != "/" && fields.Length > 2)
 				{
-					fields = gpsLine.Split(seps.ToCharArray()[0]);
-
 					strLat = fields[1];
 					strLong = fields[0];	
 					strHeading = fields[2];
