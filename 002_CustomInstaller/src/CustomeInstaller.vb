@@ -88,6 +88,7 @@ Public Class CustomeInstaller
         Dim key As RegistryKey = Registry.LocalMachine.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\App Paths\CEAppMgr.exe")
         If key IsNot Nothing Then
             appManagerPath = key.GetValue("")
+            key.Close()
         End If
         If Not appManagerPath Is Nothing Then
             If arg Is Nothing Then
@@ -146,6 +147,7 @@ Public Class CustomeInstaller
         Dim baseKey As RegistryKey
         baseKey = Registry.LocalMachine.OpenSubKey(SoftwareKey)
         GetRegKey = baseKey.GetValue("ProductID", "")
+        baseKey.Close()
     End Function
 
     Private Sub DeleteRegKey(ByVal AssemblyName As String)
