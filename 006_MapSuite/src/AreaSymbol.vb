@@ -83,11 +83,12 @@ Public Class AreaSymbol
     ''' </summary>
     Public Sub Draw(ByVal g As GraphicsX, ByVal PointFArrays As System.Collections.ArrayList)
         If Style = StyleType.Regular Then
+            Dim BasePath As GraphicsPathX
+            Dim HoleArrowPath As GraphicsPathX
             Try
-                Dim BasePath As GraphicsPathX = New GraphicsPathX()
+                BasePath = New GraphicsPathX()
 
                 Dim i As Integer = 0
-                Dim HoleArrowPath As GraphicsPathX
                 For Each pts As PointF() In PointFArrays
                     If i = 0 Then
                         BasePath.AddPolygon(pts)
@@ -108,10 +109,12 @@ Public Class AreaSymbol
                 If Me.Brush IsNot Nothing Then
                     g.FillPath(Me.Brush, BasePath)
                 End If
-                BasePath.Dispose()
             Catch ex As Exception
                 ' The original error is kept as InnerException.
                 Throw New Exception("AreaSymbol.Draw failed.", ex)
+            Finally
+                If BasePath IsNot Nothing Then BasePath.Dispose()
+                If HoleArrowPath IsNot Nothing Then HoleArrowPath.Dispose()
             End Try
         Else
             ' Nothing appears here unless a CustomDraw handler is attached.
@@ -195,15 +198,17 @@ Public Class AreaSymbol
     ''' </summary>
     Friend Sub Draw(ByVal g As GraphicsX, ByVal PointFArrays As System.Collections.ArrayList, ByVal RecordNumber As Integer)
         If Style = StyleType.Regular Then
+            Dim BasePath As GraphicsPathX
+            Dim HoleArrowPath As GraphicsPathX
             Try
-                Dim BasePath As GraphicsPathX = New GraphicsPathX()
+                BasePath = New GraphicsPathX()
 
                 Dim i As Integer = 0
-                Dim HoleArrowPath As GraphicsPathX
                 For Each pts As PointF() In PointFArrays
                     If i = 0 Then
                         BasePath.AddPolygon(pts)
                     Else
+                        If HoleArrowPath IsNot Nothing Then HoleArrowPath.Dispose()
                         HoleArrowPath = New GraphicsPathX()
                         HoleArrowPath.AddPolygon(pts)
                         BasePath.AddPath(HoleArrowPath, True)
@@ -217,10 +222,11 @@ Public Class AreaSymbol
                 If Me.Brush IsNot Nothing Then
                     g.FillPath(Me.Brush, BasePath)
                 End If
-                BasePath.Dispose()
-                If HoleArrowPath IsNot Nothing Then HoleArrowPath.Dispose()
             Catch ex As Exception
                 Throw New Exception("AreaSymbol.Draw failed.", ex)
+            Finally
+                If BasePath IsNot Nothing Then BasePath.Dispose()
+                If HoleArrowPath IsNot Nothing Then HoleArrowPath.Dispose()
             End Try
         Else
             RaiseEvent CustomDraw(g, PointFArrays, Nothing, Me)
@@ -277,7 +283,7 @@ Public Class AreaSymbol
     ''' handlers are not copied, so a non-Regular clone draws nothing until handlers are attached.
     ''' </summary>
     Public Overrides Function Clone() As Object
-        Dim AreaSymbol As AreaSymbol = New AreaSymbol
+        Dim AreaSymbol As AreaSymbol = New AreaSymbol(Me.mStyle)
         If Me.mBrush IsNot Nothing Then AreaSymbol.Brush = Me.mBrush.Clone
         If Me.mPen IsNot Nothing Then AreaSymbol.Pen = Me.mPen.Clone
         AreaSymbol.Style = Me.mStyle
