@@ -297,7 +297,7 @@ Public MustInherit Class BaseMapShape
                     End If
                 Else 'we are within a field part
                     If CurrentChar = "]" Then
-                        CurrentString = CurrentString + DataTable.Rows(0).Item(CurrentField).ToString.Trim
+                        If DataTable.Rows.Count > 0 Then CurrentString = CurrentString + DataTable.Rows(0).Item(CurrentField).ToString.Trim
                         IsField = False
                         'this is part of the field
                     Else
