@@ -19,32 +19,29 @@ Public Class SymbolClassBreakCollection
     ''' The item's own Key becomes its lookup key.
     ''' </summary>
     Public Sub Add(ByVal SymbolClassBreak As SymbolClassBreakRenderer.ClassBreak)
-        ' List.Add runs first; CollectionBase rejects Nothing with ArgumentNullException before
-        ' any key is touched.
-        List.Add(SymbolClassBreak)
-        ' Hashtable.Add throws on a duplicate or Nothing key, and by then the item is already in
-        ' List.
+        ' Hashtable.Add throws on a duplicate or Nothing key before the item is in List.
         mKeys.Add(SymbolClassBreak.Key, SymbolClassBreak)
+        List.Add(SymbolClassBreak)
     End Sub
 
     Public Sub Add(ByVal Key As String, ByVal SymbolClassBreak As SymbolClassBreakRenderer.ClassBreak)
-        List.Add(SymbolClassBreak)
         mKeys.Add(Key, SymbolClassBreak)
+        List.Add(SymbolClassBreak)
     End Sub
 
     ''' <summary>
-    ''' Removes only the first list entry for which Equals is true. The key cleanup below runs even
+    ''' Removes only the first list entry for which Equals is true. The key cleanup below runs only
     ''' when no entry matched.
     ''' </summary>
     Public Sub Remove(ByVal SymbolClassBreak As SymbolClassBreakRenderer.ClassBreak)
         For i As Integer = 0 To List.Count - 1
             If CType(List.Item(i), SymbolClassBreakRenderer.ClassBreak).Equals(SymbolClassBreak) Then
-                ' RemoveAt calls OnRemove before the entry leaves List, so the same key cleanup
-                ' has already run once when the step below starts.
-                List.RemoveAt(i) : Exit For
+                ' RemoveAt calls OnRemove before the entry leaves List, so the key cleanup has
+                ' already run and the step below is skipped.
+                List.RemoveAt(i) : Return
             End If
         Next
-        If mKeys.ContainsValue(SymbolClassBreak.Key) Then
+        If mKeys.ContainsKey(SymbolClassBreak.Key) AndAlso mKeys(SymbolClassBreak.Key).Equals(SymbolClassBreak) Then
             mKeys.Remove(SymbolClassBreak.Key)
         ElseIf mKeys.ContainsValue(SymbolClassBreak) Then
             ' Hashtable enumerates Keys and Values in the same order, so the position of the item
@@ -76,7 +73,7 @@ Public Class SymbolClassBreakCollection
         ' The Hashtable indexer returns Nothing for an unknown key rather than throwing.
         Dim vLoadingRenderer As SymbolClassBreakRenderer.ClassBreak = mKeys(Key)
         mKeys.Remove(Key)
-        Remove(vLoadingRenderer)
+        If vLoadingRenderer IsNot Nothing Then Remove(vLoadingRenderer)
     End Sub
 
     Default Public Overloads ReadOnly Property Item(ByVal index As Integer) As SymbolClassBreakRenderer.ClassBreak
@@ -114,13 +111,13 @@ Public Class SymbolClassBreakCollection
         For i As Integer = 0 To List.Count - 1
             ' Inserting at i moves the anchor to i + 1, where the loop would match it again; Exit
             ' For keeps this to one insertion.
-            If List.Item(i) Is BeforeSymbolClassBreak Then List.Insert(i, SymbolClassBreak) : mKeys.Add(SymbolClassBreak.Key, SymbolClassBreak) : Exit For
+            If List.Item(i) Is BeforeSymbolClassBreak Then mKeys.Add(SymbolClassBreak.Key, SymbolClassBreak) : List.Insert(i, SymbolClassBreak) : Exit For
         Next
     End Sub
 
     Public Sub InsertBefore(ByVal BeforeSymbolClassBreak As SymbolClassBreakRenderer.ClassBreak, ByVal Key As String, ByVal SymbolClassBreak As SymbolClassBreakRenderer.ClassBreak)
         For i As Integer = 0 To List.Count - 1
-            If List.Item(i) Is BeforeSymbolClassBreak Then List.Insert(i, SymbolClassBreak) : mKeys.Add(Key, SymbolClassBreak) : Exit For
+            If List.Item(i) Is BeforeSymbolClassBreak Then mKeys.Add(Key, SymbolClassBreak) : List.Insert(i, SymbolClassBreak) : Exit For
         Next
     End Sub
 
@@ -129,14 +126,14 @@ Public Class SymbolClassBreakCollection
         ' inserts nothing.
         Dim vSymbolClassBreak As SymbolClassBreakRenderer.ClassBreak = mKeys(BeforeKey)
         For i As Integer = 0 To List.Count - 1
-            If List.Item(i) Is vSymbolClassBreak Then List.Insert(i, SymbolClassBreak) : mKeys.Add(SymbolClassBreak.Key, SymbolClassBreak) : Exit For
+            If List.Item(i) Is vSymbolClassBreak Then mKeys.Add(SymbolClassBreak.Key, SymbolClassBreak) : List.Insert(i, SymbolClassBreak) : Exit For
         Next
     End Sub
 
     Public Sub InsertBefore(ByVal BeforeKey As String, ByVal Key As String, ByVal SymbolClassBreak As SymbolClassBreakRenderer.ClassBreak)
         Dim vSymbolClassBreak As SymbolClassBreakRenderer.ClassBreak = mKeys(BeforeKey)
         For i As Integer = 0 To List.Count - 1
-            If List.Item(i) Is vSymbolClassBreak Then List.Insert(i, SymbolClassBreak) : mKeys.Add(Key, SymbolClassBreak) : Exit For
+            If List.Item(i) Is vSymbolClassBreak Then mKeys.Add(Key, SymbolClassBreak) : List.Insert(i, SymbolClassBreak) : Exit For
         Next
     End Sub
 
@@ -147,13 +144,13 @@ Public Class SymbolClassBreakCollection
     ''' </summary>
     Public Sub InsertAfter(ByVal AfterSymbolClassBreak As SymbolClassBreakRenderer.ClassBreak, ByVal SymbolClassBreak As SymbolClassBreakRenderer.ClassBreak)
         For i As Integer = 0 To List.Count - 1
-            If List.Item(i) Is AfterSymbolClassBreak Then List.Insert(i + 1, SymbolClassBreak) : mKeys.Add(SymbolClassBreak.Key, SymbolClassBreak) : Exit For
+            If List.Item(i) Is AfterSymbolClassBreak Then mKeys.Add(SymbolClassBreak.Key, SymbolClassBreak) : List.Insert(i + 1, SymbolClassBreak) : Exit For
         Next
     End Sub
 
     Public Sub InsertAfter(ByVal AfterSymbolClassBreak As SymbolClassBreakRenderer.ClassBreak, ByVal Key As String, ByVal SymbolClassBreak As SymbolClassBreakRenderer.ClassBreak)
         For i As Integer = 0 To List.Count - 1
-            If List.Item(i) Is AfterSymbolClassBreak Then List.Insert(i + 1, SymbolClassBreak) : mKeys.Add(Key, SymbolClassBreak) : Exit For
+            If List.Item(i) Is AfterSymbolClassBreak Then mKeys.Add(Key, SymbolClassBreak) : List.Insert(i + 1, SymbolClassBreak) : Exit For
         Next
     End Sub
 
@@ -161,14 +158,14 @@ Public Class SymbolClassBreakCollection
         ' An unknown AfterKey yields Nothing, so nothing is inserted.
         Dim vSymbolClassBreak As SymbolClassBreakRenderer.ClassBreak = mKeys(AfterKey)
         For i As Integer = 0 To List.Count - 1
-            If List.Item(i) Is vSymbolClassBreak Then List.Insert(i + 1, SymbolClassBreak) : mKeys.Add(SymbolClassBreak.Key, SymbolClassBreak) : Exit For
+            If List.Item(i) Is vSymbolClassBreak Then mKeys.Add(SymbolClassBreak.Key, SymbolClassBreak) : List.Insert(i + 1, SymbolClassBreak) : Exit For
         Next
     End Sub
 
     Public Sub InsertAfter(ByVal AfterKey As String, ByVal Key As String, ByVal SymbolClassBreak As SymbolClassBreakRenderer.ClassBreak)
         Dim vSymbolClassBreak As SymbolClassBreakRenderer.ClassBreak = mKeys(AfterKey)
         For i As Integer = 0 To List.Count - 1
-            If List.Item(i) Is vSymbolClassBreak Then List.Insert(i + 1, SymbolClassBreak) : mKeys.Add(Key, SymbolClassBreak) : Exit For
+            If List.Item(i) Is vSymbolClassBreak Then mKeys.Add(Key, SymbolClassBreak) : List.Insert(i + 1, SymbolClassBreak) : Exit For
         Next
     End Sub
 
@@ -233,14 +230,13 @@ Public Class SymbolValueCollection
     End Sub
 
     Public Sub Add(ByVal SymbolValue As SymbolValueRenderer.Value)
-        List.Add(SymbolValue)
-        ' Throws on a duplicate or Nothing key after List.Add has already stored the item.
         mKeys.Add(SymbolValue.Key, SymbolValue)
+        List.Add(SymbolValue)
     End Sub
 
     Public Sub Add(ByVal Key As String, ByVal SymbolValue As SymbolValueRenderer.Value)
-        List.Add(SymbolValue)
         mKeys.Add(Key, SymbolValue)
+        List.Add(SymbolValue)
     End Sub
     ''' <summary>
     ''' Removes the first Equals match. List.RemoveAt also triggers OnRemove.
@@ -248,10 +244,10 @@ Public Class SymbolValueCollection
     Public Sub Remove(ByVal SymbolValue As SymbolValueRenderer.Value)
         For i As Integer = 0 To List.Count - 1
             If CType(List.Item(i), SymbolValueRenderer.Value).Equals(SymbolValue) Then
-                List.RemoveAt(i) : Exit For
+                List.RemoveAt(i) : Return
             End If
         Next
-        If mKeys.ContainsValue(SymbolValue.Key) Then
+        If mKeys.ContainsKey(SymbolValue.Key) AndAlso mKeys(SymbolValue.Key).Equals(SymbolValue) Then
             mKeys.Remove(SymbolValue.Key)
         ElseIf mKeys.ContainsValue(SymbolValue) Then
             Dim iValue As Integer
@@ -276,7 +272,7 @@ Public Class SymbolValueCollection
     Public Sub Remove(ByVal Key As String)
         Dim vLoadingRenderer As SymbolValueRenderer.Value = mKeys(Key)
         mKeys.Remove(Key)
-        Remove(vLoadingRenderer)
+        If vLoadingRenderer IsNot Nothing Then Remove(vLoadingRenderer)
     End Sub
 
     Default Public Overloads ReadOnly Property Item(ByVal index As Integer) As SymbolValueRenderer.Value
@@ -304,54 +300,54 @@ Public Class SymbolValueCollection
     ''' </summary>
     Public Sub InsertBefore(ByVal BeforeSymbolValue As SymbolValueRenderer.Value, ByVal SymbolValue As SymbolValueRenderer.Value)
         For i As Integer = 0 To List.Count - 1
-            If List.Item(i) Is BeforeSymbolValue Then List.Insert(i, SymbolValue) : mKeys.Add(SymbolValue.Key, SymbolValue) : Exit For
+            If List.Item(i) Is BeforeSymbolValue Then mKeys.Add(SymbolValue.Key, SymbolValue) : List.Insert(i, SymbolValue) : Exit For
         Next
     End Sub
 
     Public Sub InsertBefore(ByVal BeforeSymbolValue As SymbolValueRenderer.Value, ByVal Key As String, ByVal SymbolValue As SymbolValueRenderer.Value)
         For i As Integer = 0 To List.Count - 1
-            If List.Item(i) Is BeforeSymbolValue Then List.Insert(i, SymbolValue) : mKeys.Add(Key, SymbolValue) : Exit For
+            If List.Item(i) Is BeforeSymbolValue Then mKeys.Add(Key, SymbolValue) : List.Insert(i, SymbolValue) : Exit For
         Next
     End Sub
 
     Public Sub InsertBefore(ByVal BeforeKey As String, ByVal SymbolValue As SymbolValueRenderer.Value)
         Dim vSymbolValue As SymbolValueRenderer.Value = mKeys(BeforeKey)
         For i As Integer = 0 To List.Count - 1
-            If List.Item(i) Is vSymbolValue Then List.Insert(i, SymbolValue) : mKeys.Add(SymbolValue.Key, SymbolValue) : Exit For
+            If List.Item(i) Is vSymbolValue Then mKeys.Add(SymbolValue.Key, SymbolValue) : List.Insert(i, SymbolValue) : Exit For
         Next
     End Sub
 
     Public Sub InsertBefore(ByVal BeforeKey As String, ByVal Key As String, ByVal SymbolValue As SymbolValueRenderer.Value)
         Dim vSymbolValue As SymbolValueRenderer.Value = mKeys(BeforeKey)
         For i As Integer = 0 To List.Count - 1
-            If List.Item(i) Is vSymbolValue Then List.Insert(i, SymbolValue) : mKeys.Add(Key, SymbolValue) : Exit For
+            If List.Item(i) Is vSymbolValue Then mKeys.Add(Key, SymbolValue) : List.Insert(i, SymbolValue) : Exit For
         Next
     End Sub
 
 
     Public Sub InsertAfter(ByVal AfterSymbolValue As SymbolValueRenderer.Value, ByVal SymbolValue As SymbolValueRenderer.Value)
         For i As Integer = 0 To List.Count - 1
-            If List.Item(i) Is AfterSymbolValue Then List.Insert(i + 1, SymbolValue) : mKeys.Add(SymbolValue.Key, SymbolValue) : Exit For
+            If List.Item(i) Is AfterSymbolValue Then mKeys.Add(SymbolValue.Key, SymbolValue) : List.Insert(i + 1, SymbolValue) : Exit For
         Next
     End Sub
 
     Public Sub InsertAfter(ByVal AfterSymbolValue As SymbolValueRenderer.Value, ByVal Key As String, ByVal SymbolValue As SymbolValueRenderer.Value)
         For i As Integer = 0 To List.Count - 1
-            If List.Item(i) Is AfterSymbolValue Then List.Insert(i + 1, SymbolValue) : mKeys.Add(Key, SymbolValue) : Exit For
+            If List.Item(i) Is AfterSymbolValue Then mKeys.Add(Key, SymbolValue) : List.Insert(i + 1, SymbolValue) : Exit For
         Next
     End Sub
 
     Public Sub InsertAfter(ByVal AfterKey As String, ByVal SymbolValue As SymbolValueRenderer.Value)
         Dim vSymbolValue As SymbolValueRenderer.Value = mKeys(AfterKey)
         For i As Integer = 0 To List.Count - 1
-            If List.Item(i) Is vSymbolValue Then List.Insert(i + 1, SymbolValue) : mKeys.Add(SymbolValue.Key, SymbolValue) : Exit For
+            If List.Item(i) Is vSymbolValue Then mKeys.Add(SymbolValue.Key, SymbolValue) : List.Insert(i + 1, SymbolValue) : Exit For
         Next
     End Sub
 
     Public Sub InsertAfter(ByVal AfterKey As String, ByVal Key As String, ByVal SymbolValue As SymbolValueRenderer.Value)
         Dim vSymbolValue As SymbolValueRenderer.Value = mKeys(AfterKey)
         For i As Integer = 0 To List.Count - 1
-            If List.Item(i) Is vSymbolValue Then List.Insert(i + 1, SymbolValue) : mKeys.Add(Key, SymbolValue) : Exit For
+            If List.Item(i) Is vSymbolValue Then mKeys.Add(Key, SymbolValue) : List.Insert(i + 1, SymbolValue) : Exit For
         Next
     End Sub
 
@@ -408,14 +404,13 @@ Public Class SymbolRendererBaseCollection
     End Sub
 
     Public Sub Add(ByVal SymbolRendererBase As SymbolRendererBase)
-        List.Add(SymbolRendererBase)
-        ' Throws on a duplicate or Nothing key after List.Add has already stored the item.
         mKeys.Add(SymbolRendererBase.Key, SymbolRendererBase)
+        List.Add(SymbolRendererBase)
     End Sub
 
     Public Sub Add(ByVal Key As String, ByVal SymbolRendererBase As SymbolRendererBase)
-        List.Add(SymbolRendererBase)
         mKeys.Add(Key, SymbolRendererBase)
+        List.Add(SymbolRendererBase)
     End Sub
     ''' <summary>
     ''' Removes the first Equals match; OnRemove runs during RemoveAt.
@@ -423,10 +418,10 @@ Public Class SymbolRendererBaseCollection
     Public Sub Remove(ByVal SymbolRendererBase As SymbolRendererBase)
         For i As Integer = 0 To List.Count - 1
             If CType(List.Item(i), SymbolRendererBase).Equals(SymbolRendererBase) Then
-                List.RemoveAt(i) : Exit For
+                List.RemoveAt(i) : Return
             End If
         Next
-        If mKeys.ContainsValue(SymbolRendererBase.Key) Then
+        If mKeys.ContainsKey(SymbolRendererBase.Key) AndAlso mKeys(SymbolRendererBase.Key).Equals(SymbolRendererBase) Then
             mKeys.Remove(SymbolRendererBase.Key)
         ElseIf mKeys.ContainsValue(SymbolRendererBase) Then
             Dim iValue As Integer
@@ -451,7 +446,7 @@ Public Class SymbolRendererBaseCollection
     Public Sub Remove(ByVal Key As String)
         Dim vLoadingRenderer As SymbolRendererBase = mKeys(Key)
         mKeys.Remove(Key)
-        Remove(vLoadingRenderer)
+        If vLoadingRenderer IsNot Nothing Then Remove(vLoadingRenderer)
     End Sub
 
     Default Public Overloads ReadOnly Property Item(ByVal index As Integer) As SymbolRendererBase
@@ -479,54 +474,54 @@ Public Class SymbolRendererBaseCollection
     ''' </summary>
     Public Sub InsertBefore(ByVal BeforeSymbolRendererBase As SymbolRendererBase, ByVal SymbolRendererBase As SymbolRendererBase)
         For i As Integer = 0 To List.Count - 1
-            If List.Item(i) Is BeforeSymbolRendererBase Then List.Insert(i, SymbolRendererBase) : mKeys.Add(SymbolRendererBase.Key, SymbolRendererBase) : Exit For
+            If List.Item(i) Is BeforeSymbolRendererBase Then mKeys.Add(SymbolRendererBase.Key, SymbolRendererBase) : List.Insert(i, SymbolRendererBase) : Exit For
         Next
     End Sub
 
     Public Sub InsertBefore(ByVal BeforeSymbolRendererBase As SymbolRendererBase, ByVal Key As String, ByVal SymbolRendererBase As SymbolRendererBase)
         For i As Integer = 0 To List.Count - 1
-            If List.Item(i) Is BeforeSymbolRendererBase Then List.Insert(i, SymbolRendererBase) : mKeys.Add(Key, SymbolRendererBase) : Exit For
+            If List.Item(i) Is BeforeSymbolRendererBase Then mKeys.Add(Key, SymbolRendererBase) : List.Insert(i, SymbolRendererBase) : Exit For
         Next
     End Sub
 
     Public Sub InsertBefore(ByVal BeforeKey As String, ByVal SymbolRendererBase As SymbolRendererBase)
         Dim vSymbolRendererBase As SymbolRendererBase = mKeys(BeforeKey)
         For i As Integer = 0 To List.Count - 1
-            If List.Item(i) Is vSymbolRendererBase Then List.Insert(i, SymbolRendererBase) : mKeys.Add(SymbolRendererBase.Key, SymbolRendererBase) : Exit For
+            If List.Item(i) Is vSymbolRendererBase Then mKeys.Add(SymbolRendererBase.Key, SymbolRendererBase) : List.Insert(i, SymbolRendererBase) : Exit For
         Next
     End Sub
 
     Public Sub InsertBefore(ByVal BeforeKey As String, ByVal Key As String, ByVal SymbolRendererBase As SymbolRendererBase)
         Dim vSymbolRendererBase As SymbolRendererBase = mKeys(BeforeKey)
         For i As Integer = 0 To List.Count - 1
-            If List.Item(i) Is vSymbolRendererBase Then List.Insert(i, SymbolRendererBase) : mKeys.Add(Key, SymbolRendererBase) : Exit For
+            If List.Item(i) Is vSymbolRendererBase Then mKeys.Add(Key, SymbolRendererBase) : List.Insert(i, SymbolRendererBase) : Exit For
         Next
     End Sub
 
 
     Public Sub InsertAfter(ByVal AfterSymbolRendererBase As SymbolRendererBase, ByVal SymbolRendererBase As SymbolRendererBase)
         For i As Integer = 0 To List.Count - 1
-            If List.Item(i) Is AfterSymbolRendererBase Then List.Insert(i + 1, SymbolRendererBase) : mKeys.Add(SymbolRendererBase.Key, SymbolRendererBase) : Exit For
+            If List.Item(i) Is AfterSymbolRendererBase Then mKeys.Add(SymbolRendererBase.Key, SymbolRendererBase) : List.Insert(i + 1, SymbolRendererBase) : Exit For
         Next
     End Sub
 
     Public Sub InsertAfter(ByVal AfterSymbolRendererBase As SymbolRendererBase, ByVal Key As String, ByVal SymbolRendererBase As SymbolRendererBase)
         For i As Integer = 0 To List.Count - 1
-            If List.Item(i) Is AfterSymbolRendererBase Then List.Insert(i + 1, SymbolRendererBase) : mKeys.Add(Key, SymbolRendererBase) : Exit For
+            If List.Item(i) Is AfterSymbolRendererBase Then mKeys.Add(Key, SymbolRendererBase) : List.Insert(i + 1, SymbolRendererBase) : Exit For
         Next
     End Sub
 
     Public Sub InsertAfter(ByVal AfterKey As String, ByVal SymbolRendererBase As SymbolRendererBase)
         Dim vSymbolRendererBase As SymbolRendererBase = mKeys(AfterKey)
         For i As Integer = 0 To List.Count - 1
-            If List.Item(i) Is vSymbolRendererBase Then List.Insert(i + 1, SymbolRendererBase) : mKeys.Add(SymbolRendererBase.Key, SymbolRendererBase) : Exit For
+            If List.Item(i) Is vSymbolRendererBase Then mKeys.Add(SymbolRendererBase.Key, SymbolRendererBase) : List.Insert(i + 1, SymbolRendererBase) : Exit For
         Next
     End Sub
 
     Public Sub InsertAfter(ByVal AfterKey As String, ByVal Key As String, ByVal SymbolRendererBase As SymbolRendererBase)
         Dim vSymbolRendererBase As SymbolRendererBase = mKeys(AfterKey)
         For i As Integer = 0 To List.Count - 1
-            If List.Item(i) Is vSymbolRendererBase Then List.Insert(i + 1, SymbolRendererBase) : mKeys.Add(Key, SymbolRendererBase) : Exit For
+            If List.Item(i) Is vSymbolRendererBase Then mKeys.Add(Key, SymbolRendererBase) : List.Insert(i + 1, SymbolRendererBase) : Exit For
         Next
     End Sub
 
