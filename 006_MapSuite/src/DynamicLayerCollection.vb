@@ -1,6 +1,6 @@
 ''' <summary>
-''' Ordered list of layers plus a Hashtable from text key to layer. The list is written first,
-''' so a duplicate or Nothing key throws after the layer is already in the list.
+''' Ordered list of layers plus a Hashtable from text key to layer. Add and the Insert methods
+''' write the key first, so a duplicate or Nothing key throws before the layer reaches the list.
 ''' </summary>
 Public Class DynamicLayerCollection
     Inherits System.Collections.CollectionBase
@@ -8,25 +8,31 @@ Public Class DynamicLayerCollection
     Private mKeys As New System.Collections.Hashtable
 
     Public Sub Add(ByVal DynamicLayer As DynamicLayer)
-        MyBase.List.Add(DynamicLayer)
         ' Stores the layer under its own Key property.
         mKeys.Add(DynamicLayer.Key, DynamicLayer)
+        MyBase.List.Add(DynamicLayer)
     End Sub
 
     Public Sub Add(ByVal Key As String, ByVal DynamicLayer As DynamicLayer)
-        MyBase.List.Add(DynamicLayer)
         mKeys.Add(Key, DynamicLayer)
+        Try
+            MyBase.List.Add(DynamicLayer)
+        Catch
+            mKeys.Remove(Key)
+            Throw
+        End Try
     End Sub
 
     ''' <summary>
-    ''' List.RemoveAt triggers onRemove, so the key is usually gone before the checks below run.
+    ''' List.RemoveAt triggers onRemove, which drops the key, so the checks below run only when
+    ''' no list entry matched.
     ''' </summary>
     Public Shadows Sub Remove(ByVal DynamicLayer As DynamicLayer)
         Dim count As Integer
         For count = 0 To MyBase.List.Count - 1
             If CType(MyBase.List.Item(count), DynamicLayer).Equals(DynamicLayer) Then
                 MyBase.List.RemoveAt(count)
-                Exit For
+                Exit Sub
             End If
         Next
         If mKeys.ContainsValue(DynamicLayer.Key) Then
@@ -57,14 +63,13 @@ Public Class DynamicLayerCollection
     End Sub
 
     ''' <summary>
-    ''' The key must exist. An unknown key passes Nothing to Remove, which throws when reading
-    ''' its Key.
+    ''' An unknown key removes nothing.
     ''' </summary>
     Public Shadows Sub Remove(ByVal Key As String)
         Dim DynamicLayer As DynamicLayer
         DynamicLayer = CType(mKeys.Item(Key), DynamicLayer)
         mKeys.Remove(Key)
-        Me.Remove(DynamicLayer)
+        If DynamicLayer IsNot Nothing Then Me.Remove(DynamicLayer)
     End Sub
 
     Default Public Overloads ReadOnly Property Item(ByVal index As Integer) As DynamicLayer
@@ -97,8 +102,8 @@ Public Class DynamicLayerCollection
     Public Sub InsertBefore(ByVal BeforeDynamicLayer As DynamicLayer, ByVal DynamicLayer As DynamicLayer)
         For count As Integer = 0 To MyBase.List.Count - 1
             If MyBase.List.Item(count) Is BeforeDynamicLayer Then
-                MyBase.List.Insert(count, DynamicLayer)
                 mKeys.Add(DynamicLayer.Key, DynamicLayer)
+                MyBase.List.Insert(count, DynamicLayer)
                 Exit For
             End If
         Next
@@ -107,8 +112,8 @@ Public Class DynamicLayerCollection
     Public Sub InsertBefore(ByVal BeforeDynamicLayer As DynamicLayer, ByVal Key As String, ByVal DynamicLayer As DynamicLayer)
         For count As Integer = 0 To MyBase.List.Count - 1
             If MyBase.List.Item(count) Is BeforeDynamicLayer Then
-                MyBase.List.Insert(count, DynamicLayer)
                 mKeys.Add(Key, DynamicLayer)
+                MyBase.List.Insert(count, DynamicLayer)
                 Exit For
             End If
         Next
@@ -122,8 +127,8 @@ Public Class DynamicLayerCollection
         BeforeDynamicLayer = CType(mKeys.Item(BeforeKey), DynamicLayer)
         For count As Integer = 0 To MyBase.List.Count - 1
             If MyBase.List.Item(count) Is BeforeDynamicLayer Then
-                MyBase.List.Insert(count, DynamicLayer)
                 mKeys.Add(DynamicLayer.Key, DynamicLayer)
+                MyBase.List.Insert(count, DynamicLayer)
                 Exit For
             End If
         Next
@@ -134,8 +139,8 @@ Public Class DynamicLayerCollection
         BeforeDynamicLayer = CType(mKeys.Item(BeforeKey), DynamicLayer)
         For count As Integer = 0 To MyBase.List.Count - 1
             If MyBase.List.Item(count) Is BeforeDynamicLayer Then
-                MyBase.List.Insert(count, DynamicLayer)
                 mKeys.Add(Key, DynamicLayer)
+                MyBase.List.Insert(count, DynamicLayer)
                 Exit For
             End If
         Next
@@ -147,8 +152,8 @@ Public Class DynamicLayerCollection
     Public Sub InsertAfter(ByVal AfterDynamicLayer As DynamicLayer, ByVal DynamicLayer As DynamicLayer)
         For count As Integer = 0 To MyBase.List.Count - 1
             If MyBase.List.Item(count) Is AfterDynamicLayer Then
-                MyBase.List.Insert(count + 1, DynamicLayer)
                 mKeys.Add(DynamicLayer.Key, DynamicLayer)
+                MyBase.List.Insert(count + 1, DynamicLayer)
                 Exit For
             End If
         Next
@@ -157,8 +162,8 @@ Public Class DynamicLayerCollection
     Public Sub InsertAfter(ByVal AfterDynamicLayer As DynamicLayer, ByVal Key As String, ByVal DynamicLayer As DynamicLayer)
         For count As Integer = 0 To MyBase.List.Count - 1
             If MyBase.List.Item(count) Is AfterDynamicLayer Then
-                MyBase.List.Insert(count + 1, DynamicLayer)
                 mKeys.Add(Key, DynamicLayer)
+                MyBase.List.Insert(count + 1, DynamicLayer)
                 Exit For
             End If
         Next
@@ -169,8 +174,8 @@ Public Class DynamicLayerCollection
         AfterDynamicLayer = CType(mKeys.Item(AfterKey), DynamicLayer)
         For count As Integer = 0 To MyBase.List.Count - 1
             If MyBase.List.Item(count) Is AfterDynamicLayer Then
-                MyBase.List.Insert(count + 1, DynamicLayer)
                 mKeys.Add(DynamicLayer.Key, DynamicLayer)
+                MyBase.List.Insert(count + 1, DynamicLayer)
                 Exit For
             End If
         Next
@@ -181,8 +186,8 @@ Public Class DynamicLayerCollection
         AfterDynamicLayer = CType(mKeys.Item(AfterKey), DynamicLayer)
         For count As Integer = 0 To MyBase.List.Count - 1
             If MyBase.List.Item(count) Is AfterDynamicLayer Then
-                MyBase.List.Insert(count + 1, DynamicLayer)
                 mKeys.Add(Key, DynamicLayer)
+                MyBase.List.Insert(count + 1, DynamicLayer)
                 Exit For
             End If
         Next
