@@ -919,6 +919,8 @@ Partial Public Class Ellipse
             If NewX <> 0 Or NewY <> 0 Then
                 NewPointShape = New PointShape(CurrentX + NewX, CurrentY + NewY)
                 NewEllipse.Center = NewPointShape
+            Else
+                NewEllipse.Center = New PointShape(CurrentX, CurrentY)
             End If
 
             ' Sizes are converted at the new centre because the longitude span for a given
