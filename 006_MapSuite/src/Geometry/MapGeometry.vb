@@ -536,7 +536,7 @@ Friend Class MapGeometry
                 NearestPointShape.X = X1Line
                 NearestPointShape.Y = YPoint
             ElseIf (Y2Line < Y1Line And YPoint >= Y1Line) Or _
-                    (Y1Line < Y2Line And YPoint < Y1Line) Then
+                    (Y1Line < Y2Line And YPoint <= Y1Line) Then
                 NearestPointShape.X = X1Line
                 NearestPointShape.Y = Y1Line
             Else
@@ -664,8 +664,8 @@ Friend Class MapGeometry
                 MPointR.X = X
                 MPointR.Y = Y
             ElseIf PointR1.X = PointR2.X Then
-                MPointR.X = MidPointRX
-                MPointR.Y = PointR1.Y - Distance
+                MPointR.X = PointR1.X + Distance
+                MPointR.Y = MidPointRY
             ElseIf PointR1.Y = PointR2.Y Then
                 MPointR.X = MidPointRX
                 MPointR.Y = PointR1.Y + Distance
@@ -2090,11 +2090,11 @@ Friend Class MapGeometry
         Dim SquarePointShapes As New Points
         Dim SquareStartingPointShape As New PointShape(X, Y)
         Dim SquareMiddlePointShape As PointShape
-        ' The corners are, in order, (X,Y), (X,Y+Width), (X+Width,Y+Height) and (X+Width,Y),
+        ' The corners are, in order, (X,Y), (X,Y+Height), (X+Width,Y+Height) and (X+Width,Y),
         ' rotated about (X+Width/2, Y+Height/2). A positive Degree turns from +X toward +Y, which
         ' is clockwise on a Y-down canvas.
         SquarePointShapes.Add(SquareStartingPointShape)
-        SquareStartingPointShape = New PointShape(X, Y + Width)
+        SquareStartingPointShape = New PointShape(X, Y + Height)
         SquarePointShapes.Add(SquareStartingPointShape)
         SquareStartingPointShape = New PointShape(X + Width, Y + Height)
         SquarePointShapes.Add(SquareStartingPointShape)
@@ -2545,7 +2545,7 @@ Friend Class MapGeometry
         StartIndex = 0
 
         If Tolerance > 0 Then
-            While StartIndex < PointFs.GetLength(0) - 2
+            While StartIndex < PointFs.GetLength(0) - 1
                 For I = StartIndex + 1 To PointFs.GetLength(0) - 1
                     Distance = GetDistanceBetweenTwoPointFs(PointFs(StartIndex), PointFs(I))
                     If Distance > Tolerance Then
@@ -2558,8 +2558,14 @@ Friend Class MapGeometry
                     If I = PointFs.GetLength(0) - 1 Then Exit While
                 Next I
             End While
+            ' The point the walk stopped on is kept too.
+            If FilteredPoints IsNot Nothing Then
+                ReDim Preserve FilteredPoints(Index)
+                FilteredPoints(Index) = PointFs(StartIndex)
+            End If
 
             If FilteredPoints IsNot Nothing Then If FilteredPoints.GetLength(0) < 3 Then FilteredPoints = Nothing
+            If FilteredPoints IsNot Nothing Then Return FilteredPoints
             Return PointFs
         Else
             Return PointFs
@@ -2995,6 +3001,11 @@ Friend Class MapGeometry
             'Quadratic formula
             Dim X As Double = (-B + Math.Sqrt(D)) / (2 * A)
             Dim Y As Double = (-B - Math.Sqrt(D)) / (2 * A)
+
+            If Distance > LineDistance + LineSegmentDistance AndAlso I < LineShape.Points.Count - 2 Then
+                LineDistance += LineSegmentDistance
+                Continue For
+            End If
 
             If X1 <> X2 Then
                 Return GetAngleFromTwoPointRs(New PointR(X1, Y1), New PointR(X2, Y2))
