@@ -685,10 +685,12 @@ Namespace Geometry
                             ' change.
                             If Double.IsNaN(LngDiff) OrElse Math.Abs(LngDiff) = 360 Then LngDiff = 0
                             If Double.IsNaN(LatDiff) Then LatDiff = 0
-                            ' Don't add the first point of the line shape (center) if it is the same as the origin
+                            ' The first point of the line shape (center) is added even if it is the same as the origin
                             If LngDiff <> 0 Or LatDiff <> 0 Then
                                 Dim PointShape1 As New PointShape(OX + LngDiff, OY + LatDiff)
                                 CurrentResultLine.Points.Add(PointShape1)
+                            Else
+                                CurrentResultLine.Points.Add(New PointShape(OX, OY))
                             End If
                         Else
                             Dim XDiff As Double = LineShape1.Points(I).X - LineShape1.Points(I - 1).X
@@ -1079,7 +1081,7 @@ Namespace Geometry
                         ' of the pivot get 180 degrees added. Example: a point one unit left of
                         ' and one unit above the pivot has slope -1. Atan gives -45 degrees, and
                         ' the corrected angle is 135 degrees.
-                        If (sAngle < 0 Or Point.Y < PivotPointShape.Y) AndAlso Point.X < PivotPointShape.X Then
+                        If (sAngle < 0 Or Point.Y <= PivotPointShape.Y) AndAlso Point.X < PivotPointShape.X Then
                             sAngle = Math.PI + sAngle
                         End If
 
@@ -1384,7 +1386,7 @@ Namespace Geometry
                 Dim InnerDistance As Double = CurrentDistance * 2
                 Dim LineShape1 As LineShape = LineShape.GetLineOnLine(FromVertex, InnerBreakDistance, InnerDistance, ShapesUnit, DistanceUnit)
                 ResultMultiLine.Lines.Add(LineShape1)
-            ElseIf EndingDistance > CumulDistStart AndAlso EndingDistance < CumulDistEnd AndAlso StartingDistance < CumulDistStart Then
+            ElseIf EndingDistance > CumulDistStart AndAlso EndingDistance <= CumulDistEnd AndAlso StartingDistance < CumulDistStart Then
                 'Ending distance is within this line so we need to add all lines up until there.
 
                 Dim InnerBreakDistance As Double = 0
