@@ -507,13 +507,11 @@ Namespace Geometry
                         ' the same meridian, so it is treated as no movement.
                         If Double.IsNaN(LongDelta) OrElse Math.Abs(LongDelta) = 360 Then LongDelta = 0
                         If Double.IsNaN(LatDelta) Then LatDelta = 0
-                        ' A point whose converted offset is zero in both axes is not copied.
-                        ' Repeated consecutive points therefore disappear, and the result can have
-                        ' fewer points than the source.
-                        If Not (LongDelta = 0) Or Not (LatDelta = 0) Then
-                            PointShapes = New PointShape(ToPointShape1X + LongDelta, ToPointShape1Y + LatDelta)
-                            RegisteredMultiPoint.Points.Add(PointShapes)
-                        End If
+                        ' The first point is always copied. A later point whose converted offset
+                        ' is zero in both axes is not copied. Repeated consecutive points therefore
+                        ' disappear, and the result can have fewer points than the source.
+                        PointShapes = New PointShape(ToPointShape1X + LongDelta, ToPointShape1Y + LatDelta)
+                        RegisteredMultiPoint.Points.Add(PointShapes)
                     Else
                         DeltaX = Me.Points(i).X - Me.Points(i - 1).X
                         DeltaY = Me.Points(i).Y - Me.Points(i - 1).Y
@@ -603,7 +601,7 @@ Namespace Geometry
         End Function
 
         Private Function IntersectsStraightRectangle(ByVal StraightRectangle As StraightRectangle) As Boolean
-            Return StraightRectangle.ToPolygon.Intersects(StraightRectangle)
+            Return StraightRectangle.ToPolygon.Intersects(Me)
         End Function
 
         ''' <summary>
