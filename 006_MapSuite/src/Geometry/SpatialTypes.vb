@@ -476,7 +476,7 @@ Public Class Parts
                     TempPolygon2 = New Polygon(Parts2)
                     If TempPolygon2.ContainsPolygonWithEdges(TempPolygon1) Then
                         For Each TempMultiPoint2 In Me
-                            If TempMultiPoint2.RingType = RingTypeEnum.OuterRing Then
+                            If TempMultiPoint2.RingType = RingTypeEnum.OuterRing And Not TempMultiPoint2 Is TempMultiPoint Then
                                 Parts3 = New Parts
                                 Parts3.CustomAdd(TempMultiPoint2, Parts.AddMultiPointType.FromTempShape)
                                 TempPolygon3 = New Polygon(Parts3)
@@ -796,9 +796,9 @@ Public Structure SimplePolygonF
         If Not SimplePolygonF.PointFs Is Nothing And Not Me.PointFs Is Nothing Then
             For PointInt1 = 0 To 3
                 IntersectCount = 0
-                If PointInt1 < 3 Then
+                If PointInt1 <= 3 Then
                     StartPointF1 = PointFs(PointInt1)
-                    EndPointF1 = New PointF(Single.MaxValue, SimplePolygonF.PointFs(PointInt1).Y)
+                    EndPointF1 = New PointF(Single.MaxValue, PointFs(PointInt1).Y)
                 End If
                 For PointInt2 = 0 To 3
                     If PointInt2 < 3 Then
