@@ -17,14 +17,14 @@ Public Class IconValueCollection
     ''' <param name="IconValue"></param>
     ''' <remarks></remarks>
     Overloads Sub Add(ByVal IconValue As IconValueRenderer.IconValue)
-        Me.List.Add(IconValue)
         Me.mKeys.Add(IconValue.Key, IconValue)
+        Me.List.Add(IconValue)
     End Sub
 
 
     Overloads Sub Add(ByVal Key As String, ByVal IconValue As IconValueRenderer.IconValue)
-        Me.List.Add(IconValue)
         Me.mKeys.Add(Key, IconValue)
+        Me.List.Add(IconValue)
     End Sub
 
     ''' <summary>
@@ -41,7 +41,7 @@ Public Class IconValueCollection
         For index = 0 To Me.List.Count - 1
             If CType(Me.List(index), IconValueRenderer.IconValue).Equals(IconValue) Then
                 Me.List.RemoveAt(index)
-                Exit For
+                Exit Sub
             End If
         Next
 
@@ -77,7 +77,7 @@ Public Class IconValueCollection
 
         IconValue = Me.mKeys(Key)
         Me.mKeys.Remove(Key)
-        Remove(IconValue)
+        If IconValue IsNot Nothing Then Remove(IconValue)
     End Sub
 
     Default Public ReadOnly Property Item(ByVal index As Integer) As IconValueRenderer.IconValue
@@ -105,8 +105,8 @@ Public Class IconValueCollection
 
         For index = 0 To Me.List.Count - 1
             If Me.List(index) Is BeforeIconValue Then
-                Me.List.Insert(index, IconValue)
                 Me.mKeys.Add(IconValue.Key, IconValue)
+                Me.List.Insert(index, IconValue)
                 Exit Sub
             End If
         Next
@@ -117,8 +117,8 @@ Public Class IconValueCollection
 
         For index = 0 To Me.List.Count - 1
             If Me.List(index) Is BeforeIconValue Then
-                Me.List.Insert(index, IconValue)
                 Me.mKeys.Add(Key, IconValue)
+                Me.List.Insert(index, IconValue)
                 Exit Sub
             End If
         Next
@@ -132,8 +132,8 @@ Public Class IconValueCollection
         'Loop through the collection until the index is found
         For index = 0 To Me.List.Count - 1
             If Me.List(index) Is IconValueBefore Then
-                Me.List.Insert(index, IconValue)
                 Me.mKeys.Add(IconValue.Key, IconValue)
+                Me.List.Insert(index, IconValue)
                 Exit Sub
             End If
         Next
@@ -147,8 +147,8 @@ Public Class IconValueCollection
         'Loop through the collection until the index is found
         For index = 0 To Me.List.Count - 1
             If Me.List(index) Is IconValueBefore Then
-                Me.List.Insert(index, IconValue)
                 Me.mKeys.Add(Key, IconValue)
+                Me.List.Insert(index, IconValue)
                 Exit Sub
             End If
         Next
@@ -159,8 +159,8 @@ Public Class IconValueCollection
 
         For index = 0 To Me.List.Count - 1
             If Me.List(index) Is AfterIconValue Then
-                Me.List.Insert(index + 1, IconValue)
                 Me.mKeys.Add(IconValue.Key, IconValue)
+                Me.List.Insert(index + 1, IconValue)
                 Exit Sub
             End If
         Next
@@ -171,8 +171,8 @@ Public Class IconValueCollection
 
         For index = 0 To Me.List.Count - 1
             If Me.List(index) Is AfterIconValue Then
-                Me.List.Insert(index + 1, IconValue)
                 Me.mKeys.Add(Key, IconValue)
+                Me.List.Insert(index + 1, IconValue)
                 Exit Sub
             End If
         Next
@@ -187,8 +187,8 @@ Public Class IconValueCollection
         'Loop through the collection until the index is found
         For index = 0 To Me.List.Count - 1
             If Me.List(index) Is IconValueAfter Then
-                Me.List.Insert(index + 1, IconValue)
                 Me.mKeys.Add(IconValue.Key, IconValue)
+                Me.List.Insert(index + 1, IconValue)
                 Exit Sub
             End If
         Next
@@ -203,8 +203,8 @@ Public Class IconValueCollection
         'Loop through the collection until the index is found
         For index = 0 To Me.List.Count - 1
             If Me.List(index) Is IconValueAfter Then
-                Me.List.Insert(index + 1, IconValue)
                 Me.mKeys.Add(Key, IconValue)
+                Me.List.Insert(index + 1, IconValue)
                 Exit Sub
             End If
         Next
