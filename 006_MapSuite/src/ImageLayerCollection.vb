@@ -26,9 +26,9 @@ Public Class ImageLayerCollection
 #Region "Public Methods"
     Public Sub Add(ByVal ImageLayer As ImageLayer)
 
-        List.Add(ImageLayer)
         ' Hashtable.Add throws on a duplicate or Nothing key.
         mKeys.Add(ImageLayer.Key, ImageLayer)
+        List.Add(ImageLayer)
         RaiseEvent NewImageLayer(ImageLayer)
 
     End Sub
@@ -36,8 +36,8 @@ Public Class ImageLayerCollection
 
     Public Sub Add(ByVal Key As String, ByVal ImageLayer As ImageLayer)
 
-        List.Add(ImageLayer)
         mKeys.Add(Key, ImageLayer)
+        List.Add(ImageLayer)
         RaiseEvent NewImageLayer(ImageLayer)
 
     End Sub
@@ -51,16 +51,17 @@ Public Class ImageLayerCollection
         For tmpIndex = 0 To List.Count - 1
 
             ' Matches by Equals and removes only the first match. RemoveAt runs OnRemove, which
-            ' may already have dropped the key entry.
+            ' drops the key entry, so the cleanup below runs only when no layer matched.
             If DirectCast(List.Item(tmpIndex), ImageLayer).Equals(ImageLayer) Then
                 List.RemoveAt(tmpIndex)
-                Exit For
+                RaiseEvent RemoveImageLayer(ImageLayer)
+                Exit Sub
             End If
 
         Next
 
         'If key is ImageLayer.key
-        If mKeys.ContainsValue(ImageLayer.Key) Then
+        If mKeys.ContainsKey(ImageLayer.Key) AndAlso mKeys(ImageLayer.Key) Is ImageLayer Then
             mKeys.Remove(ImageLayer.Key)
         ElseIf mKeys.ContainsValue(ImageLayer) Then
             'For the ImageLayer's key has changed from the indexer
@@ -84,8 +85,6 @@ Public Class ImageLayerCollection
             Next
         End If
 
-        RaiseEvent RemoveImageLayer(ImageLayer)
-
     End Sub
 
     Public Sub Remove(ByVal Key As String)
@@ -94,6 +93,7 @@ Public Class ImageLayerCollection
 
         ' A missing key yields Nothing here rather than throwing.
         tmpImageLayer = DirectCast(mKeys.Item(Key), ImageLayer)
+        If tmpImageLayer Is Nothing Then Exit Sub
         mKeys.Remove(Key)
         Remove(tmpImageLayer)
 
@@ -130,14 +130,14 @@ Public Class ImageLayerCollection
         For i = 0 To List.Count - 1
             ' Matches by reference, unlike Remove, which uses Equals.
             If List.Item(i) Is BeforeImageLayer Then
-                List.Insert(i, ImageLayer)
                 mKeys.Add(ImageLayer.Key, ImageLayer)
+                List.Insert(i, ImageLayer)
+                RaiseEvent NewImageLayer(ImageLayer)
                 Exit For
             End If
         Next
 
-        ' When no layer matches, nothing is inserted or keyed, yet this event is still raised.
-        RaiseEvent NewImageLayer(ImageLayer)
+        ' When no layer matches, nothing is inserted or keyed and no event is raised.
 
     End Sub
 
@@ -147,13 +147,12 @@ Public Class ImageLayerCollection
 
         For i = 0 To List.Count - 1
             If List.Item(i) Is BeforeImageLayer Then
-                List.Insert(i, ImageLayer)
                 mKeys.Add(Key, ImageLayer)
+                List.Insert(i, ImageLayer)
+                RaiseEvent NewImageLayer(ImageLayer)
                 Exit For
             End If
         Next
-
-        RaiseEvent NewImageLayer(ImageLayer)
 
     End Sub
 
@@ -166,13 +165,12 @@ Public Class ImageLayerCollection
 
         For i = 0 To List.Count - 1
             If List.Item(i) Is tmpImageLayer Then
-                List.Insert(i, ImageLayer)
                 mKeys.Add(ImageLayer.Key, ImageLayer)
+                List.Insert(i, ImageLayer)
+                RaiseEvent NewImageLayer(ImageLayer)
                 Exit For
             End If
         Next
-
-        RaiseEvent NewImageLayer(ImageLayer)
 
     End Sub
 
@@ -185,13 +183,12 @@ Public Class ImageLayerCollection
 
         For i = 0 To List.Count - 1
             If List.Item(i) Is tmpImageLayer Then
-                List.Insert(i, ImageLayer)
                 mKeys.Add(Key, ImageLayer)
+                List.Insert(i, ImageLayer)
+                RaiseEvent NewImageLayer(ImageLayer)
                 Exit For
             End If
         Next
-
-        RaiseEvent NewImageLayer(ImageLayer)
 
     End Sub
 
@@ -202,13 +199,12 @@ Public Class ImageLayerCollection
         For i = 0 To List.Count - 1
             If List.Item(i) Is AfterImageLayer Then
                 ' If the match is last, for example i = 2 with Count = 3, inserting at 3 appends.
-                List.Insert(i + 1, ImageLayer)
                 mKeys.Add(ImageLayer.Key, ImageLayer)
+                List.Insert(i + 1, ImageLayer)
+                RaiseEvent NewImageLayer(ImageLayer)
                 Exit For
             End If
         Next
-
-        RaiseEvent NewImageLayer(ImageLayer)
 
     End Sub
 
@@ -218,13 +214,12 @@ Public Class ImageLayerCollection
 
         For i = 0 To List.Count - 1
             If List.Item(i) Is AfterImageLayer Then
-                List.Insert(i + 1, ImageLayer)
                 mKeys.Add(Key, ImageLayer)
+                List.Insert(i + 1, ImageLayer)
+                RaiseEvent NewImageLayer(ImageLayer)
                 Exit For
             End If
         Next
-
-        RaiseEvent NewImageLayer(ImageLayer)
 
     End Sub
 
@@ -237,13 +232,12 @@ Public Class ImageLayerCollection
 
         For i = 0 To List.Count - 1
             If List.Item(i) Is tmpImageLayer Then
-                List.Insert(i + 1, ImageLayer)
                 mKeys.Add(ImageLayer.Key, ImageLayer)
+                List.Insert(i + 1, ImageLayer)
+                RaiseEvent NewImageLayer(ImageLayer)
                 Exit For
             End If
         Next
-
-        RaiseEvent NewImageLayer(ImageLayer)
 
     End Sub
 
@@ -256,13 +250,12 @@ Public Class ImageLayerCollection
 
         For i = 0 To List.Count - 1
             If List.Item(i) Is tmpImageLayer Then
-                List.Insert(i + 1, ImageLayer)
                 mKeys.Add(Key, ImageLayer)
+                List.Insert(i + 1, ImageLayer)
+                RaiseEvent NewImageLayer(ImageLayer)
                 Exit For
             End If
         Next
-
-        RaiseEvent NewImageLayer(ImageLayer)
 
     End Sub
 
