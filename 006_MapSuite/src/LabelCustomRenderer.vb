@@ -38,12 +38,12 @@ Public Class LabelCustomRenderer
 	Public Event ModifyText As ModifyTextEventHandler
 
 	''' <summary>
-	''' Text is passed ByVal, so a handler that assigns a new string to Text does not change the
+	''' Text is passed ByRef, so a handler that assigns a new string to Text changes the
 	''' caller's variable.
 	''' </summary>
-	Public Delegate Sub ModifyTextEventHandler(ByVal RecordNumber As Integer, ByVal Layer As Layer, ByVal Text As String)
+	Public Delegate Sub ModifyTextEventHandler(ByVal RecordNumber As Integer, ByVal Layer As Layer, ByRef Text As String)
 
-	Public Sub ModifyCustomText(ByVal RecordNumber As Integer, ByVal Layer As Layer, ByVal Text As String)
+	Public Sub ModifyCustomText(ByVal RecordNumber As Integer, ByVal Layer As Layer, ByRef Text As String)
 		RaiseEvent ModifyText(RecordNumber, Layer, Text)
 	End Sub
 
