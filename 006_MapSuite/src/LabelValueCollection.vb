@@ -7,15 +7,15 @@ Public Class LabelValueCollection
     Private mKeys As New System.Collections.Hashtable
 
     Public Sub Add(ByVal LabelValue As LabelValueRenderer.LabelValue)
-        ' The list is filled first, so a null or duplicate key makes Hashtable.Add throw with the
-        ' entry already listed.
-        Me.List.Add(LabelValue)
+        ' The key map is filled first, so a null or duplicate key makes Hashtable.Add throw before
+        ' the entry is listed.
         mKeys.Add(LabelValue.Key, LabelValue)
+        Me.List.Add(LabelValue)
     End Sub
 
     Public Sub Add(ByVal Key As String, ByVal LabelValue As LabelValueRenderer.LabelValue)
-        Me.List.Add(LabelValue)
         mKeys.Add(Key, LabelValue)
+        Me.List.Add(LabelValue)
     End Sub
 
     Public Sub Remove(ByVal LabelValue As LabelValueRenderer.LabelValue)
@@ -24,7 +24,7 @@ Public Class LabelValueCollection
                 ' RemoveAt calls OnRemove, which clears this entry's key mapping before the list
                 ' shrinks.
                 Me.List.RemoveAt(i)
-                Exit For
+                Exit Sub
             End If
         Next
         If mKeys.ContainsValue(LabelValue.Key) = True Then
@@ -54,11 +54,10 @@ Public Class LabelValueCollection
     End Sub
 
     Public Sub Remove(ByVal Key As String)
-        ' An unknown key yields Nothing, and Remove then throws when it reads its Key, so Key must
-        ' exist.
+        ' An unknown key yields Nothing, and then nothing is removed.
         Dim value As LabelValueRenderer.LabelValue = CType(mKeys.Item(Key), LabelValueRenderer.LabelValue)
         mKeys.Remove(Key)
-        Me.Remove(CType(value, LabelValueRenderer.LabelValue))
+        If value IsNot Nothing Then Me.Remove(CType(value, LabelValueRenderer.LabelValue))
     End Sub
 
     Default Public ReadOnly Property Item(ByVal index As Integer) As LabelValueRenderer.LabelValue
@@ -87,8 +86,8 @@ Public Class LabelValueCollection
             ' The anchor is matched by reference, not by Equals as in Remove. If it is absent,
             ' nothing is inserted and no key is added.
             If Me.List.Item(i) Is BeforeLabelValue Then
-                Me.List.Insert(i, LabelValue)
                 mKeys.Add(LabelValue.Key, LabelValue)
+                Me.List.Insert(i, LabelValue)
                 Exit For
             End If
         Next
@@ -97,8 +96,8 @@ Public Class LabelValueCollection
     Public Sub InsertBefore(ByVal BeforeLabelValue As LabelValueRenderer.LabelValue, ByVal Key As String, ByVal LabelValue As LabelValueRenderer.LabelValue)
         For i As Integer = 0 To Me.List.Count - 1
             If Me.List.Item(i) Is BeforeLabelValue Then
-                Me.List.Insert(i, LabelValue)
                 mKeys.Add(Key, LabelValue)
+                Me.List.Insert(i, LabelValue)
                 Exit For
             End If
         Next
@@ -110,8 +109,8 @@ Public Class LabelValueCollection
         Dim Value As LabelValueRenderer.LabelValue = CType(mKeys.Item(BeforeKey), LabelValueRenderer.LabelValue)
         For i As Integer = 0 To Me.List.Count - 1
             If Me.List.Item(i) Is Value Then
-                Me.List.Insert(i, LabelValue)
                 mKeys.Add(LabelValue.Key, LabelValue)
+                Me.List.Insert(i, LabelValue)
                 Exit For
             End If
         Next
@@ -121,8 +120,8 @@ Public Class LabelValueCollection
         Dim Value As LabelValueRenderer.LabelValue = CType(mKeys.Item(BeforeKey), LabelValueRenderer.LabelValue)
         For i As Integer = 0 To Me.List.Count - 1
             If Me.List.Item(i) Is Value Then
-                Me.List.Insert(i, LabelValue)
                 mKeys.Add(Key, LabelValue)
+                Me.List.Insert(i, LabelValue)
                 Exit For
             End If
         Next
@@ -133,8 +132,8 @@ Public Class LabelValueCollection
             If Me.List.Item(i) Is AfterLabelValue Then
                 ' i + 1 may equal Count, which appends: with three entries and the anchor at 2,
                 ' the new one lands at 3.
-                Me.List.Insert(i + 1, LabelValue)
                 mKeys.Add(LabelValue.Key, LabelValue)
+                Me.List.Insert(i + 1, LabelValue)
                 Exit For
             End If
         Next
@@ -143,8 +142,8 @@ Public Class LabelValueCollection
     Public Sub InsertAfter(ByVal AfterLabelValue As LabelValueRenderer.LabelValue, ByVal Key As String, ByVal LabelValue As LabelValueRenderer.LabelValue)
         For i As Integer = 0 To Me.List.Count - 1
             If Me.List.Item(i) Is AfterLabelValue Then
-                Me.List.Insert(i + 1, LabelValue)
                 mKeys.Add(Key, LabelValue)
+                Me.List.Insert(i + 1, LabelValue)
                 Exit For
             End If
         Next
@@ -154,8 +153,8 @@ Public Class LabelValueCollection
         Dim Value As LabelValueRenderer.LabelValue = CType(mKeys.Item(AfterKey), LabelValueRenderer.LabelValue)
         For i As Integer = 0 To Me.List.Count - 1
             If Me.List.Item(i) Is Value Then
-                Me.List.Insert(i + 1, LabelValue)
                 mKeys.Add(LabelValue.Key, LabelValue)
+                Me.List.Insert(i + 1, LabelValue)
                 Exit For
             End If
         Next
@@ -165,8 +164,8 @@ Public Class LabelValueCollection
         Dim Value As LabelValueRenderer.LabelValue = CType(mKeys.Item(AfterKey), LabelValueRenderer.LabelValue)
         For i As Integer = 0 To Me.List.Count - 1
             If Me.List.Item(i) Is Value Then
-                Me.List.Insert(i + 1, LabelValue)
                 mKeys.Add(Key, LabelValue)
+                Me.List.Insert(i + 1, LabelValue)
                 Exit For
             End If
         Next
