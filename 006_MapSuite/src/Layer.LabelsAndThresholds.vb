@@ -32,9 +32,9 @@ Partial Public Class Layer
                             tempList.Add(GetTextSymbol(tempTextSymbol, tempLabel))
                         Next
                     Else
-                        ' GetFieldBasedTextSymbols returns a new list that replaces everything
+                        ' GetFieldBasedTextSymbols returns a new list that is added to everything
                         ' collected so far, including output from earlier renderers.
-                        tempList = GetFieldBasedTextSymbols(tempLabelRenderer, RecordNumber, tempLabel)
+                        tempList.AddRange(GetFieldBasedTextSymbols(tempLabelRenderer, RecordNumber, tempLabel))
                     End If
                 End If
                 If (GetType(LabelValueRenderer).Name = tempTextSymbolRenderer.GetType.Name) Or tempTextSymbolRenderer.GetType.IsSubclassOf(GetType(LabelValueRenderer)) Then
@@ -55,12 +55,11 @@ Partial Public Class Layer
                             End If
                         Next
                     Else
-                        ' Each matching value replaces the list, so when several LabelValues
-                        ' match, the last one decides the result.
+                        ' Each matching value adds to the list, as in the branch above.
                         For Each tempLabelValueRendererValue As LabelValueRenderer.LabelValue In tempLabelValueRenderer.LabelValues
                             If tempLabelValueRendererValue.Value = tempLabelValue.Trim Then
                                 Dim tempTextField As String = GetFieldValue(RecordNumber, tempLabelValueRenderer.TextFieldName)
-                                tempList = GetFieldBasedTextSymbols(tempLabelValueRenderer, tempLabelValueRendererValue, RecordNumber, tempTextField)
+                                tempList.AddRange(GetFieldBasedTextSymbols(tempLabelValueRenderer, tempLabelValueRendererValue, RecordNumber, tempTextField))
                             End If
                         Next
                     End If
@@ -101,7 +100,7 @@ Partial Public Class Layer
                                             tempList.Add(GetTextSymbol(tempTextSymbol, tempTextFieldValue))
                                         Next
                                     Else
-                                        tempList = GetFieldBasedTextSymbols(tempLabelClassBreakRenderer, tempLabelClassBreakCap.BelowBreakTextSymbols, RecordNumber, tempTextFieldValue)
+                                        tempList.AddRange(GetFieldBasedTextSymbols(tempLabelClassBreakRenderer, tempLabelClassBreakCap.BelowBreakTextSymbols, RecordNumber, tempTextFieldValue))
                                     End If
                                 Else
                                     Dim tempTextFieldValue As String = GetFieldValue(RecordNumber, tempLabelClassBreakRenderer.TextFieldName)
@@ -111,7 +110,7 @@ Partial Public Class Layer
                                             tempList.Add(GetTextSymbol(tempTextSymbol, tempTextFieldValue))
                                         Next
                                     Else
-                                        tempList = GetFieldBasedTextSymbols(tempLabelClassBreakRenderer, tempLabelClassBreakCap.AboveBreakTextSymbols, RecordNumber, tempTextFieldValue)
+                                        tempList.AddRange(GetFieldBasedTextSymbols(tempLabelClassBreakRenderer, tempLabelClassBreakCap.AboveBreakTextSymbols, RecordNumber, tempTextFieldValue))
                                     End If
                                 End If
                             Else
@@ -123,7 +122,7 @@ Partial Public Class Layer
                                             tempList.Add(GetTextSymbol(tempTextSymbol, tempTextFieldValue))
                                         Next
                                     Else
-                                        tempList = GetFieldBasedTextSymbols(tempLabelClassBreakRenderer, tempLabelClassBreakCap.BelowBreakTextSymbols, RecordNumber, tempTextFieldValue)
+                                        tempList.AddRange(GetFieldBasedTextSymbols(tempLabelClassBreakRenderer, tempLabelClassBreakCap.BelowBreakTextSymbols, RecordNumber, tempTextFieldValue))
                                     End If
                                 Else
                                     Dim tempTextFieldValue As String = GetFieldValue(RecordNumber, tempLabelClassBreakRenderer.TextFieldName)
@@ -132,7 +131,7 @@ Partial Public Class Layer
                                             tempList.Add(GetTextSymbol(tempTextSymbol, tempTextFieldValue))
                                         Next
                                     Else
-                                        tempList = GetFieldBasedTextSymbols(tempLabelClassBreakRenderer, tempLabelClassBreakCap.AboveBreakTextSymbols, RecordNumber, tempTextFieldValue)
+                                        tempList.AddRange(GetFieldBasedTextSymbols(tempLabelClassBreakRenderer, tempLabelClassBreakCap.AboveBreakTextSymbols, RecordNumber, tempTextFieldValue))
                                     End If
                                 End If
                             End If
@@ -146,7 +145,7 @@ Partial Public Class Layer
                                             tempList.Add(GetTextSymbol(tempTextSymbol, tempTextFieldValue))
                                         Next
                                     Else
-                                        tempList = GetFieldBasedTextSymbols(tempLabelClassBreakRenderer, tempClassBreak.BelowBreakTextSymbols, RecordNumber, tempTextFieldValue)
+                                        tempList.AddRange(GetFieldBasedTextSymbols(tempLabelClassBreakRenderer, tempClassBreak.BelowBreakTextSymbols, RecordNumber, tempTextFieldValue))
                                     End If
                                     Exit For
                                 End If
@@ -158,7 +157,7 @@ Partial Public Class Layer
                                             tempList.Add(GetTextSymbol(tempTextSymbol, tempTextFieldValue))
                                         Next
                                     Else
-                                        tempList = GetFieldBasedTextSymbols(tempLabelClassBreakRenderer, tempClassBreak.BelowBreakTextSymbols, RecordNumber, tempTextFieldValue)
+                                        tempList.AddRange(GetFieldBasedTextSymbols(tempLabelClassBreakRenderer, tempClassBreak.BelowBreakTextSymbols, RecordNumber, tempTextFieldValue))
                                     End If
                                     Exit For
                                 End If
@@ -167,10 +166,9 @@ Partial Public Class Layer
                     Next
                 End If
                 If (GetType(IconRenderer).Name = tempTextSymbolRenderer.GetType.Name) Or tempTextSymbolRenderer.GetType.IsSubclassOf(GetType(IconRenderer)) Then
-                    ' tempCounter has no initializer and keeps its value between passes of the
-                    ' renderer loop. The icon goes on the first symbol of the first
-                    ' IconRenderer handled in this call only.
-                    Dim tempCounter As Int32
+                    ' tempCounter is reset on every pass of the renderer loop. The icon goes
+                    ' on the first symbol of each IconRenderer handled in this call.
+                    Dim tempCounter As Int32 = 0
                     Dim tempLabelIconRenderer As IconRenderer = CType(tempTextSymbolRenderer, IconRenderer)
                     If tempLabelIconRenderer.TextFieldName = "" Then Throw New Exception("IconRenderer.TextFieldName needs a valid FieldName")
                     Dim tempLabelValue As String = GetFieldValue(RecordNumber, tempLabelIconRenderer.TextFieldName)
@@ -186,11 +184,10 @@ Partial Public Class Layer
                     Next
                 End If
                 If (GetType(IconValueRenderer).Name = tempTextSymbolRenderer.GetType.Name) Or tempTextSymbolRenderer.GetType.IsSubclassOf(GetType(IconValueRenderer)) Then
-                    ' tempCounter has no initializer. It counts across every matching
-                    ' IconValue, so only the first symbol of the first match gets the icon.
-                    ' Being declared inside the loop, it also keeps its count when a later
-                    ' renderer reaches this block in the same call.
-                    Dim tempCounter As Int32
+                    ' tempCounter counts across every matching IconValue, so only the first
+                    ' symbol of the first match gets the icon. It is reset on every pass of
+                    ' the renderer loop.
+                    Dim tempCounter As Int32 = 0
                     Dim tempLabelIconValueRenderer As IconValueRenderer = CType(tempTextSymbolRenderer, IconValueRenderer)
                     If tempLabelIconValueRenderer.FieldName = "" Then Throw New Exception("IconValueRenderer.FieldName needs a valid FieldName")
                     Dim tempValue As String = GetFieldValue(RecordNumber, tempLabelIconValueRenderer.FieldName)
@@ -378,10 +375,11 @@ Partial Public Class Layer
     ''' <summary>
     ''' Builds one screen-coordinate array per part, and the last point of every part is
     ''' skipped. With Parts {0, 5} and 9 points, part 0 uses points 0 to 3 and part 1 uses
-    ''' points 5 to 7.
+    ''' points 5 to 7. A non-zero MapRotation turns the points about the map centre.
     ''' </summary>
-    Private Function BuildPointFsArrayListFromMultiObject(ByVal MultiObject As MultiObject, ByVal MapWidth As Single, ByVal MapHeight As Single, ByVal ULx As Double, ByVal ULy As Double, ByVal LRx As Double, ByVal LRy As Double) As ArrayList
+    Private Function BuildPointFsArrayListFromMultiObject(ByVal MultiObject As MultiObject, ByVal MapWidth As Single, ByVal MapHeight As Single, ByVal ULx As Double, ByVal ULy As Double, ByVal LRx As Double, ByVal LRy As Double, Optional ByVal MapRotation As Single = 0) As ArrayList
         Dim newPointIndex As Integer
+        Dim centerVfp As New GalriLix.Drawing.PointF With {.X = MapWidth / 2.0F, .Y = MapHeight / 2.0F}
         Dim tempArrayList As New ArrayList
         For tempCounter1 As Integer = 0 To MultiObject.NumberOfParts - 1
             If tempCounter1 < MultiObject.NumberOfParts - 1 Then
@@ -395,6 +393,7 @@ Partial Public Class Layer
                     ' LRy is normally below ULy, so the negative span flips the axis and
                     ' northern points get smaller pixel Y.
                     tempPointFs(newPointIndex).Y = CSng(((MultiObject.Points(tempCounter2).Y - ULy) * (MapHeight / (LRy - ULy))))
+                    If MapRotation <> 0 Then tempPointFs(newPointIndex) = RotatePointF(tempPointFs(newPointIndex), centerVfp, Conversion.DegreesToRadians(MapRotation))
                     newPointIndex = newPointIndex + 1
                 Next
                 tempArrayList.Add(tempPointFs)
@@ -404,6 +403,7 @@ Partial Public Class Layer
                 For tempCounter2 As Integer = MultiObject.Parts(tempCounter1) To MultiObject.NumberOfPoints - 2
                     tempPointFs(newPointIndex).X = CSng(((MultiObject.Points(tempCounter2).X - ULx) * (MapWidth / (LRx - ULx))))
                     tempPointFs(newPointIndex).Y = CSng(((MultiObject.Points(tempCounter2).Y - ULy) * (MapHeight / (LRy - ULy))))
+                    If MapRotation <> 0 Then tempPointFs(newPointIndex) = RotatePointF(tempPointFs(newPointIndex), centerVfp, Conversion.DegreesToRadians(MapRotation))
                     newPointIndex = newPointIndex + 1
                 Next
                 tempArrayList.Add(tempPointFs)
@@ -496,7 +496,7 @@ Partial Public Class Layer
             ' The existence check runs once per layer. An index file created later is not
             ' noticed.
             If mUsingIndexChecked = False Then
-                Dim tempIndexFile As String = mShapeFilePath.Replace(".shp", ".idx")
+                Dim tempIndexFile As String = Path.ChangeExtension(mShapeFilePath, ".idx")
                 mUsingIndexChecked = True
                 mUsingIndex = File.Exists(tempIndexFile)
                 Return mUsingIndex
