@@ -40,29 +40,31 @@ Public Class LayerCollection
     ''' Hashtable.Add throws ArgumentException or ArgumentNullException otherwise.
     ''' </summary>
     Public Overloads Sub Add(ByVal Layer As Layer)
-        Me.List.Add(Layer)
         mKeys.Add(Layer.ShapeName, Layer)
+        Me.List.Add(Layer)
         ' Raised after both stores are updated, so handlers can already find the layer by index
         ' and by key.
         RaiseEvent NewLayer(Layer)
     End Sub
 
     Public Overloads Sub Add(ByVal Key As String, ByVal Layer As Layer)
-        Me.List.Add(Layer)
         mKeys.Add(Key, Layer)
+        Me.List.Add(Layer)
         RaiseEvent NewLayer(Layer)
     End Sub
 
     ''' <summary>
     ''' Matches by Equals and removes only the first matching entry from the list. List.RemoveAt
-    ''' also runs OnRemove, which tidies the key table before the code below.
+    ''' also runs OnRemove, which tidies the key table, so the code below runs only when no entry
+    ''' matched.
     ''' </summary>
     Public Overloads Sub Remove(ByVal Layer As Layer)
         Dim i As Integer
         For i = 0 To List.Count - 1
             If DirectCast(List(i), Layer).Equals(Layer) Then
                 List.RemoveAt(i)
-                Exit For
+                RaiseEvent RemoveLayer(Layer)
+                Exit Sub
             End If
         Next
 
@@ -92,7 +94,6 @@ Public Class LayerCollection
                 keyIndex = keyIndex + 1
             Next
         End If
-        RaiseEvent RemoveLayer(Layer)
     End Sub
 
     ''' <summary>
@@ -102,7 +103,7 @@ Public Class LayerCollection
     Public Overloads Sub Remove(ByVal Key As String)
         Dim myLayer As Layer = DirectCast(mKeys(Key), Layer)
         mKeys.Remove(Key)
-        Me.Remove(myLayer)
+        If myLayer IsNot Nothing Then Me.Remove(myLayer)
     End Sub
 
     Default Public ReadOnly Property Item(ByVal index As Integer) As Layer
@@ -140,24 +141,24 @@ Public Class LayerCollection
         Dim i As Integer
         For i = 0 To List.Count - 1
             If List(i) Is BeforeLayer Then
-                List.Insert(i, Layer)
                 mKeys.Add(Layer.ShapeName, Layer)
+                List.Insert(i, Layer)
+                RaiseEvent NewLayer(Layer)
                 Exit For
             End If
         Next
-        RaiseEvent NewLayer(Layer)
     End Sub
 
     Public Overloads Sub InsertBefore(ByVal BeforeLayer As Layer, ByVal Key As String, ByVal Layer As Layer)
         Dim i As Integer
         For i = 0 To List.Count - 1
             If List(i) Is BeforeLayer Then
-                List.Insert(i, Layer)
                 mKeys.Add(Key, Layer)
+                List.Insert(i, Layer)
+                RaiseEvent NewLayer(Layer)
                 Exit For
             End If
         Next
-        RaiseEvent NewLayer(Layer)
     End Sub
 
     ''' <summary>
@@ -168,12 +169,12 @@ Public Class LayerCollection
         Dim i As Integer
         For i = 0 To List.Count - 1
             If List(i) Is BeforeLayer Then
-                List.Insert(i, Layer)
                 mKeys.Add(Layer.ShapeName, Layer)
+                List.Insert(i, Layer)
+                RaiseEvent NewLayer(Layer)
                 Exit For
             End If
         Next
-        RaiseEvent NewLayer(Layer)
     End Sub
 
     Public Overloads Sub InsertBefore(ByVal BeforeKey As String, ByVal Key As String, ByVal Layer As Layer)
@@ -181,12 +182,12 @@ Public Class LayerCollection
         Dim i As Integer
         For i = 0 To List.Count - 1
             If List(i) Is BeforeLayer Then
-                List.Insert(i, Layer)
                 mKeys.Add(Key, Layer)
+                List.Insert(i, Layer)
+                RaiseEvent NewLayer(Layer)
                 Exit For
             End If
         Next
-        RaiseEvent NewLayer(Layer)
     End Sub
 
 
@@ -195,24 +196,24 @@ Public Class LayerCollection
         For i = 0 To List.Count - 1
             If List(i) Is AfterLayer Then
                 ' When the anchor is last, i + 1 equals Count, which Insert accepts as an append.
-                List.Insert(i + 1, Layer)
                 mKeys.Add(Layer.ShapeName, Layer)
+                List.Insert(i + 1, Layer)
+                RaiseEvent NewLayer(Layer)
                 Exit For
             End If
         Next
-        RaiseEvent NewLayer(Layer)
     End Sub
 
     Public Overloads Sub InsertAfter(ByVal AfterLayer As Layer, ByVal Key As String, ByVal Layer As Layer)
         Dim i As Integer
         For i = 0 To List.Count - 1
             If List(i) Is AfterLayer Then
-                List.Insert(i + 1, Layer)
                 mKeys.Add(Key, Layer)
+                List.Insert(i + 1, Layer)
+                RaiseEvent NewLayer(Layer)
                 Exit For
             End If
         Next
-        RaiseEvent NewLayer(Layer)
     End Sub
 
     Public Overloads Sub InsertAfter(ByVal AfterKey As String, ByVal Layer As Layer)
@@ -220,12 +221,12 @@ Public Class LayerCollection
         Dim i As Integer
         For i = 0 To List.Count - 1
             If List(i) Is AfterLayer Then
-                List.Insert(i + 1, Layer)
                 mKeys.Add(Layer.ShapeName, Layer)
+                List.Insert(i + 1, Layer)
+                RaiseEvent NewLayer(Layer)
                 Exit For
             End If
         Next
-        RaiseEvent NewLayer(Layer)
     End Sub
 
     Public Overloads Sub InsertAfter(ByVal AfterKey As String, ByVal Key As String, ByVal Layer As Layer)
@@ -233,12 +234,12 @@ Public Class LayerCollection
         Dim i As Integer
         For i = 0 To List.Count - 1
             If List(i) Is AfterLayer Then
-                List.Insert(i + 1, Layer)
                 mKeys.Add(Key, Layer)
+                List.Insert(i + 1, Layer)
+                RaiseEvent NewLayer(Layer)
                 Exit For
             End If
         Next
-        RaiseEvent NewLayer(Layer)
     End Sub
 
     ''' <summary>
@@ -316,13 +317,13 @@ Public Class CustomFieldCollection
     ''' The key must be unique and not Nothing, or Hashtable.Add throws.
     ''' </summary>
     Public Overloads Sub Add(ByVal CustomField As CustomField)
-        Me.List.Add(CustomField)
         mKeys.Add(CustomField.Key, CustomField)
+        Me.List.Add(CustomField)
     End Sub
 
     Public Overloads Sub Add(ByVal Key As String, ByVal CustomField As CustomField)
-        Me.List.Add(CustomField)
         mKeys.Add(Key, CustomField)
+        Me.List.Add(CustomField)
     End Sub
 
     Public Overloads Sub Remove(ByVal CustomField As CustomField)
@@ -330,7 +331,7 @@ Public Class CustomFieldCollection
         For i = 0 To List.Count - 1
             If DirectCast(List(i), CustomField).Equals(CustomField) Then
                 List.RemoveAt(i)
-                Exit For
+                Exit Sub
             End If
         Next
 
@@ -363,7 +364,7 @@ Public Class CustomFieldCollection
     Public Overloads Sub Remove(ByVal Key As String)
         Dim myCustomField As CustomField = DirectCast(mKeys(Key), CustomField)
         mKeys.Remove(Key)
-        Me.Remove(myCustomField)
+        If myCustomField IsNot Nothing Then Me.Remove(myCustomField)
     End Sub
 
     Default Public ReadOnly Property Item(ByVal index As Integer) As CustomField
@@ -390,8 +391,8 @@ Public Class CustomFieldCollection
         Dim i As Integer
         For i = 0 To List.Count - 1
             If List(i) Is BeforeCustomField Then
-                List.Insert(i, CustomField)
                 mKeys.Add(CustomField.Key, CustomField)
+                List.Insert(i, CustomField)
                 Exit For
             End If
         Next
@@ -401,8 +402,8 @@ Public Class CustomFieldCollection
         Dim i As Integer
         For i = 0 To List.Count - 1
             If List(i) Is BeforeCustomField Then
-                List.Insert(i, CustomField)
                 mKeys.Add(Key, CustomField)
+                List.Insert(i, CustomField)
                 Exit For
             End If
         Next
@@ -413,8 +414,8 @@ Public Class CustomFieldCollection
         Dim i As Integer
         For i = 0 To List.Count - 1
             If List(i) Is BeforeCustomField Then
-                List.Insert(i, CustomField)
                 mKeys.Add(CustomField.Key, CustomField)
+                List.Insert(i, CustomField)
                 Exit For
             End If
         Next
@@ -425,8 +426,8 @@ Public Class CustomFieldCollection
         Dim i As Integer
         For i = 0 To List.Count - 1
             If List(i) Is BeforeCustomField Then
-                List.Insert(i, CustomField)
                 mKeys.Add(Key, CustomField)
+                List.Insert(i, CustomField)
                 Exit For
             End If
         Next
@@ -440,8 +441,8 @@ Public Class CustomFieldCollection
         Dim i As Integer
         For i = 0 To List.Count - 1
             If List(i) Is AfterCustomField Then
-                List.Insert(i + 1, CustomField)
                 mKeys.Add(CustomField.Key, CustomField)
+                List.Insert(i + 1, CustomField)
                 Exit For
             End If
         Next
@@ -451,8 +452,8 @@ Public Class CustomFieldCollection
         Dim i As Integer
         For i = 0 To List.Count - 1
             If List(i) Is AfterCustomField Then
-                List.Insert(i + 1, CustomField)
                 mKeys.Add(Key, CustomField)
+                List.Insert(i + 1, CustomField)
                 Exit For
             End If
         Next
@@ -463,8 +464,8 @@ Public Class CustomFieldCollection
         Dim i As Integer
         For i = 0 To List.Count - 1
             If List(i) Is AfterCustomField Then
-                List.Insert(i + 1, CustomField)
                 mKeys.Add(CustomField.Key, CustomField)
+                List.Insert(i + 1, CustomField)
                 Exit For
             End If
         Next
@@ -475,8 +476,8 @@ Public Class CustomFieldCollection
         Dim i As Integer
         For i = 0 To List.Count - 1
             If List(i) Is AfterCustomField Then
-                List.Insert(i + 1, CustomField)
                 mKeys.Add(Key, CustomField)
+                List.Insert(i + 1, CustomField)
                 Exit For
             End If
         Next
