@@ -464,14 +464,19 @@ Partial Public Class Layer
             ThePointF1.X = SearchRectangleF.X + SearchRectangleF.Width
             ThePointF1.Y = SearchRectangleF.Y
 
+            ' The screen point at the bottom end of the left edge gives the height in world units.
+            ThePointF2.X = SearchRectangleF.X
+            ThePointF2.Y = SearchRectangleF.Y + SearchRectangleF.Height
+
             ' CInt rounds the screen coordinates to whole pixels before they are converted.
             Dim SearchPoint As PointR = MapGeometry.ToWorldCoordinates(MapExtent, CanvasWidth, CanvasHeight, CInt(SearchRectangleF.X), CInt(SearchRectangleF.Y), 0)
             Dim WorldRadius As Double = MapGeometry.GetDistanceWorldCoordinates(MapExtent, CanvasWidth, CanvasHeight, ThePointF1, SearchRectangleF.Left, SearchRectangleF.Top, 0)
+            Dim WorldHeight As Double = MapGeometry.GetDistanceWorldCoordinates(MapExtent, CanvasWidth, CanvasHeight, ThePointF2, SearchRectangleF.Left, SearchRectangleF.Top, 0)
 
             TheRectangle.UpperLeftPoint = New PointShape(SearchPoint)
-            ' The world search area is a square whose side is the converted width. It grows to the
+            ' The world search area has the converted width and height. It grows to the
             ' right and downward, with Y decreasing, from the top-left corner.
-            TheRectangle.LowerRightPoint = New PointShape(SearchPoint.X + WorldRadius, SearchPoint.Y - WorldRadius)
+            TheRectangle.LowerRightPoint = New PointShape(SearchPoint.X + WorldRadius, SearchPoint.Y - WorldHeight)
 
             ' Lines, polygons and multipoints are first queried with Contained. Containing is
             ' tried only when that returns no records. Points are queried with Containing only.
