@@ -176,13 +176,13 @@ Partial Public Class Layer
                                         ' matches if one part of either shape lies inside the
                                         ' other.
                                         If TempShape(0).Parts.Count > 1 And tempPolygon.Parts.Count > 1 Then
-                                            ' GoTo leaves the part loop at the first part that
+                                            ' GoTo leaves both part loops at the first part that
                                             ' matches.
                                             For Each part As Geometry.MultiPoint In TempShape(0).Parts
                                                 If SearchingBaseAreaShape.Contains(part) Then
                                                     ResultRecordNumbers(RecordIndex) = ShapeRecordNumbers(i)
                                                     RecordIndex += 1
-                                                    GoTo Label
+                                                    GoTo Label2
                                                 End If
                                             Next
 Label:
@@ -278,6 +278,7 @@ Label4:
                 ' RecordCount.
                 ReDim Preserve ResultRecordNumbers(ShapeFileFunctions.RecordCount - 1)
                 For i As Integer = 0 To ShapeFileFunctions.RecordCount - 1
+                    If VisibleRecordsOnly AndAlso Not mIsVisible.ContainsKey(i + 1) Then Continue For
                     ' Record numbers are one-based, so loop index 0 is record 1.
                     TempRecordNumbers(0) = (i + 1)
                     TempShape = GetShapesPolygonForSpatialQuery(TempRecordNumbers)
@@ -291,6 +292,7 @@ Label4:
                 ' Like Outside, this scans every record and grows the buffer to RecordCount.
                 ReDim Preserve ResultRecordNumbers(ShapeFileFunctions.RecordCount - 1)
                 For i As Integer = 0 To ShapeFileFunctions.RecordCount - 1
+                    If VisibleRecordsOnly AndAlso Not mIsVisible.ContainsKey(i + 1) Then Continue For
                     TempRecordNumbers(0) = (i + 1)
                     TempShape = GetShapesPolygonForSpatialQuery(TempRecordNumbers)
                     ' A record counts only when the search shape neither contains it nor
@@ -364,13 +366,15 @@ Label4:
                 Next
 
             Case SpatialQueryContainment.Outside
-                ' Outside only checks candidates whose envelopes overlap the line's envelope.
-                ' Records beyond that box are not scanned.
-                For i As Integer = 0 To ShapeRecordNumbers.Length - 1
-                    TempRecordNumbers(0) = ShapeRecordNumbers(i)
+                ' Records beyond the line's envelope never reach the candidate list, so this
+                ' mode scans every record in the file and grows the buffer to RecordCount.
+                ReDim Preserve ResultRecordNumbers(ShapeFileFunctions.RecordCount - 1)
+                For i As Integer = 0 To ShapeFileFunctions.RecordCount - 1
+                    If VisibleRecordsOnly AndAlso Not mIsVisible.ContainsKey(i + 1) Then Continue For
+                    TempRecordNumbers(0) = (i + 1)
                     TempShape = GetShapesPolygonForSpatialQuery(TempRecordNumbers)
                     If Not SearchingLineShape.Intersects(TempShape(0)) Then
-                        ResultRecordNumbers(RecordIndex) = ShapeRecordNumbers(i)
+                        ResultRecordNumbers(RecordIndex) = (i + 1)
                         RecordIndex += 1
                     End If
                 Next
@@ -452,8 +456,11 @@ Label2:
                 Next
 
             Case SpatialQueryContainment.Outside
-                For i As Integer = 0 To ShapeRecordNumbers.Length - 1
-                    TempRecordNumbers(0) = ShapeRecordNumbers(i)
+                ' As for a single line, every record in the file is scanned.
+                ReDim Preserve ResultRecordNumbers(ShapeFileFunctions.RecordCount - 1)
+                For i As Integer = 0 To ShapeFileFunctions.RecordCount - 1
+                    If VisibleRecordsOnly AndAlso Not mIsVisible.ContainsKey(i + 1) Then Continue For
+                    TempRecordNumbers(0) = (i + 1)
                     TempShape = GetShapesPolygonForSpatialQuery(TempRecordNumbers)
                     ' A record is outside only if no line intersects it. The first
                     ' intersecting line clears the flag and stops the loop.
@@ -467,7 +474,7 @@ Label2:
                     Next
 Label3:
                     If IsInLine Then
-                        ResultRecordNumbers(RecordIndex) = ShapeRecordNumbers(i)
+                        ResultRecordNumbers(RecordIndex) = (i + 1)
                         RecordIndex += 1
                     End If
                 Next
@@ -539,9 +546,8 @@ Label3:
                     Next
                 Else
                     For i As Integer = 0 To ShapeFileFunctions.RecordCount - 1
-                        ' The visibility table is keyed by the zero-based index i, while the
-                        ' stored record number is i + 1.
-                        If mIsVisible.ContainsKey(i) Then
+                        ' The visibility table is keyed by the record number i + 1.
+                        If mIsVisible.ContainsKey(i + 1) Then
                             TempRecordNumbers(0) = (i + 1)
                             TempShape = GetShapesPolygonForSpatialQuery(TempRecordNumbers)
                             If Not TempShape(0).Contains(SearchingPointShape) Then
