@@ -89,13 +89,14 @@ Partial Public Class Layer
 
                 'needs to check every shape in the shape file
                 For t As Integer = 0 To ShapeFileFunctions.RecordCount - 1
+                    If VisibleRecordsOnly AndAlso Not mIsVisible.ContainsKey(t + 1) Then Continue For
                     ' Record numbers are 1-based while t starts at 0. With a RecordCount of 5, t
                     ' runs 0 to 4 and records 1 to 5 are read.
                     RecordNumber(0) = t + 1
                     Polygons = GetShapesPolygonForSpatialQuery(RecordNumber)
 
                     For Each PointCurrent In SearchingMultiPoint.Points
-                        If Not Polygons(0).Contains(PointCurrent) Then
+                        If Polygons(0).Contains(PointCurrent) Then
                             IsMatch = False
                             Exit For
                         Else
@@ -231,6 +232,7 @@ Partial Public Class Layer
                 'looks for any line pieces in shape that are outside of the shape
                 ReDim Preserve TempRecordNumbers(ShapeFileFunctions.RecordCount - 1)
                 For t As Integer = 0 To ShapeFileFunctions.RecordCount - 1
+                    If VisibleRecordsOnly AndAlso Not mIsVisible.ContainsKey(t + 1) Then Continue For
                     Temp(0) = t + 1
                     MultiLines = GetShapesMultiLine(Temp)
 
@@ -254,6 +256,7 @@ Partial Public Class Layer
                 'checks to see if fully outside, meaning to this shape does not overlap
                 ReDim Preserve TempRecordNumbers(ShapeFileFunctions.RecordCount - 1)
                 For t As Integer = 0 To ShapeFileFunctions.RecordCount - 1
+                    If VisibleRecordsOnly AndAlso Not mIsVisible.ContainsKey(t + 1) Then Continue For
                     Temp(0) = t + 1
                     MultiLines = GetShapesMultiLine(Temp)
 
@@ -324,6 +327,7 @@ Partial Public Class Layer
             Case MapSuite.SpatialQueryContainment.FullyOutside, MapSuite.SpatialQueryContainment.Outside
                 ReDim Preserve TempRecordNumbers(ShapeFileFunctions.RecordCount - 1)
                 For t As Integer = 0 To ShapeFileFunctions.RecordCount - 1
+                    If VisibleRecordsOnly AndAlso Not mIsVisible.ContainsKey(t + 1) Then Continue For
                     Temp(0) = t + 1
                     MultiLines = GetShapesMultiLine(Temp)
                     For Each LineCurrent In MultiLines(0).Lines
@@ -404,6 +408,7 @@ Partial Public Class Layer
             Case MapSuite.SpatialQueryContainment.FullyOutside, MapSuite.SpatialQueryContainment.Outside
                 ReDim Preserve TempRecordNumbers(ShapeFileFunctions.RecordCount - 1)
                 For t As Integer = 0 To ShapeFileFunctions.RecordCount - 1
+                    If VisibleRecordsOnly AndAlso Not mIsVisible.ContainsKey(t + 1) Then Continue For
                     Temp(0) = t + 1
                     MultiLines = GetShapesMultiLine(Temp)
                     For Each LineCurrent In MultiLines(0).Lines
@@ -471,6 +476,7 @@ Partial Public Class Layer
             Case MapSuite.SpatialQueryContainment.FullyOutside, MapSuite.SpatialQueryContainment.Outside
                 ReDim Preserve TempRecordNumbers(ShapeFileFunctions.RecordCount - 1)
                 For t As Integer = 0 To ShapeFileFunctions.RecordCount - 1
+                    If VisibleRecordsOnly AndAlso Not mIsVisible.ContainsKey(t + 1) Then Continue For
                     Temp(0) = t + 1
                     Points = GetShapesPointShape(Temp)
                     ' Outside here means simply not inside the area.
@@ -554,6 +560,7 @@ Partial Public Class Layer
             Case MapSuite.SpatialQueryContainment.FullyOutside, MapSuite.SpatialQueryContainment.Outside
                 ReDim Preserve TempRecordNumbers(ShapeFileFunctions.RecordCount - 1)
                 For t As Integer = 0 To ShapeFileFunctions.RecordCount - 1
+                    If VisibleRecordsOnly AndAlso Not mIsVisible.ContainsKey(t + 1) Then Continue For
                     Temp(0) = t + 1
                     MultiPoints = GetShapesMultiPoint(Temp)
                     ' Outside means not wholly contained, so a record with only some points inside
