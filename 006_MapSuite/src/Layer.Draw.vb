@@ -6,6 +6,8 @@ Partial Public Class Layer
 
 #Region " Fields "
 
+    Private mSymbolsRecordNumbers As ArrayList
+
 #End Region
 
 #Region " Progressive Rendering "
@@ -175,7 +177,7 @@ Partial Public Class Layer
     Friend Function GetVisibleRecordNumbersFromStraightRectangle(ByVal StraightRectangle As StraightRectangle, Optional ByVal MapRotation As Single = 0) As Integer()
         ' Passing False leaves the visibility tables as the last draw set them. The result is
         ' then filtered against those tables.
-        Dim tempRecordNumbers() As Integer = GetRecordNumbersFromStraightRectangle(StraightRectangle, False)
+        Dim tempRecordNumbers() As Integer = GetRecordNumbersFromStraightRectangle(StraightRectangle, False, MapRotation)
         Dim tempVisibleRecNums(tempRecordNumbers.Length - 1) As Integer
         Dim counter As Integer
 
@@ -350,7 +352,7 @@ Partial Public Class Layer
         If CurrentThreshold Is Nothing Then
         Else
 
-            Dim RecordNumbers() As Integer = GetRecordNumbersFromStraightRectangle(StraightRectangle, True, MapRotation)
+            Dim RecordNumbers() As Integer = mRecordNumbers
 
             Dim StraightExtent As New MapSuite.Geometry.StraightRectangle(ShapeFileFunctions.Extent.UpperLeftPoint.X, _
                                                                           ShapeFileFunctions.Extent.UpperLeftPoint.Y, _
@@ -477,7 +479,7 @@ Partial Public Class Layer
                                     G.DrawLines(lineSymbol.Pen, tempArrayPF)
                                 End If
                             Else
-                                lineSymbol.Draw(G, tempArrayPF, RecordNumbers(recordIndex))
+                                lineSymbol.Draw(G, tempArrayPF, CInt(Me.mSymbolsRecordNumbers(recordIndex)))
                             End If
                         End If
                     Next
@@ -536,6 +538,7 @@ Partial Public Class Layer
         CenterPoint.X = CSng(MapWidth / 2)
         CenterPoint.Y = CSng(MapHeight / 2)
         Me.mSymbolsArrays = New ArrayList
+        Me.mSymbolsRecordNumbers = New ArrayList
 
         For i As Integer = 0 To RecordNumbers.Length - 1
             ' Any exception for one record, including a duplicate key in mVisibleLabels or
@@ -602,6 +605,7 @@ Partial Public Class Layer
                     ' index refers to the same record in both.
                     mPointsArrays.Add(newArray)
                     mSymbolsArrays.Add(tempSymbolCollections)
+                    mSymbolsRecordNumbers.Add(RecordNumbers(i))
 
 
                 Else
