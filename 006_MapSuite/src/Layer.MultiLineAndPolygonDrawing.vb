@@ -181,6 +181,7 @@ Partial Public Class Layer
             RenderIndex += 1
         Next
 
+        Return True
     End Function
 
 #End Region 'Others
@@ -269,10 +270,10 @@ Partial Public Class Layer
                             If (CurrentSymbolRenderer.Active = True AndAlso CurrentSymbolRenderer.GetType().Name = GetType(DotDensityRenderer).Name) Then
                                 Dim DotDensityRenderer As DotDensityRenderer = DirectCast(CurrentSymbolRenderer, DotDensityRenderer)
                                 Dim AttributeText As String = GetFieldValue(RecordNumbers(i) - 1, DotDensityRenderer.ValueField)
-                                ' CInt throws on a non-numeric field value, and the Catch below
-                                ' wraps and rethrows it as a layer failure. The quotient is
+                                ' A field value that is not numeric draws no dots for this record. The quotient is
                                 ' rounded to even: a value of 250 with a ratio of 50 gives 5 dots,
                                 ' and 125 with 50 gives 2.5, which rounds to 2.
+                                If Not IsNumeric(AttributeText) Then Exit For
                                 Dim ValNumber As Integer = CInt(CSng(CInt(AttributeText) / DotDensityRenderer.DotValueRatio))
                                 ' A zero or negative count draws no dots.
                                 If ValNumber <= 0 Then Exit For
@@ -354,6 +355,11 @@ Partial Public Class Layer
                     PointsArr(i).X = CSng((MapObject.Points(j).X - ULx) * (MapWidth / (LRx - ULx)) + AreaSymbol.XOffset)
                     PointsArr(i).Y = CSng((MapObject.Points(j).Y - ULy) * (MapHeight / (LRy - ULy)) + AreaSymbol.YOffset)
 
+                    'Rotate
+                    If MapRotation <> 0 Then
+                        PointsArr(i) = RotatePointF(PointsArr(i), Halfway, Conversion.DegreesToRadians(MapRotation))
+                    End If
+
                     'Filtering out the points that are closer than 1 pixel to each other
                     If i > 0 Then
                         ' Each point is compared with the previous source point, not with the last
@@ -393,7 +399,7 @@ Partial Public Class Layer
                 Dim RasterAreaSymbolPoints As New ArrayList
                 ' Raster pattern symbols receive every part of the record, without the pixel
                 ' filter and without the symbol offsets.
-                RasterAreaSymbolPoints = BuildPointFsArrayListFromMultiObject(MapObject, MapWidth, MapHeight, ULx, ULy, LRx, LRy)
+                RasterAreaSymbolPoints = BuildPointFsArrayListFromMultiObject(MapObject, MapWidth, MapHeight, ULx, ULy, LRx, LRy, MapRotation)
                 AreaSymbol.Draw(G, RasterAreaSymbolPoints, MapObject.RecordNumber)
             End If
         Next
@@ -446,6 +452,11 @@ Partial Public Class Layer
                                 PointsArr(i).X = CSng((MapObject.Points(j).X - ULx) * (MapWidth / (LRx - ULx)) + AreaSymbol.XOffset)
                                 PointsArr(i).Y = CSng((MapObject.Points(j).Y - ULy) * (MapHeight / (LRy - ULy)) + AreaSymbol.YOffset)
 
+                                'Rotate
+                                If MapRotation <> 0 Then
+                                    PointsArr(i) = RotatePointF(PointsArr(i), Halfway, Conversion.DegreesToRadians(MapRotation))
+                                End If
+
                                 'Filtering out the points that are closer than 1 pixel to each other
                                 If i > 0 Then
                                     If Math.Round(PointsArr(i).X, 0) = Math.Round(PointsArr(i - 1).X, 0) And Math.Round(PointsArr(i).Y, 0) = Math.Round(PointsArr(i - 1).Y, 0) Then
@@ -467,11 +478,12 @@ Partial Public Class Layer
                                     SubPath.AddPolygon(PT)
                                 End If
                             Catch ex As Exception
+                                SubPath.Dispose()
                                 Throw New Exception("Layer.DrawPolygonLayerRecord failed.", ex)
                             End Try
                         End If
                     Else
-                        Dim PartExtentR As RectangleR = GetPartExtent(MapObject, pcount - 1)
+                        Dim PartExtentR As RectangleR = GetPartExtent(MapObject, pcount)
                         If IsPartWithinExtent(PartExtentR, ExtentR) = True Then
                             ReDim PointsArr(MapObject.NumberOfPoints - MapObject.Parts(pcount) - 1)
                             Dim points As New ArrayList(MapObject.NumberOfPoints - MapObject.Parts(pcount) - 1)
@@ -480,6 +492,11 @@ Partial Public Class Layer
                             For j = MapObject.Parts(pcount) To MapObject.NumberOfPoints - 1
                                 PointsArr(i).X = CSng((MapObject.Points(j).X - ULx) * (MapWidth / (LRx - ULx)) + AreaSymbol.XOffset)
                                 PointsArr(i).Y = CSng((MapObject.Points(j).Y - ULy) * (MapHeight / (LRy - ULy)) + AreaSymbol.YOffset)
+
+                                'Rotate
+                                If MapRotation <> 0 Then
+                                    PointsArr(i) = RotatePointF(PointsArr(i), Halfway, Conversion.DegreesToRadians(MapRotation))
+                                End If
 
                                 'Filtering out the points that are closer than 1 pixel to each other
                                 If i > 0 Then
@@ -494,8 +511,9 @@ Partial Public Class Layer
 
                                 i += 1
                             Next
+                            Dim sp As GraphicsPathX = Nothing
                             Try
-                                Dim sp As New GraphicsPathX
+                                sp = New GraphicsPathX
                                 sp.FillMode = FillModeX.Winding
                                 'Only draw the path if we have more than 2 points otherwise, it just gets ugly
                                 If points.Count > 2 Then
@@ -507,6 +525,8 @@ Partial Public Class Layer
                                 sp.Dispose()
                                 sp = Nothing
                             Catch ex As Exception
+                                If sp IsNot Nothing Then sp.Dispose()
+                                SubPath.Dispose()
                                 Throw New Exception("Layer.DrawPolygonLayerRecord failed.", ex)
                             End Try
                         End If
@@ -514,7 +534,7 @@ Partial Public Class Layer
                 Next
             Else 'Area Symbol  with raster pattern brush
                 Dim RasterAreaSymbolPoints As New ArrayList
-                RasterAreaSymbolPoints = BuildPointFsArrayListFromMultiObject(MapObject, MapWidth, MapHeight, ULx, ULy, LRx, LRy)
+                RasterAreaSymbolPoints = BuildPointFsArrayListFromMultiObject(MapObject, MapWidth, MapHeight, ULx, ULy, LRx, LRy, MapRotation)
                 AreaSymbol.Draw(G, RasterAreaSymbolPoints, MapObject.RecordNumber)
             End If
 
@@ -550,9 +570,11 @@ Partial Public Class Layer
         Dim LastX As Double
         Dim LastY As Double
 
-        ' The scan ends at Parts(PartNumber + 1) - 2, so PartNumber must be below the last part
-        ' index, and the vertex just before the next part is not counted.
-        For i = MapObject.Parts(PartNumber) + 1 To MapObject.Parts(PartNumber + 1) - 2
+        ' For a part before the last, the scan ends at Parts(PartNumber + 1) - 2, so the vertex
+        ' just before the next part is not counted. The last part scans to the final point.
+        Dim LastIndex As Integer = MapObject.NumberOfPoints - 1
+        If PartNumber < MapObject.NumberOfParts - 1 Then LastIndex = MapObject.Parts(PartNumber + 1) - 2
+        For i = MapObject.Parts(PartNumber) + 1 To LastIndex
             LastX = MapObject.Points(i).X
             LastY = MapObject.Points(i).Y
 
