@@ -70,9 +70,12 @@ Partial Public Class Layer
                             If renderer.GetType().Name = GetType(DotDensityRenderer).Name Then
                                 Dim dotRenderer As DotDensityRenderer = CType(renderer, DotDensityRenderer)
                                 Dim value As String = GetFieldValue(CInt(RecordNumbers(index) - 1), dotRenderer.ValueField)
-                                ' The value field must convert to an integer or the draw
-                                ' aborts. CInt rounds half to even: 250 / 10 gives 25 dots,
+                                ' A value field that is not numeric draws no dots for this
+                                ' record. CInt rounds half to even: 250 / 10 gives 25 dots,
                                 ' and 25 / 10 gives 2.5 and so 2 dots.
+                                If Not IsNumeric(value) Then
+                                    Exit For
+                                End If
                                 Dim count As Integer = CInt(CInt(value) / dotRenderer.DotValueRatio)
                                 If count <= 0 Then
                                     Exit For
@@ -294,9 +297,8 @@ Partial Public Class Layer
         Center.Y = CType(MapHeight / 2, Single)
         path = New GalriLix.Drawing.GraphicsPathX()
         path.FillMode = GalriLix.Drawing.FillModeX.Winding
-        ' Each part is appended and dots are drawn right after it, so the dot routine runs
-        ' once per part over all parts added so far. A three-part area gets three rounds of
-        ' Count dots, the first over part 0 only.
+        ' Each part is appended, and dots are drawn once after the last part is added, so
+        ' Count dots are spread over all parts together.
         For index As Integer = 0 To MapObject.NumberOfParts - 1
             If index < MapObject.NumberOfParts - 1 Then
                 ReDim Points(MapObject.Parts(index + 1) - MapObject.Parts(index) - 2)
@@ -306,13 +308,13 @@ Partial Public Class Layer
                     ' the raw projected outline.
                     Points(ArraySize).X = CType(((MapObject.Points(index2).X - ULx) * (MapWidth / (LRx - ULx))), Single)
                     Points(ArraySize).Y = CType(((MapObject.Points(index2).Y - ULy) * (MapHeight / (LRy - ULy))), Single)
+                    If MapRotation <> 0 Then Points(ArraySize) = RotatePointF(Points(ArraySize), Center, Conversion.DegreesToRadians(MapRotation))
                     ArraySize += 1
                 Next
                 Try
                     ' ReDim Preserve grows Parts by one and keeps the parts already set.
                     ReDim Preserve polygon.Parts(index)
                     polygon.Parts(index).Points = Points
-                    DrawDotDensityRendererRecord(polygon, PointSymbol, Count, MapObject.RecordNumber, G)
                 Catch ex As Exception
                     Throw New Exception("Layer.DrawPolygonLayerRecordForDotDensityRenderer failed.", ex)
                 End Try
@@ -322,6 +324,7 @@ Partial Public Class Layer
                 For index2 As Integer = MapObject.Parts(index) To MapObject.NumberOfPoints - 2
                     Points(ArraySize).X = CType(((MapObject.Points(index2).X - ULx) * (MapWidth / (LRx - ULx))), Single)
                     Points(ArraySize).Y = CType(((MapObject.Points(index2).Y - ULy) * (MapHeight / (LRy - ULy))), Single)
+                    If MapRotation <> 0 Then Points(ArraySize) = RotatePointF(Points(ArraySize), Center, Conversion.DegreesToRadians(MapRotation))
                     ArraySize += 1
                 Next
                 Try
@@ -335,6 +338,8 @@ Partial Public Class Layer
         Next
     End Sub
 
+    Private mDotDensityRandom As New Random
+
     ''' <summary>
     ''' Scatters Count point symbols at random positions inside the polygon's parts.
     ''' </summary>
@@ -343,10 +348,9 @@ Partial Public Class Layer
         Dim right, bottom As Single
         Dim randomX, randomY As Single
         Dim dotPoint As GalriLix.Drawing.PointF
-        ' A new Random is seeded from the system tick count, so calls made within the same
-        ' tick produce the same sequence and may place dots at the same spots in different
-        ' parts or records.
-        Dim randomGenerator As New Random
+        ' One generator is kept by the layer, so each call continues its sequence rather
+        ' than restarting it.
+        Dim randomGenerator As Random = mDotDensityRandom
         dotPoint = New GalriLix.Drawing.PointF
         Dim left As Single = PolygonF.Extent.X
         Dim top As Single = PolygonF.Extent.Y
