@@ -123,7 +123,7 @@ Partial Public Class Layer
                 ' Records without symbols, or that failed in the pre-pass, hold Nothing and
                 ' are skipped.
                 If Not (mSymbolsArrays(j) Is Nothing) Then
-                    If (CType(mSymbolsArrays(j), Array)).Length - 1 >= 0 Then
+                    If (CType(mSymbolsArrays(j), Array)).Length - 1 >= k Then
                         SymbolCOllectionArray = CType(mSymbolsArrays(j), SymbolCollection())
                         For Each LineSymbol In SymbolCOllectionArray(k)
                             ' mRecordPartsNumber holds the last part index, not the count, so
@@ -180,7 +180,7 @@ Partial Public Class Layer
                                 Throw New Exception("DrawSingleLineLayer can only draw LineSymbols")
                             End If
                             ' Here each record's entry is a single screen point array, indexed
-                            ' like RecordNumbers.
+                            ' like mSymbolsArrays and mSymbolsRecordNumbers.
                             CurrentPointFArray = CType(mPointsArrays(j), GalriLix.Drawing.PointF())
                             If Not (CurrentPointFArray Is Nothing) Then
                                 If CurrentPointFArray.Length > 1 Then
@@ -191,7 +191,7 @@ Partial Public Class Layer
                                             G.DrawLines(LineSymbol.Pen, CurrentPointFArray)
                                         End If
                                     Else
-                                        LineSymbol.Draw(G, CurrentPointFArray, RecordNumbers(j))
+                                        LineSymbol.Draw(G, CurrentPointFArray, CInt(mSymbolsRecordNumbers(j)))
                                     End If
                                 End If
                             End If
@@ -224,11 +224,11 @@ Partial Public Class Layer
         Dim ConvertedPointFArray() As GalriLix.Drawing.PointF
         Dim SymbolCOllectionArray() As SymbolCollection
 
-        ' Each list is created with capacity Length - 1. An empty RecordNumbers gives -1,
-        ' which ArrayList rejects with an exception.
-        mSymbolsArrays = New ArrayList(RecordNumbers.Length - 1)
+        ' Each list is created with capacity Length, one slot per record; an empty
+        ' RecordNumbers gives empty lists.
+        mSymbolsArrays = New ArrayList(RecordNumbers.Length)
         ReDim mRecordPartsNumber(RecordNumbers.Length - 1)
-        mPointsArrays = New ArrayList(RecordNumbers.Length - 1)
+        mPointsArrays = New ArrayList(RecordNumbers.Length)
         Dim centerVfp As New GalriLix.Drawing.PointF With {.X = MapWidth / 2.0F,
                                                            .Y = MapHeight / 2.0F}
         Dim totalLOITopLeftX As Double = StraightRectangle.UpperLeftPoint.X
