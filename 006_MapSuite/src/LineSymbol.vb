@@ -178,7 +178,7 @@ Public Class LineSymbol
     ''' Copies Pen and Style only. Event handlers are not copied.
     ''' </summary>
     Public Overrides Function Clone() As Object
-        Dim targetLineSymbol As New LineSymbol
+        Dim targetLineSymbol As New LineSymbol(Me.mStyle)
         If Not Me.mPen Is Nothing Then
             targetLineSymbol.Pen = CType(Me.mPen.Clone, PenX)
         End If
