@@ -87,7 +87,7 @@ Public Class MapEngine
     ''' all layers, labels and the watermark are drawn in one pass.
     ''' </summary>
     Public Function GetMap(ByVal G As GraphicsX, ByVal Extent As RectangleR, ByVal CanvasWidth As Int32, ByVal CanvasHeight As Int32, ByVal MapUnit As MapLengthUnits, Optional ByVal MapRotation As Single = 0) As Int32
-        Return GetMap(G, Extent, CanvasWidth, CanvasHeight, MapUnit, 0, 0, 0, 0)
+        Return GetMap(G, Extent, CanvasWidth, CanvasHeight, MapUnit, 0, 0, 0, MapRotation)
     End Function
 
     Friend Event ClearLayer()
@@ -177,6 +177,8 @@ Public Class MapEngine
                         GetMapShapesEX(G, mCurrentExtent, CanvasWidth, CanvasHeight, MapUnit, mLayer.MapShapes, MapRotation)
                         StartRenderIndex = 0
                         StartRecordIndex = 0
+                    Else
+                        Return thisLayerIndex
                     End If
 
                     'all records have been drawn for a the particular layer 'see where the next time will take us
@@ -284,18 +286,18 @@ Public Class MapEngine
     ''' zero rotation terms, pixel height, then the X and Y of the upper-left corner. Example: an
     ''' extent 1000 units wide drawn on 500 pixels gives 2 on the first line. Values come from the
     ''' last draw; before any draw the canvas size is 0, so Double division gives Infinity or NaN.
-    ''' Numbers are formatted with the current culture.
+    ''' Numbers are formatted with the invariant culture.
     ''' </summary>
     Public ReadOnly Property GetWorldFileText() As String
         Get
             Dim cr As String = vbCrLf
             Dim text As String
-            text = (mCurrentExtent.Width / mMapWidth).ToString & cr
+            text = (mCurrentExtent.Width / mMapWidth).ToString(System.Globalization.CultureInfo.InvariantCulture) & cr
             text = text & "0.000" & cr
             text = text & "0.000" & cr
-            text = text & (mCurrentExtent.Height / mMapHeight).ToString & cr
-            text = text & mCurrentExtent.UpperLeftPoint.X & cr
-            text = text & mCurrentExtent.UpperLeftPoint.Y & cr
+            text = text & (mCurrentExtent.Height / mMapHeight).ToString(System.Globalization.CultureInfo.InvariantCulture) & cr
+            text = text & mCurrentExtent.UpperLeftPoint.X.ToString(System.Globalization.CultureInfo.InvariantCulture) & cr
+            text = text & mCurrentExtent.UpperLeftPoint.Y.ToString(System.Globalization.CultureInfo.InvariantCulture) & cr
 
             Return text
         End Get
@@ -407,7 +409,7 @@ Public Class MapEngine
     ''' pointArray stay parallel: slot k holds one record's symbols, text symbols and screen point.
     ''' When the layer has selected records and select text symbols, selected records fill the first
     ''' slots, and the rest follow. Their text symbols come from GetSelecTextSymbols, built on the
-    ''' text of each record's first label. Every text symbol in labelsArray is disposed once the
+    ''' text of each record's first label, or on "" when there is none. Every text symbol in labelsArray is disposed once the
     ''' labeler returns, so a labeler must not keep them.
     ''' </summary>
     Private Sub DrawLabelsPointType(ByVal Layer As Layer, ByVal RecordNumbers() As Int32, ByVal CurrentThreshold As Threshold, ByRef LabeledAreas As SimplePolygonF(), ByVal G As GraphicsX)
@@ -431,8 +433,13 @@ Public Class MapEngine
                 ' With no selected records it stays 0.
                 For labelIndex = 0 To SelectedRecords.Length - 1
                     symbolsArray(labelIndex) = Layer.GetSymbolsArrayBasedOnRenderers(CurrentThreshold.SymbolRenderers, SelectedRecords(labelIndex) - 1)
+                    If tls Is Nothing = False Then
+                        For Each prevTs As TextSymbol In tls
+                            prevTs.Dispose()
+                        Next
+                    End If
                     tls = Layer.GetTextSymbolsBasedOnRenderers(CurrentThreshold.LabelRenderers, SelectedRecords(labelIndex) - 1)
-                    labelsArray(labelIndex) = Layer.GetSelecTextSymbols(tls(0).Text)
+                    labelsArray(labelIndex) = Layer.GetSelecTextSymbols(If(tls.Length > 0, tls(0).Text, ""))
                     pointArray(labelIndex) = Layer.ShapeFileFunctions.QueryPointByRecordNumber(SelectedRecords(labelIndex) - 1).ToScreenPointF(mCurrentExtent, mMapWidth, mMapHeight)
                 Next
             End If
@@ -493,8 +500,13 @@ Public Class MapEngine
             If SelectedRecords Is Nothing = False Then
                 For labelIndex = 0 To SelectedRecords.Length - 1
                     symbolsArray(labelIndex) = Layer.GetSymbolsArrayBasedOnRenderers(CurrentThreshold.SymbolRenderers, SelectedRecords(labelIndex) - 1)
+                    If tls Is Nothing = False Then
+                        For Each prevTs As TextSymbol In tls
+                            prevTs.Dispose()
+                        Next
+                    End If
                     tls = Layer.GetTextSymbolsBasedOnRenderers(CurrentThreshold.LabelRenderers, SelectedRecords(labelIndex) - 1)
-                    labelsArray(labelIndex) = Layer.GetSelecTextSymbols(tls(0).Text)
+                    labelsArray(labelIndex) = Layer.GetSelecTextSymbols(If(tls.Length > 0, tls(0).Text, ""))
                     pointArray(labelIndex) = Layer.ShapeFileFunctions.QueryMultiPointTypeByRecordNumber(SelectedRecords(labelIndex) - 1).ToScreenMultiPointF(mCurrentExtent, mMapWidth, mMapHeight)
                 Next
             End If
@@ -559,6 +571,11 @@ Public Class MapEngine
                 For labelindex = 0 To SelectedRecords.Length - 1
                     symbolsArray(labelindex) = Layer.GetSymbolsArrayBasedOnRenderers(CurrentThreshold.SymbolRenderers, SelectedRecords(labelindex) - 1)
 
+                    If tls Is Nothing = False Then
+                        For Each prevTs As TextSymbol In tls
+                            prevTs.Dispose()
+                        Next
+                    End If
                     tls = Layer.GetTextSymbolsBasedOnRenderers(CurrentThreshold.LabelRenderers, SelectedRecords(labelindex) - 1)
                     If tls.GetLength(0) > 0 Then
                         labelsArray(labelindex) = Layer.GetSelecTextSymbols(tls(0).Text)
@@ -616,6 +633,16 @@ Public Class MapEngine
         Else
             CurrentThreshold.LabelerPlugin.DrawLabels(G, labelsArray, symbolsArray, lineArray, LabeledAreas, mMapWidth, mMapHeight)
         End If
+
+        'dispose the text symbols in labelsArray
+
+        Dim theSymbolArray() As TextSymbol
+        For Each theSymbolArray In labelsArray
+            Dim theSymbol As TextSymbol
+            For Each theSymbol In theSymbolArray
+                theSymbol.Dispose()
+            Next
+        Next
     End Sub
 
     ''' <summary>
@@ -643,8 +670,13 @@ Public Class MapEngine
                 If SelectedRecords Is Nothing = False Then
                     For labelIndex = 0 To SelectedRecords.Length - 1
                         symbolsArray(labelIndex) = Layer.GetSymbolsArrayBasedOnRenderers(CurrentThreshold.SymbolRenderers, SelectedRecords(labelIndex) - 1)
+                        If tls Is Nothing = False Then
+                            For Each prevTs As TextSymbol In tls
+                                prevTs.Dispose()
+                            Next
+                        End If
                         tls = Layer.GetTextSymbolsBasedOnRenderers(CurrentThreshold.LabelRenderers, SelectedRecords(labelIndex) - 1)
-                        labelsArray(labelIndex) = Layer.GetSelecTextSymbols(tls(0).Text)
+                        labelsArray(labelIndex) = Layer.GetSelecTextSymbols(If(tls.Length > 0, tls(0).Text, ""))
                         polygonArray(labelIndex) = Layer.ShapeFileFunctions.QueryPolyTypeByRecordNumber(SelectedRecords(labelIndex) - 1).ToScreenPolygonF(mCurrentExtent, mMapWidth, mMapHeight)
                     Next
                 End If
@@ -695,8 +727,13 @@ Public Class MapEngine
                             ReDim Preserve polygonArray(symbolcount)
 
                             symbolsArray(symbolcount) = Layer.GetSymbolsArrayBasedOnRenderers(CurrentThreshold.SymbolRenderers, SelectedRecords(i) - 1)
+                            If tls Is Nothing = False Then
+                                For Each prevTs As TextSymbol In tls
+                                    prevTs.Dispose()
+                                Next
+                            End If
                             tls = Layer.GetTextSymbolsBasedOnRenderers(CurrentThreshold.LabelRenderers, SelectedRecords(i) - 1)
-                            labelsArray(symbolcount) = Layer.GetSelecTextSymbols(tls(0).Text)
+                            labelsArray(symbolcount) = Layer.GetSelecTextSymbols(If(tls.Length > 0, tls(0).Text, ""))
                             polygonArray(symbolcount) = polygonArray2(i)
                             symbolcount += 1
                         End If
@@ -767,8 +804,13 @@ Public Class MapEngine
                             ReDim Preserve polygonArray(symbolcount)
 
                             symbolsArray(symbolcount) = Layer.GetSymbolsArrayBasedOnRenderers(CurrentThreshold.SymbolRenderers, SelectedRecords(i) - 1)
+                            If tls Is Nothing = False Then
+                                For Each prevTs As TextSymbol In tls
+                                    prevTs.Dispose()
+                                Next
+                            End If
                             tls = Layer.GetTextSymbolsBasedOnRenderers(CurrentThreshold.LabelRenderers, SelectedRecords(i) - 1)
-                            labelsArray(symbolcount) = Layer.GetSelecTextSymbols(tls(0).Text)
+                            labelsArray(symbolcount) = Layer.GetSelecTextSymbols(If(tls.Length > 0, tls(0).Text, ""))
                             polygonArray(symbolcount) = polygonArray2(i)
                             symbolcount += 1
                         End If
@@ -1546,7 +1588,7 @@ Public Class MapEngine
             If mapShape.ActiveLabel And mapShape.IsDisplayed = True Then
                 Dim symbolArray(0) As Array
                 Dim textSymbolArray(0) As Array
-                Dim currentThreshold As Threshold
+                Dim currentThreshold As Threshold = Nothing
                 textSymbols1 = New TextSymbolCollection
                 If LabelThreshold(mapShape.Key) Is Nothing = False Then 'The threshold for labeling is different than the symbol threshold
                     currentThreshold = CType(LabelThreshold(mapShape.Key), Threshold)
@@ -1958,8 +2000,8 @@ Public Class MapEngine
     ''' 4% margin to each side. A side that coincides with an image layer's edge gets no margin, so
     ''' that image stays flush with the full extent. Example: vector layers from X 10 to 110 alone
     ''' give 6 to 114; adding an image layer from 0 to 50 gives a left of 0 without margin and a
-    ''' right of 114.4, the width now being 110. With no image layers the compared values stay 0, so
-    ''' a side lying exactly on 0 gets no margin. As a side effect this also stores mFullExtent,
+    ''' right of 114.4, the width now being 110. With no image layers every side gets the
+    ''' margin. As a side effect this also stores mFullExtent,
     ''' adjusted to the current canvas size.
     ''' </summary>
     Private Function GetAllLayersFullExtent() As RectangleR
@@ -2027,19 +2069,19 @@ Public Class MapEngine
         Dim widthOfLayer As Double = currentRight - currentLeft
         Dim heightOfLayer As Double = currentTop - currentBottom
 
-        If currentLeft <> imagelayerLeft Then
+        If mImageLayers.Count = 0 OrElse currentLeft <> imagelayerLeft Then
             currentLeft -= widthOfLayer * 0.04F
         End If
 
-        If currentRight <> imagelayerRight Then
+        If mImageLayers.Count = 0 OrElse currentRight <> imagelayerRight Then
             currentRight += widthOfLayer * 0.04F
         End If
 
-        If currentTop <> imagelayerTop Then
+        If mImageLayers.Count = 0 OrElse currentTop <> imagelayerTop Then
             currentTop += heightOfLayer * 0.04F
         End If
 
-        If currentBottom <> imagelayerBottom Then
+        If mImageLayers.Count = 0 OrElse currentBottom <> imagelayerBottom Then
             currentBottom -= heightOfLayer * 0.04F
         End If
 
