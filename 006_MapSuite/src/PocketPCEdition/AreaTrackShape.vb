@@ -75,10 +75,12 @@ Namespace PocketPCEdition
                 ' and point (20,70) give X=20, Y=40, Width=30, Height=30. If X or Y equals the
                 ' anchor, no branch matches and the boundary keeps its last value.
                 If X > mInitX And Y > mInitY Then
+                    mRectangleBoundary.X = mInitX
                     mRectangleBoundary.Y = mInitY
                     mRectangleBoundary.Width = X - mRectangleBoundary.X
                     mRectangleBoundary.Height = Y - mInitY
                 ElseIf X > mInitX And Y < mInitY Then
+                    mRectangleBoundary.X = mInitX
                     mRectangleBoundary.Y = Y
                     mRectangleBoundary.Width = X - mRectangleBoundary.X
                     mRectangleBoundary.Height = mInitY - Y
