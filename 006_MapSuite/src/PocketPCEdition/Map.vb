@@ -43,7 +43,7 @@ Partial Public Class Map
     ''' </summary>
     Private mVirginBitmap As BitmapX
     ''' <summary>
-    ''' Copy of mVirginBitmap taken at the first paint after a track starts.
+    ''' Copy of mVirginBitmap with the map shapes, taken at the first paint after a track starts.
     ''' </summary>
     Private mTrackShapeBitmap As BitmapX
     Private mMapRotation As Single = 0
@@ -869,6 +869,7 @@ Partial Public Class Map
 
     Private Sub DrawRefreshingCue()
         Dim g As GalriLix.Drawing.GraphicsX = New GalriLix.Drawing.GraphicsX(Me.Width, Me.Height)
+        g.DrawImage(mVirginBitmap, New Point(0, 0))
         Dim Override As Boolean = False
         ' The host may draw its own cue and set Override to True to suppress the default dot.
         RaiseEvent RefreshingCue(g, Me.Width, Me.Height, Override)
@@ -879,6 +880,9 @@ Partial Public Class Map
             g.FillEllipse(New GalriLix.Drawing.SolidBrushX(Color.FromArgb(255, 0, 0)), Me.Width - 14, Me.Height - 14, 10, 10)
 
         End If
+        Dim ControlGraphics As Drawing.Graphics = Me.CreateGraphics()
+        g.Flush(ControlGraphics, 0, 0)
+        ControlGraphics.Dispose()
         g.Dispose()
     End Sub
 
@@ -1030,6 +1034,9 @@ Partial Public Class Map
     Private Function UpdateMaxExtent() As RectangleR
         ' Set extent
         If mCurrentExtent.Width > 0 Then
+            If mMaxExtent.Width = 0 Then
+                mMaxExtent = mCurrentExtent
+            End If
             ' mMaxExtent only grows: each edge moves out to cover the current extent, with world Y
             ' upward. A max upper-left of (0, 10) and a current upper-left of (-5, 12) give (-5,
             ' 12). An empty current extent leaves it unchanged.
@@ -1717,6 +1724,7 @@ Partial Public Class Map
                         DrawMapShapes(GTrack)
                         RaiseEvent AfterMapDraw(GTrack)
                         GTrack.Flush(e.Graphics, 0, 0)
+                        mTrackShapeBitmap = GTrack.ToBitmapX
                         GTrack.Dispose()
                     Else
                         ' Repaint from the saved copy, then draw the track shape straight onto the
