@@ -72,9 +72,9 @@ Namespace PocketPCEdition
                 mCurrentY = Y
                 ' Only the horizontal distance from the centre sets the size; the vertical
                 ' position only picks the branch. Example: centre (100,100) and point (130,90)
-                ' give X=70, Y=70, Width=Height=60. If X or Y equals the centre, the boundary is
+                ' give X=70, Y=70, Width=Height=60. If X equals the centre, the boundary is
                 ' left unchanged.
-                If X > mInitX And Y > mInitY Then
+                If X > mInitX And Y >= mInitY Then
                     mRectangleBoundary.X = mInitX - (X - mInitX)
                     mRectangleBoundary.Y = mInitY - (X - mInitX)
                     mRectangleBoundary.Width = (X - mInitX) * 2
@@ -84,7 +84,7 @@ Namespace PocketPCEdition
                     mRectangleBoundary.Y = mInitY - (X - mInitX)
                     mRectangleBoundary.Width = (X - mInitX) * 2
                     mRectangleBoundary.Height = mRectangleBoundary.Width
-                ElseIf X < mInitX And Y > mInitY Then
+                ElseIf X < mInitX And Y >= mInitY Then
                     ' mInitX - (mInitX - X) is simply X, and the same offset is applied to Y.
                     mRectangleBoundary.X = mInitX - (mInitX - X)
                     mRectangleBoundary.Y = mInitY - (mInitX - X)
