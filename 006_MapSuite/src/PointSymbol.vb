@@ -328,8 +328,10 @@ Public Class PointSymbol
                     End If
                     If Not Brush Is Nothing Then
                         ' Brush must be a SolidBrushX here, or the cast throws.
-                        G.DrawLine(New PenX(CType(Brush, SolidBrushX).Color), Points3(0), Points3(1))
-                        G.DrawLine(New PenX(CType(Brush, SolidBrushX).Color), Points4(0), Points4(1))
+                        Using BrushPen As New PenX(CType(Brush, SolidBrushX).Color)
+                            G.DrawLine(BrushPen, Points3(0), Points3(1))
+                            G.DrawLine(BrushPen, Points4(0), Points4(1))
+                        End Using
                     End If
                 Else
                     If Not Pen Is Nothing Then
@@ -347,42 +349,44 @@ Public Class PointSymbol
                         Dim RotatedPoint2(1) As PointF
                         RotatedPoint1 = MapGeometry.RotateLine(Points3, Rotation)
                         RotatedPoint2 = MapGeometry.RotateLine(Points4, Rotation)
-                        G.DrawLine(New PenX(CType(Brush, SolidBrushX).Color), RotatedPoint1(0), RotatedPoint1(1))
-                        G.DrawLine(New PenX(CType(Brush, SolidBrushX).Color), RotatedPoint2(0), RotatedPoint2(1))
+                        Using BrushPen As New PenX(CType(Brush, SolidBrushX).Color)
+                            G.DrawLine(BrushPen, RotatedPoint1(0), RotatedPoint1(1))
+                            G.DrawLine(BrushPen, RotatedPoint2(0), RotatedPoint2(1))
+                        End Using
                     End If
                 End If
 
             Case PointStyleEnum.Star2
                 ' A new font is built at Size for every draw and disposed straight after. It never
                 ' reaches mFont, so Dispose does not free it.
-                Dim F As New FontX("Wingdings", Size, FontStyle.Regular)
-                DrawPointSymbolCharacter(PointFLocation, F, 181, G)
-                F.Dispose()
+                Using F As New FontX("Wingdings", Size, FontStyle.Regular)
+                    DrawPointSymbolCharacter(PointFLocation, F, 181, G)
+                End Using
 
             Case PointStyleEnum.Diamond
-                Dim F As New FontX("Wingdings", Size, FontStyle.Regular)
-                DrawPointSymbolCharacter(PointFLocation, F, 116, G)
-                F.Dispose()
+                Using F As New FontX("Wingdings", Size, FontStyle.Regular)
+                    DrawPointSymbolCharacter(PointFLocation, F, 116, G)
+                End Using
 
             Case PointStyleEnum.Diamond2
-                Dim F As New FontX("Wingdings", Size, FontStyle.Regular)
-                DrawPointSymbolCharacter(PointFLocation, F, 117, G)
-                F.Dispose()
+                Using F As New FontX("Wingdings", Size, FontStyle.Regular)
+                    DrawPointSymbolCharacter(PointFLocation, F, 117, G)
+                End Using
 
             Case PointStyleEnum.ThickArrow
-                Dim F As New FontX("Wingdings", Size, FontStyle.Regular)
-                DrawPointSymbolCharacter(PointFLocation, F, 233, G)
-                F.Dispose()
+                Using F As New FontX("Wingdings", Size, FontStyle.Regular)
+                    DrawPointSymbolCharacter(PointFLocation, F, 233, G)
+                End Using
 
             Case PointStyleEnum.ThinArrow
-                Dim F As New FontX("Wingdings", Size, FontStyle.Regular)
-                DrawPointSymbolCharacter(PointFLocation, F, 225, G)
-                F.Dispose()
+                Using F As New FontX("Wingdings", Size, FontStyle.Regular)
+                    DrawPointSymbolCharacter(PointFLocation, F, 225, G)
+                End Using
 
             Case PointStyleEnum.Star
-                Dim F As New FontX("Wingdings", Size, FontStyle.Regular)
-                DrawPointSymbolCharacter(PointFLocation, F, 171, G)
-                F.Dispose()
+                Using F As New FontX("Wingdings", Size, FontStyle.Regular)
+                    DrawPointSymbolCharacter(PointFLocation, F, 171, G)
+                End Using
 
             ' Font must be set for this style. CharacterIndex must fit in 0 to 65535, or
             ' Convert.ToChar throws.
@@ -543,7 +547,7 @@ Public Class PointSymbol
     ''' Event handlers are not carried over, so Custom-style clones need fresh subscriptions.
     ''' </summary>
     Public Overrides Function Clone() As Object
-        Dim targetPointSymbol As New PointSymbol
+        Dim targetPointSymbol As New PointSymbol(Me.mStyle, Nothing, Me.mSize)
         If Not Me.mBitmap Is Nothing Then
             targetPointSymbol.BitMap = CType(Me.BitMap.Clone, BitmapX)
         End If
