@@ -433,9 +433,9 @@ Public Class ScaleBar : Implements IDisposable
 
       ' The 10 ft or 10 m tick lying more than 350 px out means no round value fits on the bar,
       ' so Refresh draws nothing. Only the family for mMapUnitSystem was recomputed above. The
-      ' other family keeps its last values, which are 0 before its first use, and still takes
+      ' other family keeps its last values, which are 0 before its first use, and takes no
       ' part in this test.
-      If mFeetValues.v10 > 350 Or mMetersValues.v10 > 350 Then
+      If (mMapUnitSystem = UnitSystem.Imperial AndAlso mFeetValues.v10 > 350) Or (mMapUnitSystem = UnitSystem.Metric AndAlso mMetersValues.v10 > 350) Then
          mRefresh = False
       Else
          mRefresh = True
@@ -452,9 +452,11 @@ Public Class ScaleBar : Implements IDisposable
    ''' with the original as the inner exception.
    ''' </summary>
    Private Sub Refresh(ByVal G As GalriLix.Drawing.GraphicsX, ByVal Location As GalriLix.Drawing.PointF)
-      ' mFont is replaced on every call. A font set through the Font property is therefore
-      ' overwritten before drawing.
-      mFont = New GalriLix.Drawing.FontX(FontFamily.GenericSansSerif.ToString, FONTSIZE, FontStyle.Regular)
+      ' mFont is created only when none is set. A font set through the Font property is
+      ' therefore kept for drawing.
+      If mFont Is Nothing Then
+         mFont = New GalriLix.Drawing.FontX(FontFamily.GenericSansSerif.ToString, FONTSIZE, FontStyle.Regular)
+      End If
       Dim myEnumerator As IDictionaryEnumerator
       Dim j As Integer
 
@@ -642,7 +644,9 @@ Public Class ScaleBar : Implements IDisposable
                      If (i Mod 2 = 0) Then
                         G.FillRectangle(mBarBrush, Recta)
                      End If
+                     i += 1
                   Next
+                  i = 0
 
                End If
 
@@ -694,6 +698,8 @@ Public Class ScaleBar : Implements IDisposable
          End If
       Catch ex As Exception
          Throw New Exception("ScaleBar.Refresh failed.", ex)
+      Finally
+         StringBrush.Dispose()
       End Try
    End Sub
 
