@@ -249,15 +249,19 @@ Friend Class ShapeFile
       Dim multiobject As MultiObject
 
       If Me.mUsingIndex = True Then
-         Me.mShpBinaryReader.BaseStream.Seek(GetOffset(RecordNumber) + 12, SeekOrigin.Begin)
+         Me.mShpBinaryReader.BaseStream.Seek(GetOffset(RecordNumber) + 8, SeekOrigin.Begin)
       Else
-         Me.mShpBinaryReader.BaseStream.Seek(mIndexRecords(RecordNumber).Offset * 2 + 12, SeekOrigin.Begin)
+         Me.mShpBinaryReader.BaseStream.Seek(mIndexRecords(RecordNumber).Offset * 2 + 8, SeekOrigin.Begin)
       End If
 
+      multiobject.ShapeType = CType(Me.mShpBinaryReader.ReadInt32, ShapeTypeEnum)
       multiobject.XMin = DecryptDouble(Me.mShpBinaryReader.ReadBytes(8))
       multiobject.YMin = DecryptDouble(Me.mShpBinaryReader.ReadBytes(8))
 
-      If Me.mShpBinaryReader.BaseStream.Position < Me.mShpBinaryReader.BaseStream.Length Then
+      If multiobject.ShapeType = ShapeTypeEnum.Point Or multiobject.ShapeType = ShapeTypeEnum.PointM Or multiobject.ShapeType = ShapeTypeEnum.PointZ Then
+         multiobject.XMax = multiobject.XMin
+         multiobject.YMax = multiobject.YMin
+      ElseIf Me.mShpBinaryReader.BaseStream.Position < Me.mShpBinaryReader.BaseStream.Length Then
          multiobject.XMax = DecryptDouble(Me.mShpBinaryReader.ReadBytes(8))
          multiobject.YMax = DecryptDouble(Me.mShpBinaryReader.ReadBytes(8))
       End If
