@@ -11,27 +11,27 @@ Public Class SymbolCollection
 
     ''' <summary>
     ''' The key comes from BaseSymbol.Key. Hashtable.Add throws on a duplicate or Nothing key, and
-    ''' by then List.Add has already run.
+    ''' does so before List.Add runs.
     ''' </summary>
     Public Sub Add(ByVal BaseSymbol As BaseSymbol)
-        Me.List.Add(BaseSymbol)
         Me.mKeys.Add(BaseSymbol.Key, BaseSymbol)
+        Me.List.Add(BaseSymbol)
     End Sub
 
     Public Sub Add(ByVal Key As String, ByVal BaseSymbol As BaseSymbol)
-        Me.List.Add(BaseSymbol)
         Me.mKeys.Add(Key, BaseSymbol)
+        Me.List.Add(BaseSymbol)
     End Sub
 
     ''' <summary>
     ''' Removes the first list entry that is Equal to BaseSymbol. RemoveAt also triggers OnRemove,
-    ''' which clears the key.
+    ''' which clears the key, so the cleanup below runs only when no entry matched.
     ''' </summary>
     Public Sub Remove(ByVal BaseSymbol As BaseSymbol)
         For I As Integer = 0 To Me.List.Count - 1
             If DirectCast(Me.List(I), BaseSymbol).Equals(BaseSymbol) Then
                 Me.List.RemoveAt(I)
-                Exit For
+                Exit Sub
             End If
         Next
 
@@ -63,6 +63,7 @@ Public Class SymbolCollection
         ' The symbol is looked up before its key is removed, since it is still needed to take it
         ' out of the list.
         Dim BaseSymbol As BaseSymbol = Me.mKeys.Item(Key)
+        If BaseSymbol Is Nothing Then Exit Sub
         Me.mKeys.Remove(Key)
         Me.Remove(BaseSymbol)
     End Sub
@@ -97,8 +98,8 @@ Public Class SymbolCollection
     Public Sub InsertBefore(ByVal BeforeBaseSymbol As BaseSymbol, ByVal BaseSymbol As BaseSymbol)
         For I As Integer = 0 To Me.List.Count - 1
             If Me.List(I) Is BeforeBaseSymbol Then
-                Me.List.Insert(I, BaseSymbol)
                 Me.mKeys.Add(BaseSymbol.Key, BaseSymbol)
+                Me.List.Insert(I, BaseSymbol)
                 Exit For
             End If
         Next
@@ -107,8 +108,8 @@ Public Class SymbolCollection
     Public Sub InsertBefore(ByVal BeforeBaseSymbol As BaseSymbol, ByVal Key As String, ByVal BaseSymbol As BaseSymbol)
         For I As Integer = 0 To Me.List.Count - 1
             If Me.List(I) Is BeforeBaseSymbol Then
-                Me.List.Insert(I, BaseSymbol)
                 Me.mKeys.Add(Key, BaseSymbol)
+                Me.List.Insert(I, BaseSymbol)
                 Exit For
             End If
         Next
@@ -120,8 +121,8 @@ Public Class SymbolCollection
         Dim OBeforeBaseSymbol As BaseSymbol = CType(Me.mKeys.Item(BeforeKey), BaseSymbol)
         For I As Integer = 0 To Me.List.Count - 1
             If Me.List(I) Is OBeforeBaseSymbol Then
-                Me.List.Insert(I, BaseSymbol)
                 Me.mKeys.Add(BaseSymbol.Key, BaseSymbol)
+                Me.List.Insert(I, BaseSymbol)
                 Exit For
             End If
         Next
@@ -131,8 +132,8 @@ Public Class SymbolCollection
         Dim OBeforeBaseSymbol As BaseSymbol = CType(Me.mKeys.Item(BeforeKey), BaseSymbol)
         For I As Integer = 0 To Me.List.Count - 1
             If Me.List(I) Is OBeforeBaseSymbol Then
-                Me.List.Insert(I, BaseSymbol)
                 Me.mKeys.Add(Key, BaseSymbol)
+                Me.List.Insert(I, BaseSymbol)
                 Exit For
             End If
         Next
@@ -142,8 +143,8 @@ Public Class SymbolCollection
         For I As Integer = 0 To Me.List.Count - 1
             If Me.List(I) Is AfterBaseSymbol Then
                 ' Inserts right after the match, so matching the last item appends.
-                Me.List.Insert(I + 1, BaseSymbol)
                 Me.mKeys.Add(BaseSymbol.Key, BaseSymbol)
+                Me.List.Insert(I + 1, BaseSymbol)
                 Exit For
             End If
         Next
@@ -152,8 +153,8 @@ Public Class SymbolCollection
     Public Sub InsertAfter(ByVal AfterBaseSymbol As BaseSymbol, ByVal Key As String, ByVal BaseSymbol As BaseSymbol)
         For I As Integer = 0 To Me.List.Count - 1
             If Me.List(I) Is AfterBaseSymbol Then
-                Me.List.Insert(I + 1, BaseSymbol)
                 Me.mKeys.Add(Key, BaseSymbol)
+                Me.List.Insert(I + 1, BaseSymbol)
                 Exit For
             End If
         Next
@@ -163,8 +164,8 @@ Public Class SymbolCollection
         Dim OAfterBaseSymbol As BaseSymbol = CType(Me.mKeys.Item(AfterKey), BaseSymbol)
         For I As Integer = 0 To Me.List.Count - 1
             If Me.List(I) Is OAfterBaseSymbol Then
-                Me.List.Insert(I + 1, BaseSymbol)
                 Me.mKeys.Add(BaseSymbol.Key, BaseSymbol)
+                Me.List.Insert(I + 1, BaseSymbol)
                 Exit For
             End If
         Next
@@ -174,8 +175,8 @@ Public Class SymbolCollection
         Dim OAfterBaseSymbol As BaseSymbol = CType(Me.mKeys.Item(AfterKey), BaseSymbol)
         For I As Integer = 0 To Me.List.Count - 1
             If Me.List(I) Is OAfterBaseSymbol Then
-                Me.List.Insert(I + 1, BaseSymbol)
                 Me.mKeys.Add(Key, BaseSymbol)
+                Me.List.Insert(I + 1, BaseSymbol)
                 Exit For
             End If
         Next
@@ -203,8 +204,8 @@ Public Class SymbolCollection
 
     ''' <summary>
     ''' Runs on every list removal, including CollectionBase.RemoveAt, so the key goes with the
-    ''' entry. Remove calls RemoveAt first, so this handler does the key cleanup before Remove's
-    ''' own.
+    ''' entry. Remove calls RemoveAt first, so this handler does the key cleanup in Remove's
+    ''' place.
     ''' </summary>
     Protected Overrides Sub OnRemove(ByVal index As Integer, ByVal value As Object)
         If Me.mKeys.ContainsValue(CType(value, BaseSymbol).Key) Then
