@@ -14,7 +14,7 @@ Public Class SymbolValueRenderer
     Private mValues As New SymbolValueCollection
     ''' <summary>
     ''' Nothing unless a constructor or the setter supplies it, unlike the other collections,
-    ''' which start empty. Dispose below does not release these symbols.
+    ''' which start empty. Dispose below releases these symbols when they are set.
     ''' </summary>
     Private mDefaultSymbols As SymbolCollection
     Private mDisposed As Boolean
@@ -222,7 +222,7 @@ Public Class SymbolValueRenderer
 
 #Region "Dispose Sub"
     ''' <summary>
-    ''' Releases the symbols of each Value only. The base runs in Finally even if one throws.
+    ''' Releases the symbols of each Value and the default symbols. The base runs in Finally even if one throws.
     ''' </summary>
     Protected Overrides Overloads Sub Dispose(ByVal disposing As Boolean)
         If Not Me.mDisposed Then
@@ -232,6 +232,11 @@ Public Class SymbolValueRenderer
                     For i = 0 To Values.Count - 1
                         Values(i).Dispose()
                     Next i
+                    If mDefaultSymbols IsNot Nothing Then
+                        For i = 0 To mDefaultSymbols.Count - 1
+                            mDefaultSymbols(i).Dispose()
+                        Next i
+                    End If
                 End If
                 mDisposed = True
             Finally
