@@ -10,28 +10,28 @@ Public Class TextSymbolCollection
 #End Region
 
     ''' <summary>
-    ''' The key is TextSymbol.Key and must be unique and not Nothing, or Hashtable.Add throws after
-    ''' the list already holds the item.
+    ''' The key is TextSymbol.Key and must be unique and not Nothing, or Hashtable.Add throws before
+    ''' the list holds the item.
     ''' </summary>
     Public Sub Add(ByVal TextSymbol As TextSymbol)
-        Me.List.Add(TextSymbol)
         Me.mKeys.Add(TextSymbol.Key, TextSymbol)
+        Me.List.Add(TextSymbol)
     End Sub
 
     Public Sub Add(ByVal Key As String, ByVal TextSymbol As TextSymbol)
-        Me.List.Add(TextSymbol)
         Me.mKeys.Add(Key, TextSymbol)
+        Me.List.Add(TextSymbol)
     End Sub
 
     ''' <summary>
     ''' Only the first list entry that is Equal to TextSymbol is removed. RemoveAt raises OnRemove,
-    ''' which drops its key.
+    ''' which drops its key, so the cleanup below runs only when no entry matched.
     ''' </summary>
     Public Sub Remove(ByVal TextSymbol As TextSymbol)
         For I As Integer = 0 To Me.List.Count - 1
             If DirectCast(Me.List(I), TextSymbol).Equals(TextSymbol) Then
                 Me.List.RemoveAt(I)
-                Exit For
+                Exit Sub
             End If
         Next
 
@@ -62,6 +62,7 @@ Public Class TextSymbolCollection
     Public Sub Remove(ByVal Key As String)
         ' Fetches the symbol first, because Remove needs it after the key is gone.
         Dim TextSymbol As TextSymbol = Me.mKeys.Item(Key)
+        If TextSymbol Is Nothing Then Exit Sub
         Me.mKeys.Remove(Key)
         Me.Remove(TextSymbol)
     End Sub
@@ -95,8 +96,8 @@ Public Class TextSymbolCollection
     Public Sub InsertBefore(ByVal BeforeTextSymbol As TextSymbol, ByVal TextSymbol As TextSymbol)
         For I As Integer = 0 To Me.List.Count - 1
             If Me.List(I) Is BeforeTextSymbol Then
-                Me.List.Insert(I, TextSymbol)
                 Me.mKeys.Add(TextSymbol.Key, TextSymbol)
+                Me.List.Insert(I, TextSymbol)
                 Exit For
             End If
         Next
@@ -105,8 +106,8 @@ Public Class TextSymbolCollection
     Public Sub InsertBefore(ByVal BeforeTextSymbol As TextSymbol, ByVal Key As String, ByVal TextSymbol As TextSymbol)
         For I As Integer = 0 To Me.List.Count - 1
             If Me.List(I) Is BeforeTextSymbol Then
-                Me.List.Insert(I, TextSymbol)
                 Me.mKeys.Add(Key, TextSymbol)
+                Me.List.Insert(I, TextSymbol)
                 Exit For
             End If
         Next
@@ -117,8 +118,8 @@ Public Class TextSymbolCollection
         Dim OBeforeTextSymbol As TextSymbol = CType(Me.mKeys.Item(BeforeKey), TextSymbol)
         For I As Integer = 0 To Me.List.Count - 1
             If Me.List(I) Is OBeforeTextSymbol Then
-                Me.List.Insert(I, TextSymbol)
                 Me.mKeys.Add(TextSymbol.Key, TextSymbol)
+                Me.List.Insert(I, TextSymbol)
                 Exit For
             End If
         Next
@@ -128,8 +129,8 @@ Public Class TextSymbolCollection
         Dim OBeforeTextSymbol As TextSymbol = CType(Me.mKeys.Item(BeforeKey), TextSymbol)
         For I As Integer = 0 To Me.List.Count - 1
             If Me.List(I) Is OBeforeTextSymbol Then
-                Me.List.Insert(I, TextSymbol)
                 Me.mKeys.Add(Key, TextSymbol)
+                Me.List.Insert(I, TextSymbol)
                 Exit For
             End If
         Next
@@ -139,8 +140,8 @@ Public Class TextSymbolCollection
         For I As Integer = 0 To Me.List.Count - 1
             If Me.List(I) Is AfterTextSymbol Then
                 ' I + 1 places the symbol after the match, or at the end when the match is last.
-                Me.List.Insert(I + 1, TextSymbol)
                 Me.mKeys.Add(TextSymbol.Key, TextSymbol)
+                Me.List.Insert(I + 1, TextSymbol)
                 Exit For
             End If
         Next
@@ -149,8 +150,8 @@ Public Class TextSymbolCollection
     Public Sub InsertAfter(ByVal AfterTextSymbol As TextSymbol, ByVal Key As String, ByVal TextSymbol As TextSymbol)
         For I As Integer = 0 To Me.List.Count - 1
             If Me.List(I) Is AfterTextSymbol Then
-                Me.List.Insert(I + 1, TextSymbol)
                 Me.mKeys.Add(Key, TextSymbol)
+                Me.List.Insert(I + 1, TextSymbol)
                 Exit For
             End If
         Next
@@ -160,8 +161,8 @@ Public Class TextSymbolCollection
         Dim OAfterTextSymbol As TextSymbol = CType(Me.mKeys.Item(AfterKey), TextSymbol)
         For I As Integer = 0 To Me.List.Count - 1
             If Me.List(I) Is OAfterTextSymbol Then
-                Me.List.Insert(I + 1, TextSymbol)
                 Me.mKeys.Add(TextSymbol.Key, TextSymbol)
+                Me.List.Insert(I + 1, TextSymbol)
                 Exit For
             End If
         Next
@@ -171,8 +172,8 @@ Public Class TextSymbolCollection
         Dim OAfterTextSymbol As TextSymbol = CType(Me.mKeys.Item(AfterKey), TextSymbol)
         For I As Integer = 0 To Me.List.Count - 1
             If Me.List(I) Is OAfterTextSymbol Then
-                Me.List.Insert(I + 1, TextSymbol)
                 Me.mKeys.Add(Key, TextSymbol)
+                Me.List.Insert(I + 1, TextSymbol)
                 Exit For
             End If
         Next
