@@ -21,18 +21,23 @@ Public Class ThresholdCollection
 
     ' Add items to the ThresholdCollection object.
     Public Overloads Sub Add(ByVal Threshold As Threshold)
-        List.Add(Threshold)
-        ' The threshold is already in the list when this runs, so a duplicate or Nothing key
-        ' makes Hashtable.Add throw after the list has grown.
+        ' The key is added first, so a duplicate or Nothing key makes Hashtable.Add throw
+        ' before the list grows.
         mKeys.Add(Threshold.Key, Threshold)
+        List.Add(Threshold)
     End Sub
 
     ''' <summary>
     ''' Stores the threshold under the given key instead of its own Key.
     ''' </summary>
     Public Overloads Sub Add(ByVal Key As String, ByVal Threshold As Threshold)
-        List.Add(Threshold)
         mKeys.Add(Key, Threshold)
+        Try
+            List.Add(Threshold)
+        Catch
+            mKeys.Remove(Key)
+            Throw
+        End Try
     End Sub
 
     ' Remove items.
@@ -42,10 +47,10 @@ Public Class ThresholdCollection
         For i = 0 To List.Count - 1
             ' Matched with Equals, and only the first match is removed.
             If CType(List.Item(i), Threshold).Equals(Threshold) Then
-                ' RemoveAt goes through CollectionBase, so OnRemove runs for this entry before
-                ' it leaves the list.
+                ' RemoveAt goes through CollectionBase, so OnRemove drops this entry's key
+                ' before it leaves the list and the cleanup below is not needed.
                 List.RemoveAt(i)
-                Exit For
+                Return
             End If
         Next
 
@@ -81,12 +86,11 @@ Public Class ThresholdCollection
     End Sub
 
     Public Overloads Sub Remove(ByVal Key As String)
-        ' Looked up before the key is removed, since afterwards the key finds nothing. The key
-        ' must be present, because a missing key yields Nothing and Remove(Threshold) then
-        ' reads Key from it.
+        ' Looked up before the key is removed, since afterwards the key finds nothing. A
+        ' missing key yields Nothing, and then nothing is removed.
         Dim testThreshold As Threshold = CType(mKeys(Key), Threshold)
         mKeys.Remove(Key)
-        Remove(testThreshold)
+        If testThreshold IsNot Nothing Then Remove(testThreshold)
     End Sub
 
     'Get By Index (ordinal).
@@ -123,10 +127,10 @@ Public Class ThresholdCollection
         ' is not in the list, nothing is inserted and no key is added.
         For i = 0 To List.Count - 1
             If List.Item(i) Is BeforeThreshold Then
-                List.Insert(i, Threshold)
-                ' Added after the insert, so a duplicate key throws with the new threshold
-                ' already in the list.
+                ' Added before the insert, so a duplicate key throws before the new threshold
+                ' is in the list.
                 mKeys.Add(Threshold.Key, Threshold)
+                List.Insert(i, Threshold)
                 Exit For
             End If
         Next
@@ -136,8 +140,8 @@ Public Class ThresholdCollection
         Dim i As Integer
         For i = 0 To List.Count - 1
             If List.Item(i) Is BeforeThreshold Then
-                List.Insert(i, Threshold)
                 mKeys.Add(Key, Threshold)
+                List.Insert(i, Threshold)
                 Exit For
             End If
         Next
@@ -150,8 +154,8 @@ Public Class ThresholdCollection
         Dim i As Integer
         For i = 0 To List.Count - 1
             If List.Item(i) Is BeforeThreshold Then
-                List.Insert(i, Threshold)
                 mKeys.Add(Threshold.Key, Threshold)
+                List.Insert(i, Threshold)
                 Exit For
             End If
         Next
@@ -162,8 +166,8 @@ Public Class ThresholdCollection
         Dim i As Integer
         For i = 0 To List.Count - 1
             If List.Item(i) Is BeforeThreshold Then
-                List.Insert(i, Threshold)
                 mKeys.Add(Key, Threshold)
+                List.Insert(i, Threshold)
                 Exit For
             End If
         Next
@@ -175,8 +179,8 @@ Public Class ThresholdCollection
         For i = 0 To List.Count - 1
             If List.Item(i) Is AfterThreshold Then
                 ' When AfterThreshold is last, i + 1 equals Count and Insert appends.
-                List.Insert(i + 1, Threshold)
                 mKeys.Add(Threshold.Key, Threshold)
+                List.Insert(i + 1, Threshold)
                 Exit For
             End If
         Next
@@ -186,8 +190,8 @@ Public Class ThresholdCollection
         Dim i As Integer
         For i = 0 To List.Count - 1
             If List.Item(i) Is AfterThreshold Then
-                List.Insert(i + 1, Threshold)
                 mKeys.Add(Key, Threshold)
+                List.Insert(i + 1, Threshold)
                 Exit For
             End If
         Next
@@ -199,8 +203,8 @@ Public Class ThresholdCollection
         Dim i As Integer
         For i = 0 To List.Count - 1
             If List.Item(i) Is AfterThreshold Then
-                List.Insert(i + 1, Threshold)
                 mKeys.Add(Threshold.Key, Threshold)
+                List.Insert(i + 1, Threshold)
                 Exit For
             End If
         Next
@@ -211,8 +215,8 @@ Public Class ThresholdCollection
         Dim i As Integer
         For i = 0 To List.Count - 1
             If List.Item(i) Is AfterThreshold Then
-                List.Insert(i + 1, Threshold)
                 mKeys.Add(Key, Threshold)
+                List.Insert(i + 1, Threshold)
                 Exit For
             End If
         Next
