@@ -990,12 +990,8 @@ Namespace Geometry
                         ' A longitude step of a full ±360 degrees is treated as no step.
                         If Math.Abs(NewX) = 360.0# Then NewX = 0
                         If Double.IsNaN(NewY) Then NewY = 0
-                        ' A step that converts to zero in both axes adds no vertex, so the result
-                        ' can have fewer points than this line.
-                        If NewX <> 0 Or NewY <> 0 Then
-                            p = New PointShape(newtX + NewX, newtY + NewY)
-                            ReturnLineShape.Points.Add(p)
-                        End If
+                        p = New PointShape(newtX + NewX, newtY + NewY)
+                        ReturnLineShape.Points.Add(p)
                     Else
                         DistanceX = Me.Points(i).X - Me.Points(i - 1).X
                         DistanceY = Me.Points(i).Y - Me.Points(i - 1).Y
@@ -1004,6 +1000,8 @@ Namespace Geometry
                         If Double.IsNaN(NewX) Then NewX = 0
                         If Math.Abs(NewX) = 360.0# Then NewX = 0
                         If Double.IsNaN(NewY) Then NewY = 0
+                        ' A later step that converts to zero in both axes adds no vertex, so the
+                        ' result can have fewer points than this line.
                         If NewX <> 0 Or NewY <> 0 Then
                             LastPoint = ReturnLineShape.Points(ReturnLineShape.Points.Count - 1)
                             p = New PointShape(LastPoint.X + NewX, LastPoint.Y + NewY)
