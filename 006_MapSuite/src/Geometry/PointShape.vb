@@ -162,9 +162,7 @@ Namespace Geometry
                     newY = 0
                 End If
 
-                If newX <> 0 Or newY <> 0 Then
-                    RegPointShape = New PointShape(ToX + newX, ToY + newY)
-                End If
+                RegPointShape = New PointShape(ToX + newX, ToY + newY)
             Else
                 ' Both axes use the same unit conversion, so the planar offset keeps its
                 ' direction.

@@ -390,13 +390,8 @@ Public Class StraightRectangle
                 LatitudeDifference = 0
             End If
 
-            ' When both differences are zero the corner is not assigned and keeps the default from
-            ' New StraightRectangle, rather than being set to ToPointShape.
-            If LongitudeDifference <> 0 Or LatitudeDifference <> 0 Then
-
-                RectanglePtT = New PointShape(ToPointShapeX + LongitudeDifference, ToPointShapeY + LatitudeDifference)
-                ReturnValue.UpperLeftPoint = RectanglePtT
-            End If
+            RectanglePtT = New PointShape(ToPointShapeX + LongitudeDifference, ToPointShapeY + LatitudeDifference)
+            ReturnValue.UpperLeftPoint = RectanglePtT
 
             'Determines where the rect's bottom right should be registered
 
@@ -412,11 +407,8 @@ Public Class StraightRectangle
                 LatitudeDifference = 0
             End If
 
-            If LongitudeDifference <> 0 Or LatitudeDifference <> 0 Then
-
-                RectanglePtB = New PointShape(ToPointShapeX + LongitudeDifference, ToPointShapeY + LatitudeDifference)
-                ReturnValue.LowerRightPoint = RectanglePtB
-            End If
+            RectanglePtB = New PointShape(ToPointShapeX + LongitudeDifference, ToPointShapeY + LatitudeDifference)
+            ReturnValue.LowerRightPoint = RectanglePtB
 
         Else
 
