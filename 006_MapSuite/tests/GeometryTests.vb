@@ -61,6 +61,32 @@ Public Class GeometryTests
     End Sub
 
     <Fact>
+    Public Sub RegisterToDegreesPutsWhatLiesOnTheFromPointOnTheToPoint()
+        ' Shapes registered about their own first vertex. At latitude 20, 1000 metres east is
+        ' 0.00956 degrees of longitude, and a circle of radius 1000 metres is 0.01912 degrees wide.
+        Dim FromPoint As New PointShape(100, 100)
+        Dim ToPoint As New PointShape(10, 20)
+        Dim Route As LineShape = Line(100, 100, 1100, 100)
+        Dim Routes As New MultiLine()
+        Routes.Lines.Add(Route)
+        Dim Registered() As Points = {
+            Route.Register(FromPoint, ToPoint, MapLengthUnits.metres, MapLengthUnits.DecimalDegrees).Points,
+            Routes.Register(FromPoint, ToPoint, MapLengthUnits.metres, MapLengthUnits.DecimalDegrees).Lines(0).Points,
+            New MultiPoint(Route.Points).Register(FromPoint, ToPoint, MapLengthUnits.metres, MapLengthUnits.DecimalDegrees).Points}
+        For Each Vertices As Points In Registered
+            Assert.Equal(2, Vertices.Count)
+            Assert.Equal(10, Vertices(0).X)
+            Assert.Equal(20, Vertices(0).Y)
+            Assert.Equal(10.00956, Vertices(1).X, 5)
+        Next
+        Dim Hydrant As PointShape = FromPoint.Register(FromPoint, ToPoint, MapLengthUnits.metres, MapLengthUnits.DecimalDegrees)
+        Assert.Equal(New Double() {10, 20}, New Double() {Hydrant.X, Hydrant.Y})
+        Dim Circle As Ellipse = New Ellipse(FromPoint, 1000, 1000).Register(FromPoint, ToPoint, MapLengthUnits.metres, MapLengthUnits.DecimalDegrees)
+        Assert.Equal(New Double() {10, 20}, New Double() {Circle.Center.X, Circle.Center.Y})
+        Assert.Equal(0.01912, Circle.Width, 5)
+    End Sub
+
+    <Fact>
     Public Sub GreatCircleArcsNorthAndSplitsAtTheDateLine()
         Dim Path As MultiLine = CType(New PointShape(-170, 10).GetShortestLineTo(MapLengthUnits.DecimalDegrees, New PointShape(170, 10)), MultiLine)
         Assert.Equal(2, Path.Lines.Count)

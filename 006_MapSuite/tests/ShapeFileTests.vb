@@ -25,6 +25,8 @@ Public Class ShapeFileTests
         Assert.Equal(ShapeTypeEnum.Point, Points.ShapeType)
         Assert.Equal(2, Points.RecordCount)
         Assert.Equal(New Double() {-3, 8, 1, 2}, Corners(Points.Extent))
+        ' A point record's extent is the point itself, also for a record followed by another.
+        Assert.Equal(New Double() {1, 2, 1, 2}, Corners(Points.GetShapeExtent(1).ToRectangleR()))
 
         Dim Polygons As New Layer(ShapeFileWriter.Write(ShapeTypeEnum.Polygon, Squares, {"a", "b", "c"}))
         Assert.Equal(ShapeTypeEnum.Polygon, Polygons.ShapeType)
