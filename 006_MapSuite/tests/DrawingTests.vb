@@ -18,10 +18,10 @@ Public Class DrawingTests
                 NewLayer(ShapeTypeEnum.Point, {150, 120}, New PointSymbol(PointStyleEnum.Square, New SolidBrushX(Color.Lime), 10))}
     End Function
 
-    Private Shared Function NewLayer(ByVal Type As ShapeTypeEnum, ByVal Shape() As Double, ByVal Symbol As BaseSymbol) As Layer
+    Private Shared Function NewLayer(ByVal Type As ShapeTypeEnum, ByVal Shape() As Double, ByVal Symbol As BaseSymbol, Optional ByVal Parts() As Integer = Nothing) As Layer
         Dim Style As New Threshold()
         Style.SymbolRenderers.Add(New SymbolRenderer(Symbol))
-        Dim Layer As New Layer(ShapeFileWriter.Write(Type, {Shape}, {"A"}))
+        Dim Layer As New Layer(ShapeFileWriter.Write(Type, {Shape}, {"A"}, Parts:=Parts))
         Layer.Thresholds.Add(Style)
         Return Layer
     End Function
@@ -44,6 +44,36 @@ Public Class DrawingTests
         Using G As New GraphicsX(200, 400)
             Engine.GetMap(G, New RectangleR(0, 400, 200, 0), 200, 400, MapLengthUnits.metres)
             AssertFeatures(G.ToBitmapX().ToBitmap())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EngineTurnsPolygonsWithLinesAndPoints()
+        Dim Engine As New MapEngine()
+        For Each Layer As Layer In Layers()
+            Engine.Layers.Add(Layer.ShapeType.ToString(), Layer)
+        Next
+        ' A quarter turn about the centre (100, 200) takes pixel (x, y) to (300 - y, x + 100).
+        Using G As New GraphicsX(200, 400)
+            Engine.GetMap(G, New RectangleR(0, 400, 200, 0), 200, 400, MapLengthUnits.metres, 0, 0, 0, 90)
+            Dim Image As Bitmap = G.ToBitmapX().ToBitmap()
+            Assert.Equal(Color.Red.ToArgb(), Image.GetPixel(170, 170).ToArgb())
+            Assert.NotEqual(Color.Red.ToArgb(), Image.GetPixel(70, 130).ToArgb())
+            Assert.Equal(Color.Blue.ToArgb(), Image.GetPixel(100, 160).ToArgb())
+            Assert.NotEqual(Color.Blue.ToArgb(), Image.GetPixel(60, 200).ToArgb())
+            Assert.Equal(Color.Lime.ToArgb(), Image.GetPixel(20, 250).ToArgb())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EngineDrawsLastPartOfPolygonWhenAnEarlierPartIsOutOfView()
+        ' The first part lies east of the view, the last one is the square of Layers().
+        Dim Engine As New MapEngine()
+        Engine.Layers.Add("Parts", NewLayer(ShapeTypeEnum.Polygon, {300, 300, 360, 300, 360, 240, 300, 240, 300, 300, 40, 300, 100, 300, 100, 240, 40, 240, 40, 300},
+                                            New AreaSymbol(New PenX(Color.Black, 1), New SolidBrushX(Color.Red)), {0, 5}))
+        Using G As New GraphicsX(200, 400)
+            Engine.GetMap(G, New RectangleR(0, 400, 200, 0), 200, 400, MapLengthUnits.metres)
+            Assert.Equal(Color.Red.ToArgb(), G.ToBitmapX().ToBitmap().GetPixel(70, 130).ToArgb())
         End Using
     End Sub
 

@@ -4,7 +4,7 @@ Imports System.Text
 <Assembly: DeleteShapeFolders()>
 
 ''' <summary>
-''' Writes small single-part shape files (.shp, .shx and a dBASE III .dbf with NAME C(20) and
+''' Writes small shape files (.shp, .shx and a dBASE III .dbf with NAME C(20) and
 ''' VALUE N(8,2)) into a fresh temporary folder, for the tests to open as layers.
 ''' </summary>
 Public Module ShapeFileWriter
@@ -14,16 +14,17 @@ Public Module ShapeFileWriter
     ''' <summary>
     ''' Each shape is a flat list x1, y1, x2, y2, ... (one pair for a point). Row i of the table
     ''' holds Names(i) and i + 0.5. A DeletedName adds a row marked deleted before the others.
+    ''' Parts holds the first point of each part of every shape (one part by default).
     ''' Returns the path of the .shp file.
     ''' </summary>
-    Public Function Write(ByVal Type As ShapeTypeEnum, ByVal Shapes()() As Double, ByVal Names() As String, Optional ByVal DeletedName As String = Nothing) As String
+    Public Function Write(ByVal Type As ShapeTypeEnum, ByVal Shapes()() As Double, ByVal Names() As String, Optional ByVal DeletedName As String = Nothing, Optional ByVal Parts() As Integer = Nothing) As String
         Dim Folder As String = Path.Combine(Path.GetTempPath(), "h7shapes" & Guid.NewGuid().ToString("N").Substring(0, 8))
         Directory.CreateDirectory(Folder)
         Folders.Add(Folder)
         Dim ShpPath As String = Path.Combine(Folder, "layer.shp")
         Dim Records As New List(Of Byte())
         For Each Shape As Double() In Shapes
-            Records.Add(Content(Type, Shape))
+            Records.Add(Content(Type, Shape, If(Parts, {0})))
         Next
 
         Dim All As New List(Of Double)
@@ -83,14 +84,16 @@ Public Module ShapeFileWriter
         Return Descriptor
     End Function
 
-    Private Function Content(ByVal Type As ShapeTypeEnum, ByVal Shape() As Double) As Byte()
+    Private Function Content(ByVal Type As ShapeTypeEnum, ByVal Shape() As Double, ByVal Parts() As Integer) As Byte()
         Using Stream As New MemoryStream(), Writer As New BinaryWriter(Stream)
             Writer.Write(CInt(Type))
             If Type <> ShapeTypeEnum.Point Then
                 WriteBox(Writer, Shape)
-                Writer.Write(1)
+                Writer.Write(Parts.Length)
                 Writer.Write(Shape.Length \ 2)
-                Writer.Write(0)
+                For Each Part As Integer In Parts
+                    Writer.Write(Part)
+                Next
             End If
             For Each Coordinate As Double In Shape
                 Writer.Write(Coordinate)
