@@ -321,15 +321,15 @@ Public Class ImageLayer
         If System.IO.File.Exists(WFilePathFileName) Then
             SR = System.IO.File.OpenText(WFilePathFileName)
             RowCoord = 0
-            ' Reads until six values are filled. A value that does not convert to Single
-            ' throws InvalidCastException from CType.
+            ' Reads until six values are filled, with a period for the decimal point whatever
+            ' the culture. A value that does not convert to Single throws FormatException.
             Do
                 RowCount += 1
                 CellCoords = SR.ReadLine()
                 ' Blank lines do not use a slot. Only when the hundredth line read is blank
                 ' does it take one, leaving that value at 0.
                 If CellCoords.Trim() <> "" Then
-                    RasterCoords(RowCoord) = CType(CellCoords.Trim(), Single)
+                    RasterCoords(RowCoord) = Single.Parse(CellCoords.Trim(), Globalization.CultureInfo.InvariantCulture)
                 ElseIf RowCount <> 100 Then
                     Continue Do
                 End If
