@@ -104,8 +104,10 @@ Public Class MapControlTests
     ''' </summary>
     <Theory>
     <InlineData(ModeType.TrackRectangle, "D40,40 M70,80 M100,120 | U100,120", 40, 160, 100, 80, True)>
+    <InlineData(ModeType.TrackRectangle, "D40,40 M20,80 M100,120 | U100,120", 40, 160, 100, 80, True)>
     <InlineData(ModeType.TrackEllipse, "D40,40 M70,80 M100,120 | U100,120", 40, 160, 100, 80, True)>
     <InlineData(ModeType.TrackCircle, "D70,70 M80,90 M100,100 | U100,100", 40, 160, 100, 100, True)>
+    <InlineData(ModeType.TrackCircle, "D70,70 M90,70 M100,70 | U100,70", 40, 160, 100, 100, True)>
     <InlineData(ModeType.TrackPolygon, "D40,40 U40,40 M100,40 D100,40 U100,40 M100,100 D100,100 U100,100 M40,100 D40,100 U40,100 D40,100 | C", 40, 160, 100, 100, True)>
     <InlineData(ModeType.TrackLine, "D40,40 U40,40 M100,40 D100,40 U100,40 M100,100 D100,100 U100,100 D100,100 | C", 40, 160, 100, 100, True)>
     <InlineData(ModeType.TrackFreehand, "D40,40 M60,50 M80,70 M100,100 | U100,100", 40, 160, 100, 100, False)>
