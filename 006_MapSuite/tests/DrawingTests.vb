@@ -118,3 +118,58 @@ Public Class DrawingTests
     End Sub
 
 End Class
+
+''' <summary>
+''' Labels are drawn with copies of their text symbols, so a marker or a mask draws as the symbol
+''' it was copied from.
+''' </summary>
+Public Class LabelSymbolCopyTests
+
+    Public Sub New()
+        TestSupport.Register()
+    End Sub
+
+    ''' <summary>
+    ''' Draws a grey square around (100, 200) with its NAME label on a 200 x 400 canvas, one pixel
+    ''' a metre, and counts the pixels of each colour in the rows between the evaluation texts.
+    ''' </summary>
+    Private Shared Function DrawLabel(ByVal Text As TextSymbol) As Dictionary(Of Integer, Integer)
+        Dim Labels As New Threshold()
+        Labels.SymbolRenderers.Add(New SymbolRenderer(New AreaSymbol(New SolidBrushX(Color.Gray))))
+        Labels.LabelRenderers.Add(New LabelRenderer("NAME", Text))
+        Dim Layer As New Layer(ShapeFileWriter.Write(ShapeTypeEnum.Polygon, {New Double() {40, 160, 40, 240, 160, 240, 160, 160, 40, 160}}, {"AAAA"}))
+        Layer.Thresholds.Add(Labels)
+        Dim Engine As New MapEngine()
+        Engine.Layers.Add(Layer)
+        Using G As New GraphicsX(200, 400)
+            G.Clear(Color.White)
+            Engine.GetMap(G, New RectangleR(0, 400, 200, 0), 200, 400, MapLengthUnits.metres)
+            Dim Image As Bitmap = G.ToBitmapX().ToBitmap()
+            Dim Counts As New Dictionary(Of Integer, Integer)
+            For X As Integer = 0 To 199
+                For Y As Integer = 70 To 329
+                    Dim Argb As Integer = Image.GetPixel(X, Y).ToArgb()
+                    Counts(Argb) = If(Counts.ContainsKey(Argb), Counts(Argb), 0) + 1
+                Next
+            Next
+            Return Counts
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub LabelMarkerAndMaskDrawWithoutAPen()
+        ' A glyph marker has no pen, as glyph styles need.
+        Dim Marker As New TextSymbol(New FontX("Arial", 12, FontStyle.Regular), New SolidBrushX(Color.Blue))
+        Marker.PointSymbol = New PointSymbol(PointStyleEnum.Star, New SolidBrushX(Color.Lime), 20)
+        Assert.True(DrawLabel(Marker).ContainsKey(Color.Lime.ToArgb()))
+
+        ' A mask with a brush only has no outline.
+        Dim Masked As New TextSymbol(New FontX("Arial", 12, FontStyle.Regular), New SolidBrushX(Color.Blue))
+        Masked.Mask = New AreaSymbol(New SolidBrushX(Color.Lime))
+        Masked.HasMask = True
+        Dim Counts As Dictionary(Of Integer, Integer) = DrawLabel(Masked)
+        Assert.True(Counts(Color.Lime.ToArgb()) > 100)
+        Assert.False(Counts.ContainsKey(Color.Black.ToArgb()))
+    End Sub
+
+End Class
