@@ -39,12 +39,13 @@ Public Class LabelAndQueryTests
     ''' 200 x 400 canvas, one pixel a metre, and counts mask and text pixels. (The evaluation
     ''' text goes into the top and bottom 70 pixels.)
     ''' </summary>
-    Private Shared Function DrawLabels(ByVal Type As ShapeTypeEnum, ByVal Shapes()() As Double, ByVal Symbol As BaseSymbol, ByVal AllowOverlapping As Boolean) As Integer()
+    Private Shared Function DrawLabels(ByVal Type As ShapeTypeEnum, ByVal Shapes()() As Double, ByVal Symbol As BaseSymbol, ByVal AllowOverlapping As Boolean, Optional ByVal Names() As String = Nothing, Optional ByVal AllowDuplicate As Boolean = True) As Integer()
         Dim Labels As New Threshold()
         Labels.SymbolRenderers.Add(New SymbolRenderer(Symbol))
         Labels.LabelRenderers.Add(New LabelRenderer("NAME", MaskedText()))
         Labels.DefaultLabeler.AllowOverlapping = AllowOverlapping
-        Dim Layer As New Layer(ShapeFileWriter.Write(Type, Shapes, {"AAAAAA", "BBBBBB", "CCCCCC"}))
+        Labels.DefaultLabeler.AllowDuplicate = AllowDuplicate
+        Dim Layer As New Layer(ShapeFileWriter.Write(Type, Shapes, If(Names, {"AAAAAA", "BBBBBB", "CCCCCC"})))
         Layer.Thresholds.Add(Labels)
         Dim Engine As New MapEngine()
         Engine.Layers.Add(Layer)
@@ -81,6 +82,34 @@ Public Class LabelAndQueryTests
         Assert.InRange(Apart(0), 100, Overlapping(0) - 20)
         ' The text is drawn over its mask.
         Assert.True(Apart(1) > 0)
+    End Sub
+
+    <Theory>
+    <InlineData(ShapeTypeEnum.Point)>
+    <InlineData(ShapeTypeEnum.PolyLine)>
+    <InlineData(ShapeTypeEnum.Polygon)>
+    Public Sub DuplicateLabelsAreLeftOutAndBlockNothing(ByVal Type As ShapeTypeEnum)
+        ' With duplicates off, the second AAAAAA is left out, and BBBBBB, which would overlap it,
+        ' is drawn: the map looks as if the second feature had no label.
+        Dim Shapes()() As Double
+        Dim Symbol As BaseSymbol
+        Select Case Type
+            Case ShapeTypeEnum.Point
+                Shapes = {New Double() {50, 150}, New Double() {50, 300}, New Double() {50, 294}}
+                Symbol = New PointSymbol(PointStyleEnum.Circle, New SolidBrushX(Color.Gray), 6)
+            Case ShapeTypeEnum.PolyLine
+                Shapes = {New Double() {20, 150, 180, 150}, New Double() {20, 300, 180, 300}, New Double() {20, 294, 180, 294}}
+                Symbol = New LineSymbol(New PenX(Color.Gray, 1))
+            Case Else
+                Shapes = {New Double() {40, 150, 40, 160, 60, 160, 60, 150, 40, 150}, New Double() {40, 296, 40, 306, 60, 306, 60, 296, 40, 296},
+                          New Double() {40, 290, 40, 300, 60, 300, 60, 290, 40, 290}}
+                Symbol = New AreaSymbol(New PenX(Color.Gray, 1))
+        End Select
+        For Each AllowOverlapping As Boolean In {False, True}
+            Dim Expected() As Integer = DrawLabels(Type, {Shapes(0), Shapes(2)}, Symbol, AllowOverlapping, {"AAAAAA", "BBBBBB"}, False)
+            Assert.True(Expected(0) > 100)
+            Assert.Equal(Expected, DrawLabels(Type, Shapes, Symbol, AllowOverlapping, {"AAAAAA", "AAAAAA", "BBBBBB"}, False))
+        Next
     End Sub
 
     <Fact>
