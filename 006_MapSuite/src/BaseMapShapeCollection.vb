@@ -1,7 +1,7 @@
 ''' <summary>
 ''' Ordered list of map shapes plus a Hashtable from text key to shape. Every add and insert
-''' writes the list first, so a duplicate or Nothing key makes Hashtable.Add throw after the
-''' shape is already in the list.
+''' writes the key first, so a duplicate or Nothing key makes Hashtable.Add throw before the
+''' shape is in the list.
 ''' </summary>
 Public Class BaseMapShapeCollection
     Inherits System.Collections.CollectionBase
@@ -25,24 +25,25 @@ Public Class BaseMapShapeCollection
     ''' Stores the shape under its own Key property.
     ''' </summary>
     Public Sub Add(ByVal BaseMapShape As BaseMapShape)
-        MyBase.List.Add(BaseMapShape)
         mKeys.Add(BaseMapShape.Key, BaseMapShape)
+        MyBase.List.Add(BaseMapShape)
     End Sub
 
     Public Sub Add(ByVal Key As String, ByVal BaseMapShape As BaseMapShape)
-        MyBase.List.Add(BaseMapShape)
         mKeys.Add(Key, BaseMapShape)
+        MyBase.List.Add(BaseMapShape)
     End Sub
 
     ''' <summary>
-    ''' List.RemoveAt also runs onRemove, which updates the key table before the checks below.
+    ''' List.RemoveAt also runs onRemove, which updates the key table, so the checks below run
+    ''' only when no entry matched.
     ''' </summary>
     Public Shadows Sub Remove(ByVal BaseMapShape As BaseMapShape)
         Dim count As Integer
         For count = 0 To MyBase.List.Count - 1
             If CType(MyBase.List.Item(count), BaseMapShape).Equals(BaseMapShape) Then
                 MyBase.List.RemoveAt(count)
-                Exit For
+                Exit Sub
             End If
         Next
         If mKeys.ContainsValue(BaseMapShape.Key) Then
@@ -74,14 +75,13 @@ Public Class BaseMapShapeCollection
     End Sub
 
     ''' <summary>
-    ''' The key must exist. An unknown key passes Nothing on to Remove, which throws when it
-    ''' reads its Key.
+    ''' An unknown key removes nothing.
     ''' </summary>
     Public Shadows Sub Remove(ByVal Key As String)
         Dim BaseMapShape As BaseMapShape
         BaseMapShape = CType(mKeys.Item(Key), BaseMapShape)
         mKeys.Remove(Key)
-        Me.Remove(BaseMapShape)
+        If BaseMapShape IsNot Nothing Then Me.Remove(BaseMapShape)
     End Sub
 
     Default Public Overloads ReadOnly Property Item(ByVal index As Integer) As BaseMapShape
@@ -114,8 +114,8 @@ Public Class BaseMapShapeCollection
     Public Sub InsertBefore(ByVal BeforeBaseMapShape As BaseMapShape, ByVal BaseMapShape As BaseMapShape)
         For count As Integer = 0 To MyBase.List.Count - 1
             If MyBase.List.Item(count) Is BeforeBaseMapShape Then
-                MyBase.List.Insert(count, BaseMapShape)
                 mKeys.Add(BaseMapShape.Key, BaseMapShape)
+                MyBase.List.Insert(count, BaseMapShape)
                 Exit For
             End If
         Next
@@ -124,8 +124,8 @@ Public Class BaseMapShapeCollection
     Public Sub InsertBefore(ByVal BeforeBaseMapShape As BaseMapShape, ByVal Key As String, ByVal BaseMapShape As BaseMapShape)
         For count As Integer = 0 To MyBase.List.Count - 1
             If MyBase.List.Item(count) Is BeforeBaseMapShape Then
-                MyBase.List.Insert(count, BaseMapShape)
                 mKeys.Add(Key, BaseMapShape)
+                MyBase.List.Insert(count, BaseMapShape)
                 Exit For
             End If
         Next
@@ -140,8 +140,8 @@ Public Class BaseMapShapeCollection
         BeforeBaseMapShape = CType(mKeys.Item(BeforeKey), BaseMapShape)
         For count As Integer = 0 To MyBase.List.Count - 1
             If MyBase.List.Item(count) Is BeforeBaseMapShape Then
-                MyBase.List.Insert(count, BaseMapShape)
                 mKeys.Add(BaseMapShape.Key, BaseMapShape)
+                MyBase.List.Insert(count, BaseMapShape)
                 Exit For
             End If
         Next
@@ -152,8 +152,8 @@ Public Class BaseMapShapeCollection
         BeforeBaseMapShape = CType(mKeys.Item(BeforeKey), BaseMapShape)
         For count As Integer = 0 To MyBase.List.Count - 1
             If MyBase.List.Item(count) Is BeforeBaseMapShape Then
-                MyBase.List.Insert(count, BaseMapShape)
                 mKeys.Add(Key, BaseMapShape)
+                MyBase.List.Insert(count, BaseMapShape)
                 Exit For
             End If
         Next
@@ -165,8 +165,8 @@ Public Class BaseMapShapeCollection
     Public Sub InsertAfter(ByVal AfterBaseMapShape As BaseMapShape, ByVal BaseMapShape As BaseMapShape)
         For count As Integer = 0 To MyBase.List.Count - 1
             If MyBase.List.Item(count) Is AfterBaseMapShape Then
-                MyBase.List.Insert(count + 1, BaseMapShape)
                 mKeys.Add(BaseMapShape.Key, BaseMapShape)
+                MyBase.List.Insert(count + 1, BaseMapShape)
                 Exit For
             End If
         Next
@@ -175,8 +175,8 @@ Public Class BaseMapShapeCollection
     Public Sub InsertAfter(ByVal AfterBaseMapShape As BaseMapShape, ByVal Key As String, ByVal BaseMapShape As BaseMapShape)
         For count As Integer = 0 To MyBase.List.Count - 1
             If MyBase.List.Item(count) Is AfterBaseMapShape Then
-                MyBase.List.Insert(count + 1, BaseMapShape)
                 mKeys.Add(Key, BaseMapShape)
+                MyBase.List.Insert(count + 1, BaseMapShape)
                 Exit For
             End If
         Next
@@ -187,8 +187,8 @@ Public Class BaseMapShapeCollection
         AfterBaseMapShape = CType(mKeys.Item(AfterKey), BaseMapShape)
         For count As Integer = 0 To MyBase.List.Count - 1
             If MyBase.List.Item(count) Is AfterBaseMapShape Then
-                MyBase.List.Insert(count + 1, BaseMapShape)
                 mKeys.Add(BaseMapShape.Key, BaseMapShape)
+                MyBase.List.Insert(count + 1, BaseMapShape)
                 Exit For
             End If
         Next
@@ -199,8 +199,8 @@ Public Class BaseMapShapeCollection
         AfterBaseMapShape = CType(mKeys.Item(AfterKey), BaseMapShape)
         For count As Integer = 0 To MyBase.List.Count - 1
             If MyBase.List.Item(count) Is AfterBaseMapShape Then
-                MyBase.List.Insert(count + 1, BaseMapShape)
                 mKeys.Add(Key, BaseMapShape)
+                MyBase.List.Insert(count + 1, BaseMapShape)
                 Exit For
             End If
         Next

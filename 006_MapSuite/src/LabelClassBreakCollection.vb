@@ -33,15 +33,15 @@ Public Class LabelClassBreakCollection
 	End Function
 
 	Public Overloads Sub Add(ByVal LabelClassBreak As LabelClassBreakRenderer.ClassBreak)
-		' The break is put in the list before the key is mapped. A duplicate or Nothing key makes
-		' Hashtable.Add throw, leaving the break in the list with no map entry.
-		List.Add(LabelClassBreak)
+		' The key is mapped before the break is put in the list, so a duplicate or Nothing key
+		' makes Hashtable.Add throw with neither store changed.
 		mKeys.Add(LabelClassBreak.Key, LabelClassBreak)
+		List.Add(LabelClassBreak)
 	End Sub
 
 	Public Overloads Sub Add(ByVal Key As String, ByVal LabelClassBreak As LabelClassBreakRenderer.ClassBreak)
-		List.Add(LabelClassBreak)
 		mKeys.Add(Key, LabelClassBreak)
+		List.Add(LabelClassBreak)
 	End Sub
 
 	Public Overloads Sub Remove(ByVal LabelClassBreak As LabelClassBreakRenderer.ClassBreak)
@@ -50,7 +50,7 @@ Public Class LabelClassBreakCollection
 			If CType(List.Item(I), LabelClassBreakRenderer.ClassBreak).Equals(LabelClassBreak) Then
 				' RemoveAt raises OnRemove, which already drops a map entry holding this break.
 				List.RemoveAt(I)
-				Exit For
+				Exit Sub
 			End If
 		Next
 
@@ -88,11 +88,10 @@ Public Class LabelClassBreakCollection
 
 	Public Overloads Sub Remove(ByVal Key As String)
 		Dim ClassBreak As LabelClassBreakRenderer.ClassBreak
-		' Key must be present. An unknown key yields Nothing, and Remove then throws when it reads
-		' Key.
+		' An unknown key yields Nothing, and then nothing is removed.
 		ClassBreak = CType(mKeys.Item(Key), LabelClassBreakRenderer.ClassBreak)
 		mKeys.Remove(Key)
-		Remove(ClassBreak)
+		If ClassBreak IsNot Nothing Then Remove(ClassBreak)
 	End Sub
 
 	Public Overloads Sub InsertBefore(ByVal BeforeLabelClassBreak As LabelClassBreakRenderer.ClassBreak, ByVal LabelClassBreak As LabelClassBreakRenderer.ClassBreak)
@@ -101,10 +100,9 @@ Public Class LabelClassBreakCollection
 			' The anchor is matched by reference, unlike Remove, which uses Equals. If the anchor
 			' is not found, nothing is inserted and no key is mapped.
 			If List.Item(I) Is BeforeLabelClassBreak Then
-				List.Insert(I, LabelClassBreak)
-				' The insert happens before the map add, so a duplicate key throws with the break
-				' already in the list.
+				' The map add comes first, so a duplicate key throws before the break is listed.
 				mKeys.Add(LabelClassBreak.Key, LabelClassBreak)
+				List.Insert(I, LabelClassBreak)
 				Exit For
 			End If
 		Next
@@ -113,8 +111,8 @@ Public Class LabelClassBreakCollection
 		Dim I As Integer
 		For I = 0 To List.Count - 1
 			If List.Item(I) Is BeforeLabelClassBreak Then
-				List.Insert(I, LabelClassBreak)
 				mKeys.Add(Key, LabelClassBreak)
+				List.Insert(I, LabelClassBreak)
 				Exit For
 			End If
 		Next
@@ -127,8 +125,8 @@ Public Class LabelClassBreakCollection
 		Dim I As Integer
 		For I = 0 To List.Count - 1
 			If List.Item(I) Is BeforeLabelClassBreak Then
-				List.Insert(I, LabelClassBreak)
 				mKeys.Add(LabelClassBreak.Key, LabelClassBreak)
+				List.Insert(I, LabelClassBreak)
 				Exit For
 			End If
 		Next
@@ -139,8 +137,8 @@ Public Class LabelClassBreakCollection
 		Dim I As Integer
 		For I = 0 To List.Count - 1
 			If List.Item(I) Is BeforeLabelClassBreak Then
-				List.Insert(I, LabelClassBreak)
 				mKeys.Add(Key, LabelClassBreak)
+				List.Insert(I, LabelClassBreak)
 				Exit For
 			End If
 		Next
@@ -151,8 +149,8 @@ Public Class LabelClassBreakCollection
 			If List.Item(I) Is AfterLabelClassBreak Then
 				' When the anchor is last, I + 1 equals Count and the break is appended at the
 				' end.
-				List.Insert(I + 1, LabelClassBreak)
 				mKeys.Add(LabelClassBreak.Key, LabelClassBreak)
+				List.Insert(I + 1, LabelClassBreak)
 				Exit For
 			End If
 		Next
@@ -161,8 +159,8 @@ Public Class LabelClassBreakCollection
 		Dim I As Integer
 		For I = 0 To List.Count - 1
 			If List.Item(I) Is AfterLabelClassBreak Then
-				List.Insert(I + 1, LabelClassBreak)
 				mKeys.Add(Key, LabelClassBreak)
+				List.Insert(I + 1, LabelClassBreak)
 				Exit For
 			End If
 		Next
@@ -174,8 +172,8 @@ Public Class LabelClassBreakCollection
 		Dim I As Integer
 		For I = 0 To List.Count - 1
 			If List.Item(I) Is AfterLabelClassBreak Then
-				List.Insert(I + 1, LabelClassBreak)
 				mKeys.Add(LabelClassBreak.Key, LabelClassBreak)
+				List.Insert(I + 1, LabelClassBreak)
 				Exit For
 			End If
 		Next
@@ -186,8 +184,8 @@ Public Class LabelClassBreakCollection
 		Dim I As Integer
 		For I = 0 To List.Count - 1
 			If List.Item(I) Is AfterLabelClassBreak Then
-				List.Insert(I + 1, LabelClassBreak)
 				mKeys.Add(Key, LabelClassBreak)
+				List.Insert(I + 1, LabelClassBreak)
 				Exit For
 			End If
 		Next

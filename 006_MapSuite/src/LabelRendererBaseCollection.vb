@@ -7,14 +7,14 @@ Public Class LabelRendererBaseCollection
     Private mKeys As New System.Collections.Hashtable
 
     Public Sub Add(ByVal LabelRendererBase As LabelRendererBase)
-        Me.List.Add(LabelRendererBase)
-        ' A null or repeated key throws only after the renderer has been appended to the list.
+        ' A null or repeated key throws before the renderer is appended to the list.
         mKeys.Add(LabelRendererBase.Key, LabelRendererBase)
+        Me.List.Add(LabelRendererBase)
     End Sub
 
     Public Sub Add(ByVal Key As String, ByVal LabelRendererBase As LabelRendererBase)
-        Me.List.Add(LabelRendererBase)
         mKeys.Add(Key, LabelRendererBase)
+        Me.List.Add(LabelRendererBase)
     End Sub
 
     Public Sub Remove(ByVal LabelRendererBase As LabelRendererBase)
@@ -23,7 +23,7 @@ Public Class LabelRendererBaseCollection
                 ' Goes through OnRemove, which drops the key mapping before the item leaves the
                 ' list.
                 Me.List.RemoveAt(i)
-                Exit For
+                Exit Sub
             End If
         Next
         If mKeys.ContainsValue(LabelRendererBase.Key) = True Then
@@ -52,11 +52,10 @@ Public Class LabelRendererBaseCollection
     End Sub
 
     Public Sub Remove(ByVal Key As String)
-        ' With an unknown key, value is Nothing and the following Remove throws, so the key must
-        ' exist.
+        ' With an unknown key, value is Nothing and nothing is removed.
         Dim value As LabelRendererBase = CType(mKeys.Item(Key), LabelRendererBase)
         mKeys.Remove(Key)
-        Me.Remove(CType(value, LabelRendererBase))
+        If value IsNot Nothing Then Me.Remove(CType(value, LabelRendererBase))
     End Sub
 
     Default Public ReadOnly Property Item(ByVal index As Integer) As LabelRendererBase
@@ -84,8 +83,8 @@ Public Class LabelRendererBaseCollection
         For i As Integer = 0 To Me.List.Count - 1
             ' Identity match with Is; a missing anchor means no insertion and no new key.
             If Me.List.Item(i) Is BeforeLabelRendererBase Then
-                Me.List.Insert(i, LabelRendererBase)
                 mKeys.Add(LabelRendererBase.Key, LabelRendererBase)
+                Me.List.Insert(i, LabelRendererBase)
                 Exit For
             End If
         Next
@@ -94,8 +93,8 @@ Public Class LabelRendererBaseCollection
     Public Sub InsertBefore(ByVal BeforeLabelRendererBase As LabelRendererBase, ByVal Key As String, ByVal LabelRendererBase As LabelRendererBase)
         For i As Integer = 0 To Me.List.Count - 1
             If Me.List.Item(i) Is BeforeLabelRendererBase Then
-                Me.List.Insert(i, LabelRendererBase)
                 mKeys.Add(Key, LabelRendererBase)
+                Me.List.Insert(i, LabelRendererBase)
                 Exit For
             End If
         Next
@@ -107,8 +106,8 @@ Public Class LabelRendererBaseCollection
         Dim Value As LabelRendererBase = CType(mKeys.Item(BeforeKey), LabelRendererBase)
         For i As Integer = 0 To Me.List.Count - 1
             If Me.List.Item(i) Is Value Then
-                Me.List.Insert(i, LabelRendererBase)
                 mKeys.Add(LabelRendererBase.Key, LabelRendererBase)
+                Me.List.Insert(i, LabelRendererBase)
                 Exit For
             End If
         Next
@@ -118,8 +117,8 @@ Public Class LabelRendererBaseCollection
         Dim Value As LabelRendererBase = CType(mKeys.Item(BeforeKey), LabelRendererBase)
         For i As Integer = 0 To Me.List.Count - 1
             If Me.List.Item(i) Is Value Then
-                Me.List.Insert(i, LabelRendererBase)
                 mKeys.Add(Key, LabelRendererBase)
+                Me.List.Insert(i, LabelRendererBase)
                 Exit For
             End If
         Next
@@ -130,8 +129,8 @@ Public Class LabelRendererBaseCollection
             If Me.List.Item(i) Is AfterLabelRendererBase Then
                 ' Inserting at Count appends, so an anchor in the last slot puts the new renderer
                 ' at the end.
-                Me.List.Insert(i + 1, LabelRendererBase)
                 mKeys.Add(LabelRendererBase.Key, LabelRendererBase)
+                Me.List.Insert(i + 1, LabelRendererBase)
                 Exit For
             End If
         Next
@@ -140,8 +139,8 @@ Public Class LabelRendererBaseCollection
     Public Sub InsertAfter(ByVal AfterLabelRendererBase As LabelRendererBase, ByVal Key As String, ByVal LabelRendererBase As LabelRendererBase)
         For i As Integer = 0 To Me.List.Count - 1
             If Me.List.Item(i) Is AfterLabelRendererBase Then
-                Me.List.Insert(i + 1, LabelRendererBase)
                 mKeys.Add(Key, LabelRendererBase)
+                Me.List.Insert(i + 1, LabelRendererBase)
                 Exit For
             End If
         Next
@@ -151,8 +150,8 @@ Public Class LabelRendererBaseCollection
         Dim Value As LabelRendererBase = CType(mKeys.Item(AfterKey), LabelRendererBase)
         For i As Integer = 0 To Me.List.Count - 1
             If Me.List.Item(i) Is Value Then
-                Me.List.Insert(i + 1, LabelRendererBase)
                 mKeys.Add(LabelRendererBase.Key, LabelRendererBase)
+                Me.List.Insert(i + 1, LabelRendererBase)
                 Exit For
             End If
         Next
@@ -162,8 +161,8 @@ Public Class LabelRendererBaseCollection
         Dim Value As LabelRendererBase = CType(mKeys.Item(AfterKey), LabelRendererBase)
         For i As Integer = 0 To Me.List.Count - 1
             If Me.List.Item(i) Is Value Then
-                Me.List.Insert(i + 1, LabelRendererBase)
                 mKeys.Add(Key, LabelRendererBase)
+                Me.List.Insert(i + 1, LabelRendererBase)
                 Exit For
             End If
         Next
