@@ -34,4 +34,39 @@ Public Class MapEngineTests
         Assert.NotEqual(Color.Blue.ToArgb(), CentreAfterDraw(Engine, 1700))
     End Sub
 
+    ''' <summary>
+    ''' Layers are keyed by shape file name, and every test file is named layer.shp, so adding a
+    ''' second one is refused and leaves the engine with the first only.
+    ''' </summary>
+    <Fact>
+    Public Sub LayersStayInStepWhenAnAddIsRefusedOrAKeyIsUnknown()
+        Dim Engine As New MapEngine()
+        Engine.Layers.Add(New Layer(ShapeFileWriter.Write(ShapeTypeEnum.Point, {New Double() {0, 0}}, {"FH1"})))
+        Dim Second As New Layer(ShapeFileWriter.Write(ShapeTypeEnum.Point, {New Double() {5, 5}}, {"FH2"}))
+        Assert.ThrowsAny(Of ArgumentException)(Sub() Engine.Layers.Add(Second))
+        Assert.Equal(1, Engine.Layers.Count)
+        Engine.Layers.Remove("roads")
+        Engine.Layers.Remove("layer")
+        Assert.Equal(0, Engine.Layers.Count)
+    End Sub
+
+    ''' <summary>
+    ''' Inserting before a layer that is not on the map inserts nothing, so the map keeps the view
+    ''' it shows instead of zooming out to its only layer.
+    ''' </summary>
+    <Fact>
+    Public Sub InsertBeforeALayerNotOnTheMapKeepsTheView()
+        Dim Map As PocketPCEdition.Map = TestSupport.NewMap()
+        Map.Size = New Size(200, 200)
+        Map.MapUnit = MapLengthUnits.metres
+        Map.Layers.Add(New Layer(ShapeFileWriter.Write(ShapeTypeEnum.Point, {New Double() {0, 0}, New Double() {10, 10}}, {"FH1", "FH2"})))
+        Map.CurrentExtent = New RectangleR(-100, 100, 100, -100)
+        Dim Shown As RectangleR = Map.CurrentExtent
+        Dim Streets As New Layer(ShapeFileWriter.Write(ShapeTypeEnum.Point, {New Double() {5, 5}}, {"FH3"}))
+        Map.Layers.InsertBefore(Streets, New Layer(ShapeFileWriter.Write(ShapeTypeEnum.Point, {New Double() {6, 6}}, {"FH4"})))
+        Assert.Equal(1, Map.Layers.Count)
+        Assert.Equal(Shown.UpperLeftPoint.X, Map.CurrentExtent.UpperLeftPoint.X)
+        Assert.Equal(Shown.LowerRightPoint.Y, Map.CurrentExtent.LowerRightPoint.Y)
+    End Sub
+
 End Class
