@@ -166,8 +166,8 @@ Public Class MapEngine
                 If mGenerateMetaFiles = True Then 'This just means we are going to do the per shape meta file draw..
                 Else 'This is just the normal Map Draw
                     ' The layer draws against the canvas-adjusted mCurrentExtent, not Extent. When
-                    ' Draw returns False the layer's map shapes are skipped and the start indices
-                    ' keep the values Draw left in them.
+                    ' Draw returns False the map stops here and returns this layer's index, with
+                    ' the start indices as Draw left them.
                     contineDrawing = mLayer.Draw(G, New StraightRectangle(New PointShape(mCurrentExtent.UpperLeftPoint), New PointShape(mCurrentExtent.LowerRightPoint)), CanvasWidth, CanvasHeight, MapUnit, StartRenderIndex, StartRecordIndex, MapRotation)
 
                     If contineDrawing = True Then
