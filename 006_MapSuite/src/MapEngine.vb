@@ -405,6 +405,17 @@ Public Class MapEngine
     End Sub
 
     ''' <summary>
+    ''' Disposes the text symbols fetched for the previous selected record, if any, before the
+    ''' next record's are fetched.
+    ''' </summary>
+    Private Shared Sub DisposeTextSymbols(ByVal TextSymbols() As TextSymbol)
+        If TextSymbols Is Nothing Then Return
+        For Each ts As TextSymbol In TextSymbols
+            ts.Dispose()
+        Next
+    End Sub
+
+    ''' <summary>
     ''' Record numbers are 1-based, hence the -1 on every lookup. symbolsArray, labelsArray and
     ''' pointArray stay parallel: slot k holds one record's symbols, text symbols and screen point.
     ''' When the layer has selected records and select text symbols, selected records fill the first
@@ -433,11 +444,7 @@ Public Class MapEngine
                 ' With no selected records it stays 0.
                 For labelIndex = 0 To SelectedRecords.Length - 1
                     symbolsArray(labelIndex) = Layer.GetSymbolsArrayBasedOnRenderers(CurrentThreshold.SymbolRenderers, SelectedRecords(labelIndex) - 1)
-                    If tls Is Nothing = False Then
-                        For Each prevTs As TextSymbol In tls
-                            prevTs.Dispose()
-                        Next
-                    End If
+                    DisposeTextSymbols(tls)
                     tls = Layer.GetTextSymbolsBasedOnRenderers(CurrentThreshold.LabelRenderers, SelectedRecords(labelIndex) - 1)
                     labelsArray(labelIndex) = Layer.GetSelecTextSymbols(If(tls.Length > 0, tls(0).Text, ""))
                     pointArray(labelIndex) = Layer.ShapeFileFunctions.QueryPointByRecordNumber(SelectedRecords(labelIndex) - 1).ToScreenPointF(mCurrentExtent, mMapWidth, mMapHeight)
@@ -500,11 +507,7 @@ Public Class MapEngine
             If SelectedRecords Is Nothing = False Then
                 For labelIndex = 0 To SelectedRecords.Length - 1
                     symbolsArray(labelIndex) = Layer.GetSymbolsArrayBasedOnRenderers(CurrentThreshold.SymbolRenderers, SelectedRecords(labelIndex) - 1)
-                    If tls Is Nothing = False Then
-                        For Each prevTs As TextSymbol In tls
-                            prevTs.Dispose()
-                        Next
-                    End If
+                    DisposeTextSymbols(tls)
                     tls = Layer.GetTextSymbolsBasedOnRenderers(CurrentThreshold.LabelRenderers, SelectedRecords(labelIndex) - 1)
                     labelsArray(labelIndex) = Layer.GetSelecTextSymbols(If(tls.Length > 0, tls(0).Text, ""))
                     pointArray(labelIndex) = Layer.ShapeFileFunctions.QueryMultiPointTypeByRecordNumber(SelectedRecords(labelIndex) - 1).ToScreenMultiPointF(mCurrentExtent, mMapWidth, mMapHeight)
@@ -571,11 +574,7 @@ Public Class MapEngine
                 For labelindex = 0 To SelectedRecords.Length - 1
                     symbolsArray(labelindex) = Layer.GetSymbolsArrayBasedOnRenderers(CurrentThreshold.SymbolRenderers, SelectedRecords(labelindex) - 1)
 
-                    If tls Is Nothing = False Then
-                        For Each prevTs As TextSymbol In tls
-                            prevTs.Dispose()
-                        Next
-                    End If
+                    DisposeTextSymbols(tls)
                     tls = Layer.GetTextSymbolsBasedOnRenderers(CurrentThreshold.LabelRenderers, SelectedRecords(labelindex) - 1)
                     If tls.GetLength(0) > 0 Then
                         labelsArray(labelindex) = Layer.GetSelecTextSymbols(tls(0).Text)
@@ -670,11 +669,7 @@ Public Class MapEngine
                 If SelectedRecords Is Nothing = False Then
                     For labelIndex = 0 To SelectedRecords.Length - 1
                         symbolsArray(labelIndex) = Layer.GetSymbolsArrayBasedOnRenderers(CurrentThreshold.SymbolRenderers, SelectedRecords(labelIndex) - 1)
-                        If tls Is Nothing = False Then
-                            For Each prevTs As TextSymbol In tls
-                                prevTs.Dispose()
-                            Next
-                        End If
+                        DisposeTextSymbols(tls)
                         tls = Layer.GetTextSymbolsBasedOnRenderers(CurrentThreshold.LabelRenderers, SelectedRecords(labelIndex) - 1)
                         labelsArray(labelIndex) = Layer.GetSelecTextSymbols(If(tls.Length > 0, tls(0).Text, ""))
                         polygonArray(labelIndex) = Layer.ShapeFileFunctions.QueryPolyTypeByRecordNumber(SelectedRecords(labelIndex) - 1).ToScreenPolygonF(mCurrentExtent, mMapWidth, mMapHeight)
@@ -727,11 +722,7 @@ Public Class MapEngine
                             ReDim Preserve polygonArray(symbolcount)
 
                             symbolsArray(symbolcount) = Layer.GetSymbolsArrayBasedOnRenderers(CurrentThreshold.SymbolRenderers, SelectedRecords(i) - 1)
-                            If tls Is Nothing = False Then
-                                For Each prevTs As TextSymbol In tls
-                                    prevTs.Dispose()
-                                Next
-                            End If
+                            DisposeTextSymbols(tls)
                             tls = Layer.GetTextSymbolsBasedOnRenderers(CurrentThreshold.LabelRenderers, SelectedRecords(i) - 1)
                             labelsArray(symbolcount) = Layer.GetSelecTextSymbols(If(tls.Length > 0, tls(0).Text, ""))
                             polygonArray(symbolcount) = polygonArray2(i)
@@ -804,11 +795,7 @@ Public Class MapEngine
                             ReDim Preserve polygonArray(symbolcount)
 
                             symbolsArray(symbolcount) = Layer.GetSymbolsArrayBasedOnRenderers(CurrentThreshold.SymbolRenderers, SelectedRecords(i) - 1)
-                            If tls Is Nothing = False Then
-                                For Each prevTs As TextSymbol In tls
-                                    prevTs.Dispose()
-                                Next
-                            End If
+                            DisposeTextSymbols(tls)
                             tls = Layer.GetTextSymbolsBasedOnRenderers(CurrentThreshold.LabelRenderers, SelectedRecords(i) - 1)
                             labelsArray(symbolcount) = Layer.GetSelecTextSymbols(If(tls.Length > 0, tls(0).Text, ""))
                             polygonArray(symbolcount) = polygonArray2(i)
