@@ -916,12 +916,8 @@ Partial Public Class Ellipse
             If Double.IsNaN(NewX) OrElse Math.Abs(NewX) = 360 Then NewX = 0
             If Double.IsNaN(NewY) Then NewY = 0
 
-            If NewX <> 0 Or NewY <> 0 Then
-                NewPointShape = New PointShape(CurrentX + NewX, CurrentY + NewY)
-                NewEllipse.Center = NewPointShape
-            Else
-                NewEllipse.Center = New PointShape(CurrentX, CurrentY)
-            End If
+            NewPointShape = New PointShape(CurrentX + NewX, CurrentY + NewY)
+            NewEllipse.Center = NewPointShape
 
             ' Sizes are converted at the new centre because the longitude span for a given
             ' distance depends on latitude.

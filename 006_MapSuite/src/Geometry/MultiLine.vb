@@ -686,12 +686,8 @@ Namespace Geometry
                             If Double.IsNaN(LngDiff) OrElse Math.Abs(LngDiff) = 360 Then LngDiff = 0
                             If Double.IsNaN(LatDiff) Then LatDiff = 0
                             ' The first point of the line shape (center) is added even if it is the same as the origin
-                            If LngDiff <> 0 Or LatDiff <> 0 Then
-                                Dim PointShape1 As New PointShape(OX + LngDiff, OY + LatDiff)
-                                CurrentResultLine.Points.Add(PointShape1)
-                            Else
-                                CurrentResultLine.Points.Add(New PointShape(OX, OY))
-                            End If
+                            Dim PointShape1 As New PointShape(OX + LngDiff, OY + LatDiff)
+                            CurrentResultLine.Points.Add(PointShape1)
                         Else
                             Dim XDiff As Double = LineShape1.Points(I).X - LineShape1.Points(I - 1).X
                             Dim YDiff As Double = LineShape1.Points(I).Y - LineShape1.Points(I - 1).Y

@@ -796,10 +796,8 @@ Public Structure SimplePolygonF
         If Not SimplePolygonF.PointFs Is Nothing And Not Me.PointFs Is Nothing Then
             For PointInt1 = 0 To 3
                 IntersectCount = 0
-                If PointInt1 <= 3 Then
-                    StartPointF1 = PointFs(PointInt1)
-                    EndPointF1 = New PointF(Single.MaxValue, PointFs(PointInt1).Y)
-                End If
+                StartPointF1 = PointFs(PointInt1)
+                EndPointF1 = New PointF(Single.MaxValue, PointFs(PointInt1).Y)
                 For PointInt2 = 0 To 3
                     If PointInt2 < 3 Then
                         StartPointF2 = SimplePolygonF.PointFs(PointInt2)
