@@ -119,8 +119,7 @@ namespace CSSampleAppsPPC
         private void LoadWater()
         {
             MapSuite.Layer layer = new MapSuite.Layer(AppPath + STR_WATER, true);
-            // This layer's range is in feet, unlike the others, which use miles.
-            layer.ThresholdUnit = MapSuite.Geometry.ThresholdUnits.feet;
+            layer.ThresholdUnit = MapSuite.Geometry.ThresholdUnits.miles;
             layer.Key = "River";
             //threshold 1
             MapSuite.Threshold threshold = new MapSuite.Threshold(15.0, 0.0);
@@ -181,15 +180,20 @@ namespace CSSampleAppsPPC
             threshold1.SymbolRenderers.Add(GetSymbolRender(Color.Black, 4.0f));
             threshold1.SymbolRenderers.Add(GetSymbolRender(Color.FromArgb(196, 98, 0), 3.0f));
 
-            // From 0.5 to 0.25 miles: wider lines with "Hwyname" labels. Below 0.25 miles this
-            // layer has no range.
+            // From 0.5 to 0.25 miles: wider lines with "Hwyname" labels.
             MapSuite.Threshold threshold2 = new MapSuite.Threshold(0.5, 0.25);
             threshold2.LabelRenderers.Add(GetLabelRenderer("Hwyname", 9));
             threshold2.SymbolRenderers.Add(GetSymbolRender(Color.Black, 8.0f));
             threshold2.SymbolRenderers.Add(GetSymbolRender(Color.FromArgb(196, 98, 0), 7.0f));
+
+            // Below 0.25 miles: the same lines, labelled by the street layer.
+            MapSuite.Threshold threshold3 = new MapSuite.Threshold(0.25, 0.0);
+            threshold3.SymbolRenderers.Add(GetSymbolRender(Color.Black, 8.0f));
+            threshold3.SymbolRenderers.Add(GetSymbolRender(Color.FromArgb(196, 98, 0), 7.0f));
             //add zoom levels
             layer.Thresholds.Add(threshold1);
             layer.Thresholds.Add(threshold2);
+            layer.Thresholds.Add(threshold3);
             //add the layer
             map1.Layers.Add(layer);
         }

@@ -63,10 +63,13 @@ namespace CSSampleAppsPPC.Tests
             RectangleR full = map.CurrentExtent;
             // the start view is the water layer's extent, the city: its land and roads are drawn
             Assert.True(Sample.Count(Sample.Picture(map), Color.Silver) > 20);
+            Assert.True(Sample.Count(Sample.Picture(map), Color.LightBlue) > 20);
 
             // Zoom In is taken from the start and each time after, down to the street grid
             Sample.ZoomIn(form, 6);
             Assert.True(Sample.Count(Sample.Picture(map), Color.FromArgb(216, 171, 33)) > 20);
+            // major streets stay drawn at the street grid
+            Assert.True(Sample.Count(Sample.Picture(map), Color.FromArgb(196, 98, 0)) > 20);
             double narrow = map.CurrentExtent.Width;
             Sample.Tool(form, "Zoom Out");
             Assert.True(map.CurrentExtent.Width > narrow * 1.3);
