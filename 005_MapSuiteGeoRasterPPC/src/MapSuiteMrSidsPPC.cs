@@ -209,14 +209,16 @@ namespace MapSuiteGeoRasterPPC
             GC.SuppressFinalize(this);
         }
 
+        // A reader that is dropped without Dispose, as GeoImage does when it loads another file,
+        // is destroyed when it is collected.
+        ~MapSuiteMrSidsPPC()
+        {
+            Dispose(false);
+        }
+
         protected virtual void Dispose(bool disposing)
         {
-            // The native reader is destroyed only by an explicit Dispose call. Dispose(false) does
-            // nothing.
-            if (disposing)
-            {
-                SidsWrapper.SidsReaderDestroy(m_sids);
-            }
+            SidsWrapper.SidsReaderDestroy(m_sids);
         }
 
         #endregion
