@@ -261,10 +261,9 @@ Public Class ImageLayer
         mImageName = IO.Path.GetFileName(PathFileName).Substring(0, IO.Path.GetFileName(PathFileName).Length - 4)
         mPathFileName = PathFileName
 
-        ' These checks are case-sensitive, so an upper-case ".SID" is loaded as a plain
-        ' Bitmap. mSidImage must be set before ReadWFile, because the world-file fallback
-        ' depends on it.
-        If mPathFileName.EndsWith(".sid") Or mPathFileName.EndsWith(".ecw") Or mPathFileName.EndsWith(".jp2") Or mPathFileName.EndsWith(".jpeg2") Then
+        ' These checks ignore case, so ".SID" is a GeoImage too. mSidImage must be set before
+        ' ReadWFile, because the world-file fallback depends on it.
+        If mPathFileName.ToLower.EndsWith(".sid") Or mPathFileName.ToLower.EndsWith(".ecw") Or mPathFileName.ToLower.EndsWith(".jp2") Or mPathFileName.ToLower.EndsWith(".jpeg2") Then
             mSidImage = New GeoImage
             mSidImage.LoadFile(PathFileName)
             mImageType = ImageType.MrSid
@@ -853,8 +852,8 @@ Public Class ImageLayer
             OffsetY = Geometry.Conversion.ConvertMeasureUnits(mYOffset, mOffsetUnit, MapUnit)
 
         ElseIf MapUnit = MapLengthUnits.DecimalDegrees And mOffsetUnit <> MapLengthUnits.DecimalDegrees Then
-            Dim CenterY As Double = (mImageExtent.UpperLeftPoint.Y - mImageExtent.LowerRightPoint.Y) / 2
-            Dim CenterX As Double = (mImageExtent.LowerRightPoint.X - mImageExtent.UpperLeftPoint.X) / 2
+            Dim CenterY As Double = (mImageExtent.UpperLeftPoint.Y + mImageExtent.LowerRightPoint.Y) / 2
+            Dim CenterX As Double = (mImageExtent.LowerRightPoint.X + mImageExtent.UpperLeftPoint.X) / 2
             OffsetX = DecimalDegrees.GetLongitudeDifferenceFromDistance(mXOffset, mOffsetUnit, CenterY)
             OffsetY = DecimalDegrees.GetLatitudeDifferenceFromDistance(mYOffset, mOffsetUnit, CenterX)
 

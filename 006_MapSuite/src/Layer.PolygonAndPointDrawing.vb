@@ -358,8 +358,11 @@ Partial Public Class Layer
         bottom = PolygonF.Extent.Y + PolygonF.Extent.Height
         ' Rejection sampling: a point is drawn in the extent box and kept only if it lies
         ' inside the polygon, so this loops until Count dots land inside. An area the inside
-        ' test never accepts never ends the loop. A Count of zero or less draws nothing.
-        While index < Count
+        ' test never accepts ends the loop after a thousand samples per dot. A Count of zero or
+        ' less draws nothing.
+        Dim Samples As Long
+        While index < Count AndAlso Samples < 1000L * Count
+            Samples += 1
             ' The upper bound of Next is exclusive, and the added fraction spreads dots within
             ' each pixel. With left 10.3 and right 14.2 the integer part is 10 to 14 and the
             ' result lies in [10, 15). Samples outside the polygon are rejected by the inside

@@ -412,9 +412,9 @@ Label4:
                     TempRecordNumbers(0) = ShapeRecordNumbers(i)
                     TempShape = GetShapesPolygonForSpatialQuery(TempRecordNumbers)
                     For Each polyline As LineShape In SearchingMultiLine.Lines
-                        ' A record counts as soon as any one line lies inside it or crosses
-                        ' it. GoTo skips the rest of the lines.
-                        If TempShape(0).Contains(polyline) OrElse polyline.Intersects(TempShape(0)) Then
+                        ' A record counts as soon as any one line lies inside it. GoTo skips the
+                        ' rest of the lines.
+                        If TempShape(0).Contains(polyline) Then
                             IsInLine = True
                             GoTo Label
                         Else

@@ -738,7 +738,7 @@ Partial Public Class Layer
 					' Assigning Nothing disposes the shape file through the property setter.
 					ShapeFileFunctions = Nothing
 					If mDBF IsNot Nothing Then
-						DBF.Close()
+						mDBF.Close()
 						mDBF = Nothing
 					End If
 					Dim I As Integer

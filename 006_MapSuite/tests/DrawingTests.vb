@@ -78,6 +78,28 @@ Public Class DrawingTests
     End Sub
 
     <Fact>
+    Public Sub DotDensityScattersDotsAndEndsOnAPolygonWithNoArea()
+        ' Twenty dots each: the square gets them, the second polygon is a flat line none can land in.
+        Dim Layer As New Layer(ShapeFileWriter.Write(ShapeTypeEnum.Polygon, {New Double() {40, 300, 100, 300, 100, 240, 40, 240, 40, 300}, New Double() {120, 300, 180, 300, 150, 300, 120, 300}}, {"20", "20"}))
+        Layer.Thresholds.Add(New Threshold())
+        Layer.Thresholds(0).SymbolRenderers.Add(New DotDensityRenderer("NAME", New PointSymbol(PointStyleEnum.Square, New SolidBrushX(Color.Lime), 2), 1))
+        Dim Engine As New MapEngine()
+        Engine.Layers.Add("Dots", Layer)
+        Using G As New GraphicsX(200, 400)
+            Dim Drawing As Threading.Tasks.Task = Threading.Tasks.Task.Run(Sub() Engine.GetMap(G, New RectangleR(0, 400, 200, 0), 200, 400, MapLengthUnits.metres))
+            Assert.True(Drawing.Wait(30000), "The draw did not end.")
+            Dim Image As Bitmap = G.ToBitmapX().ToBitmap()
+            Dim Dots As Integer
+            For X As Integer = 40 To 100
+                For Y As Integer = 100 To 160
+                    If Image.GetPixel(X, Y).ToArgb() = Color.Lime.ToArgb() Then Dots += 1
+                Next
+            Next
+            Assert.True(Dots > 20)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub MapDrawsScaleBarAndShowsItsDrawingAgain()
         Dim Map As PocketPCEdition.Map = TestSupport.NewMap()
         Map.Size = New Size(200, 400)

@@ -84,6 +84,28 @@ Public Class GeometryTests
         Dim Circle As Ellipse = New Ellipse(FromPoint, 1000, 1000).Register(FromPoint, ToPoint, MapLengthUnits.metres, MapLengthUnits.DecimalDegrees)
         Assert.Equal(New Double() {10, 20}, New Double() {Circle.Center.X, Circle.Center.Y})
         Assert.Equal(0.01912, Circle.Width, 5)
+        ' A repeated vertex stays on the vertex before it, and the ring goes on from there.
+        Dim Corners As New Points()
+        For Each Y As Double In {0, 1000, 1000}
+            Corners.Add(New PointShape(0, Y))
+        Next
+        Corners.Add(New PointShape(1000, 1000))
+        Dim Field As New Polygon()
+        Field.Parts.Add(New MultiPoint(Corners))
+        Dim Ring As Points = Field.Register(New PointShape(0, 0), ToPoint, MapLengthUnits.metres, MapLengthUnits.DecimalDegrees).Parts(0).Points
+        Assert.Equal(New Double() {Ring(1).X, Ring(1).Y}, New Double() {Ring(2).X, Ring(2).Y})
+        Assert.Equal(New Double() {10.00956, Ring(1).Y}, New Double() {Math.Round(Ring(3).X, 5), Ring(3).Y})
+    End Sub
+
+    <Fact>
+    Public Sub EnvelopeAndCenterAtKeepEachRectanglesCorners()
+        Dim Field As Polygon = Square(1000)
+        Dim Before As StraightRectangle = Field.Envelope
+        Field.Translate(1, 1, MapLengthUnits.metres, MapLengthUnits.kilometres)
+        Assert.Equal(1000, Field.Envelope.UpperLeftPoint.X, 6)
+        Assert.Equal(0, Before.UpperLeftPoint.X)
+        Before.CenterAt(New PointShape(5000, 5000))
+        Assert.Equal(New Double() {4500, 5500, 5500, 4500}, New Double() {Before.UpperLeftPoint.X, Before.UpperLeftPoint.Y, Before.LowerRightPoint.X, Before.LowerRightPoint.Y})
     End Sub
 
     <Fact>

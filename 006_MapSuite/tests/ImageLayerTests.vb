@@ -22,7 +22,7 @@ Public Class ImageLayerTests
                 G.Clear(Color.Blue)
                 G.FillRectangle(Brushes.Red, 0, 0, Width \ 2, Height)
             End Using
-            If Extension = ".sid" Then
+            If Extension.ToLower() = ".sid" Then
                 Using Sid As FileStream = File.Create(FileName)
                     Dim Header() As Byte = System.Text.Encoding.ASCII.GetBytes("P6" & vbLf & Width & " " & Height & vbLf & "255" & vbLf)
                     Sid.Write(Header, 0, Header.Length)
@@ -92,11 +92,33 @@ Public Class ImageLayerTests
     End Sub
 
     <Fact>
-    Public Sub SidRasterIsDrawnAtItsPlaceAtTheViewScale()
+    Public Sub DegreeRasterMovesByAnOffsetInKilometresAtItsLatitude()
+        ' 0.01-degree pixels over x 10..10.2, y 60..60.1. At latitude 60.05, 10 km east is 0.18
+        ' degrees, so in a view of 0.002 degrees a pixel from (10, 60.25) red spans canvas x 90..140
+        ' and blue x 140..190.
+        Dim FileName As String = WriteRaster(".png", 20, 10, ".pngw")
+        File.WriteAllLines(Path.ChangeExtension(FileName, ".pngw"), New String() {"0.01", "0", "0", "-0.01", "10.005", "60.095"})
+        Dim Raster As New ImageLayer(FileName)
+        Raster.XOffset = 10
+        Raster.OffsetUnit = MapLengthUnits.kilometres
+        Dim Engine As New MapEngine()
+        Engine.ImageLayers.Add(Raster)
+        Using G As New GraphicsX(200, 200)
+            Engine.GetMap(G, New RectangleR(10, 60.25, 10.4, 59.85), 200, 200, MapLengthUnits.DecimalDegrees)
+            Dim Drawn As Bitmap = G.ToBitmapX().ToBitmap()
+            Assert.Equal(Color.Red.ToArgb(), Drawn.GetPixel(125, 100).ToArgb())
+            Assert.Equal(Color.Blue.ToArgb(), Drawn.GetPixel(165, 100).ToArgb())
+        End Using
+    End Sub
+
+    <Theory>
+    <InlineData(".sid")>
+    <InlineData(".SID")>
+    Public Sub SidRasterIsDrawnAtItsPlaceAtTheViewScale(ByVal Extension As String)
         ' 128 x 64 pixels: x 0..1280, y 0..640, in a view of 32 metres a pixel from (-2560, 3520),
         ' so it is read at half size and drawn 40 x 20 pixels from canvas (80, 90).
         Dim Engine As New MapEngine()
-        Engine.ImageLayers.Add(New ImageLayer(WriteRaster(".sid", 128, 64, ".sidw")))
+        Engine.ImageLayers.Add(New ImageLayer(WriteRaster(Extension, 128, 64, Extension & "w")))
         Dim Drawn As Bitmap = Draw(Engine, New RectangleR(-2560, 3520, 3840, -2880))
         Assert.Equal(Color.Red.ToArgb(), Drawn.GetPixel(85, 100).ToArgb())
         Assert.Equal(Color.Blue.ToArgb(), Drawn.GetPixel(115, 100).ToArgb())

@@ -141,6 +141,15 @@ Public Class LabelAndQueryTests
              New Double() {100, 100, 100, 110, 110, 110, 110, 100, 100, 100}}, {"a", "b", "c"}))
         Squares.Unit = MapLengthUnits.metres
         Assert.Equal(New Integer() {1, 2}, Squares.SpatialQuery(New StraightRectangle(-5, 15, 35, -5), SpatialQueryContainment.Containing))
+        ' One line lies inside the first square; the other only crosses the second.
+        Dim Lines As New MultiLine()
+        For Each XY As Double() In {New Double() {2, 2, 8, 8}, New Double() {25, -5, 25, 15}}
+            Dim Line As New LineShape()
+            Line.Points.Add(New PointShape(XY(0), XY(1)))
+            Line.Points.Add(New PointShape(XY(2), XY(3)))
+            Lines.Lines.Add(Line)
+        Next
+        Assert.Equal(New Integer() {1}, Squares.SpatialQuery(Lines, SpatialQueryContainment.Contained))
         ' (35, 15) is 7.07 metres from the second square's corner and far from the others.
         Assert.Equal(New Integer() {2}, Squares.QueryByDistance(New PointShape(35, 15), 8, MapLengthUnits.metres, MapLengthUnits.metres))
         Assert.Empty(Squares.QueryByDistance(New PointShape(35, 15), 6, MapLengthUnits.metres, MapLengthUnits.metres))

@@ -88,4 +88,17 @@ Public Class ShapeFileTests
         Assert.Equal(PlainDbf, File.ReadAllBytes(Path.ChangeExtension(ShpPath, ".dbf")))
     End Sub
 
+    <Fact>
+    Public Sub DisposeWithTheTableOpenNeedsNoShapeFile()
+        Dim ShpPath As String = ShapeFileWriter.Write(ShapeTypeEnum.Point, {New Double() {1, 1}}, {"a"})
+        Dim Layer As New Layer(ShpPath)
+        Dim Style As New Threshold()
+        Layer.Thresholds.Add(Style)
+        Assert.Equal("a", Layer.DataQuery(1, "NAME"))
+        File.Delete(ShpPath)
+        Layer.Dispose()
+        ' The cleanup went on to the thresholds.
+        Assert.True(CBool(GetType(Threshold).GetField("mDisposed", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(Style)))
+    End Sub
+
 End Class

@@ -325,10 +325,9 @@ Namespace Geometry
         ''' <value>Returns the bounding rectangle of this polygon object.</value>
         Public Overrides ReadOnly Property Envelope() As StraightRectangle
             Get
-                ' Static locals keep these point objects for this instance between calls. Each
-                ' call resets them from the first vertex before scanning.
-                Static UpperLeftPointShape As New PointShape
-                Static LowerRightPointShape As New PointShape
+                ' Each call makes new corner points, so an envelope returned earlier keeps its own.
+                Dim UpperLeftPointShape As New PointShape
+                Dim LowerRightPointShape As New PointShape
                 Static PolygonMultiPoint As MultiPoint
                 Static CurrentPoint As PointShape
                 mCurrentPartCount = mParts.Count
@@ -1816,7 +1815,8 @@ Namespace Geometry
                                     LatitudeDifference)
 
                             Else
-                                CurrentPointShape = New PointShape(ToX, ToY)
+                                CurrentPointShape = New PointShape(CurrentMultiPoint.Points(CurrentMultiPoint.Points.Count - 1).X, _
+                                    CurrentMultiPoint.Points(CurrentMultiPoint.Points.Count - 1).Y)
                             End If
                             CurrentMultiPoint.Points.Add(CurrentPointShape)
                         End If

@@ -475,10 +475,12 @@ Public Class StraightRectangle
     End Sub
 
     Public Sub CenterAt(ByVal CenterPoint As PointShape)
-        mUpperLeftPoint = New PointShape(CenterPoint.X - (Me.Width / 2), _
-                                         CenterPoint.Y + (Me.Height / 2))
-        mLowerRightPoint = New PointShape(CenterPoint.X + (Me.Width / 2), _
-                                          CenterPoint.Y - (Me.Height / 2))
+        Dim HalfWidth As Double = Me.Width / 2
+        Dim HalfHeight As Double = Me.Height / 2
+        mUpperLeftPoint = New PointShape(CenterPoint.X - HalfWidth, _
+                                         CenterPoint.Y + HalfHeight)
+        mLowerRightPoint = New PointShape(CenterPoint.X + HalfWidth, _
+                                          CenterPoint.Y - HalfHeight)
     End Sub
 
     Public Overloads Overrides Sub Translate(ByVal XOffsetDistance As Double, ByVal YOffsetDistance As Double, ByVal ShapeUnit As MapLengthUnits, ByVal DistanceUnit As MapLengthUnits)
