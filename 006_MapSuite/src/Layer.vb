@@ -825,7 +825,7 @@ Partial Public Class Layer
 	''' </summary>
 	Friend Sub CloseDBF()
 		If mDBF IsNot Nothing Then
-			DBF.Close()
+			mDBF.Close()
 			mDBF = Nothing
 		End If
 	End Sub

@@ -104,6 +104,12 @@ Public Class GeometryTests
         Field.Translate(1, 1, MapLengthUnits.metres, MapLengthUnits.kilometres)
         Assert.Equal(1000, Field.Envelope.UpperLeftPoint.X, 6)
         Assert.Equal(0, Before.UpperLeftPoint.X)
+        Dim Roads As New MultiLine()
+        Roads.Lines.Add(Line(0, 0, 10, 10))
+        Dim RoadsBefore As StraightRectangle = Roads.Envelope
+        Roads.Lines.Add(Line(0, 0, 30, 30))
+        Assert.Equal(30, Roads.Envelope.LowerRightPoint.X)
+        Assert.Equal(10, RoadsBefore.LowerRightPoint.X)
         Before.CenterAt(New PointShape(5000, 5000))
         Assert.Equal(New Double() {4500, 5500, 5500, 4500}, New Double() {Before.UpperLeftPoint.X, Before.UpperLeftPoint.Y, Before.LowerRightPoint.X, Before.LowerRightPoint.Y})
     End Sub

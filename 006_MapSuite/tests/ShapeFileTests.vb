@@ -89,15 +89,19 @@ Public Class ShapeFileTests
     End Sub
 
     <Fact>
-    Public Sub DisposeWithTheTableOpenNeedsNoShapeFile()
+    Public Sub ClosingAnOpenTableOpensNoFileAgain()
         Dim ShpPath As String = ShapeFileWriter.Write(ShapeTypeEnum.Point, {New Double() {1, 1}}, {"a"})
+        Dim Engine As New MapEngine()
+        Engine.Layers.Add(New Layer(ShpPath))
+        Engine.AttachToShapeFiles()
         Dim Layer As New Layer(ShpPath)
         Dim Style As New Threshold()
         Layer.Thresholds.Add(Style)
         Assert.Equal("a", Layer.DataQuery(1, "NAME"))
-        File.Delete(ShpPath)
+        File.Delete(Path.ChangeExtension(ShpPath, ".dbf"))
+        Engine.DetachFromShapeFiles()
+        ' A layer disposed with its table open goes on to its thresholds.
         Layer.Dispose()
-        ' The cleanup went on to the thresholds.
         Assert.True(CBool(GetType(Threshold).GetField("mDisposed", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(Style)))
     End Sub
 

@@ -110,6 +110,8 @@ Namespace Geometry
                             BottomRightPoint.Y = Line.Envelope.LowerRightPoint.Y
                         End If
                     Next
+                    ' A new rectangle, so an envelope returned earlier keeps its corners.
+                    mEnvelop = New StraightRectangle
                     mEnvelop.UpperLeftPoint = TopLeftPoint
                     mEnvelop.LowerRightPoint = BottomRightPoint
                 End If
