@@ -263,7 +263,8 @@ Public Class ImageLayer
 
         ' These checks ignore case, so ".SID" is a GeoImage too. mSidImage must be set before
         ' ReadWFile, because the world-file fallback depends on it.
-        If mPathFileName.ToLower.EndsWith(".sid") Or mPathFileName.ToLower.EndsWith(".ecw") Or mPathFileName.ToLower.EndsWith(".jp2") Or mPathFileName.ToLower.EndsWith(".jpeg2") Then
+        Dim LowerPathFileName As String = mPathFileName.ToLower
+        If LowerPathFileName.EndsWith(".sid") Or LowerPathFileName.EndsWith(".ecw") Or LowerPathFileName.EndsWith(".jp2") Or LowerPathFileName.EndsWith(".jpeg2") Then
             mSidImage = New GeoImage
             mSidImage.LoadFile(PathFileName)
             mImageType = ImageType.MrSid

@@ -737,10 +737,7 @@ Partial Public Class Layer
 					End If
 					' Assigning Nothing disposes the shape file through the property setter.
 					ShapeFileFunctions = Nothing
-					If mDBF IsNot Nothing Then
-						mDBF.Close()
-						mDBF = Nothing
-					End If
+					CloseDBF()
 					Dim I As Integer
 
 					For I = 0 To Thresholds.Count - 1

@@ -1807,17 +1807,11 @@ Namespace Geometry
                             If Double.IsNaN(LatitudeDifference) Then
                                 LatitudeDifference = 0
                             End If
-                            If LongitudeDifference <> 0 Or LatitudeDifference <> 0 Then
-                                ' Because each point is chained from the last built point, every
-                                ' vertex depends on all earlier ones in the ring.
-                                CurrentPointShape = New PointShape(CurrentMultiPoint.Points(CurrentMultiPoint.Points.Count - 1).X + _
-                                    LongitudeDifference, CurrentMultiPoint.Points(CurrentMultiPoint.Points.Count - 1).Y + _
-                                    LatitudeDifference)
-
-                            Else
-                                CurrentPointShape = New PointShape(CurrentMultiPoint.Points(CurrentMultiPoint.Points.Count - 1).X, _
-                                    CurrentMultiPoint.Points(CurrentMultiPoint.Points.Count - 1).Y)
-                            End If
+                            ' Because each point is chained from the last built point, every
+                            ' vertex depends on all earlier ones in the ring.
+                            CurrentPointShape = New PointShape(CurrentMultiPoint.Points(CurrentMultiPoint.Points.Count - 1).X + _
+                                LongitudeDifference, CurrentMultiPoint.Points(CurrentMultiPoint.Points.Count - 1).Y + _
+                                LatitudeDifference)
                             CurrentMultiPoint.Points.Add(CurrentPointShape)
                         End If
                     Next
